@@ -1,0 +1,7 @@
+Option Compare Text
+Imports System
+Imports Windows.Storage.Streams
+
+Partial Public Module BLE
+
+End Module

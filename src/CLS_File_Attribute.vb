@@ -1,0 +1,5 @@
+Imports System.DirectoryServices
+Imports System.Windows.Forms
+Imports Microsoft.WindowsAPICodePack
+Imports Microsoft.WindowsAPICodePack.Shell.PropertySystem
+Imports Microsoft.VisualBasic.FileIO
