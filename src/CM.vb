@@ -71,7 +71,7 @@ Module CM
     '######################################################################
     '# Debug Output
     '######################################################################
-    Public Sub DebOut(ByVal msg As String, ByVal lvl As UInt32)
+    Public Sub DebOut(ByVal msg As String, Optional ByVal lvl As UInt32 = LVL_DEBUG)
     End Sub
 
 

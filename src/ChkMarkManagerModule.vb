@@ -131,6 +131,16 @@ Public Module ChkMarkManagerModule
         ChkMarkMap.Clear()
     End Sub
 
+    ''' <summary>
+    ''' True when uid carries a mark from sourceKey (keys compared as SetChkMark stores them).
+    ''' </summary>
+    Public Function HasChkMark(uid As String, sourceKey As String) As Boolean
+        Dim byUid As Dictionary(Of String, T_CHK_MARK) = Nothing
+        If String.IsNullOrWhiteSpace(uid) Then Return False
+        If Not ChkMarkMap.TryGetValue(uid, byUid) Then Return False
+        Return byUid.ContainsKey(If(sourceKey, "").Trim())
+    End Function
+
     '------------------------------------------------------------
     ' CHK マーク表示文字列を生成する（唯一の表示ソース生成ロジック）
     '------------------------------------------------------------

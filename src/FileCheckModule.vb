@@ -197,6 +197,10 @@ Public Module FileCheckModule
         Select Case fileKind
             Case E_IMPORT_FILE_KIND.GPX
                 Return CheckGpxFile(filePath)
+            Case E_IMPORT_FILE_KIND.NMEA
+                ' The sentences are checked while they are read (InputTextFileProc), which reports
+                ' INVALID_NMEA or NO_NMEA_POSITION.
+                Return OkCheck()
             Case E_IMPORT_FILE_KIND.JSON
                 Return CheckJsonFile(filePath)
             Case E_IMPORT_FILE_KIND.GEOJSON
@@ -434,6 +438,9 @@ Public Module FileCheckModule
         Select Case fileKind
             Case E_IMPORT_FILE_KIND.GPX
                 Return (ext = ".gpx")
+
+            Case E_IMPORT_FILE_KIND.NMEA
+                Return (ext = ".nmea" OrElse ext = ".log" OrElse ext = ".txt")
 
             Case E_IMPORT_FILE_KIND.JSON
                 Return (ext = ".json")

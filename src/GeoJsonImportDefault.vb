@@ -10,7 +10,7 @@ Public Module GeoJsonImportDefault
         For Each feature In features
             ' Features whose status is not OK are skipped without any trace. Items may therefore
             ' be fewer than features, and FeatureIndex keeps the link back.
-            If feature.Status <> E_GEOJSON_FEATURE_STATE.FEATURE_OK_STAT Then
+            If feature.Status <> E_GEOJSON_FEATURE_STATUS.FEATURE_VALID Then
                 Continue For
             End If
 

@@ -72,7 +72,7 @@ Public Module GeoJsonImportRailway
             pt.Lng = trimmed(i).Lng
             pt.Elev = trimmed(i).Elev
 
-            If WriteMode <> GeoJsonImporter.WriteMode.NoWrite AndAlso stationMap.ContainsKey(i) Then
+            If WriteMode <> GeoJsonImporter.WriteMode.None AndAlso stationMap.ContainsKey(i) Then
                 Dim stationLabel = JoinStationNames(stationMap(i))
                 If WriteMode = GeoJsonImporter.WriteMode.Label Then
                     pt.Label = AppendText(pt.Label, stationLabel)
@@ -90,7 +90,7 @@ Public Module GeoJsonImportRailway
         result.StationCount = CountMappedStations(stationMap)
 
         ' Header and footer labels come from the first and last trimmed points, and they are set
-        ' even when WriteMode is NoWrite.
+        ' even when WriteMode is None.
         If stationMap.ContainsKey(0) Then
             result.HeaderLabel = AppendText(result.HeaderLabel, JoinStationNames(stationMap(0)))
         End If
@@ -149,7 +149,7 @@ Public Module GeoJsonImportRailway
         For Each feature In features
             ' Features whose status is not OK are skipped here and in ExtractRailwayStations, but
             ' IsRailwayData does not check status.
-            If feature.Status <> GeoJsonImporter.E_GEOJSON_STATUS.OK Then Continue For
+            If feature.Status <> GeoJsonImporter.E_GEOJSON_FEATURE_STATUS.FEATURE_VALID Then Continue For
             If Not IsRailwayLineFeature(feature) Then Continue For
             result.Add(New List(Of GeoJsonImporter.T_GEOJSON_COORDINATE)(feature.Coordinates))
         Next
@@ -265,7 +265,7 @@ Public Module GeoJsonImportRailway
         Dim result As New List(Of T_RAILWAY_STATION)()
 
         For Each feature In features
-            If feature.Status <> GeoJsonImporter.E_GEOJSON_STATUS.OK Then Continue For
+            If feature.Status <> GeoJsonImporter.E_GEOJSON_FEATURE_STATUS.FEATURE_VALID Then Continue For
             If Not IsStationFeature(feature) Then Continue For
             ' Only the first coordinate is used as the station position.
             If feature.Coordinates.Count = 0 Then Continue For

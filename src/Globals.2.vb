@@ -1,6 +1,6 @@
 Imports GMap.NET
 
-Public Module Globals
+Partial Public Module Globals
 
     Public Structure T_PREVIEWPARAMS_UNIT
         Public flg As Boolean        ' Paste 有効フラグ
@@ -40,49 +40,6 @@ Public Module Globals
             .flgTrack = True,
             .flgMarker = True
         }
-    End Structure
-
-    Public Structure T_GHOST_HUD_DATA
-        ' ===== 状態 =====
-        Public IsValid As Boolean                 ' 有効フラグ
-        Public IsExact As Boolean
-
-        ' ===== 名称 =====
-        Public GhostName As String                ' ゴーストファイル名称
-
-        ' ===== 比較基準（本走） =====
-        Public TimeBase As DateTime               ' 比較対象時刻(実測：ファイル)
-        Public TimeGhost As DateTime              ' 比較対象時刻(実測：ゴースト)
-        Public LatitudeBase As Double             ' 緯度
-        Public LongitudeBase As Double            ' 経度
-        Public ElevationBase As Double            ' 標高(m)
-        Public SpeedBase As Double                ' 速度(km/h)
-        Public DistanceBase As Double             ' 加算距離(m)
-        Public HeadBase As String
-
-        ' ===== 比較対象（ゴースト） =====
-        Public LatitudeGhost As Double
-        Public LongitudeGhost As Double
-        Public ElevationGhost As Double
-        Public SpeedGhost As Double
-        Public DistanceGhost As Double
-        Public HeadGhost As String
-        ' ===== 差分（Ghost − Base） =====
-        Public DistanceDiff As Double             ' 距離差(ゴースト - ベース)
-        Public SpeedDiff As Double
-        Public ElevationDiff As Double
-        Public PositionDiffMeters As Double       ' 位置差（m）
-        Public TimeDiffSeconds As Double          ' 論理時刻差（秒）
-        Public RemainDistanceBase As Double       ' 残距離(ファイル)
-        Public RemainDistanceGhost As Double      ' 残距離(ゴースト)
-        Public RemainTimeBaseSeconds As Double    ' 残時間(ファイル)
-        Public RemainTimeGhostSeconds As Double   ' 残時間(ゴースト)
-        '(2025/12/14)追加項目
-        Public TimeGapSeconds As Double       ' 時間ギャップ（秒）暫定
-        '(2025/12/14)追加項目
-        ' ===== マッピング情報（暫定・将来のホバリング用） =====
-        Public SourceIndexA As Integer   ' A側の元インデックス
-        Public SourceIndexB As Integer   ' B側の元インデックス
     End Structure
 
     ' ===== ExifTool =====

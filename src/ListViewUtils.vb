@@ -658,6 +658,22 @@ Module ListViewUtils
         ProgressHub.PROGRESS_END(BAR, False, "MAP", False)
     End Sub
     ' Inverts selection state for every item: selected ↔ unselected
+    ''' <summary>
+    ''' Copies the selected rows, every subitem joined by sep, one line per row; withHeader puts
+    ''' the column headers first. Nothing is copied when no row is selected.
+    ''' </summary>
+    Public Sub CopySelectedRowsToClipboard(lvw As ListView, withHeader As Boolean, sep As String)
+        If lvw Is Nothing OrElse lvw.SelectedItems.Count = 0 Then Return
+        Dim lines As New List(Of String)
+        If withHeader Then
+            lines.Add(String.Join(sep, lvw.Columns.Cast(Of ColumnHeader)().Select(Function(c) c.Text)))
+        End If
+        For Each it As ListViewItem In lvw.SelectedItems
+            lines.Add(String.Join(sep, it.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Select(Function(s) s.Text)))
+        Next
+        Clipboard.SetText(String.Join(Environment.NewLine, lines))
+    End Sub
+
     Public Sub InvertSelectedItems(lvw As ListView)
         If lvw Is Nothing OrElse lvw.Items.Count = 0 Then Exit Sub
 

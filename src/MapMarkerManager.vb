@@ -190,7 +190,7 @@ Public Module MapMarkerManager
     Public Function GetBitmapFromFile(filePath As String) As Bitmap
 
         '読み込みファイルチェック
-        Dim ckr As T_IMPORT_FILE_CHECK_RESULT = CheckImportFile(filePath, E_IMPORT_FILE_KIND.BITMAP)
+        Dim ckr As T_FILE_CHECK_RESULT = CheckImportFile(filePath, E_IMPORT_FILE_KIND.BITMAP)
         If ckr.IsOk = False Then Return Nothing
 
         Dim cacheBmp As Bitmap = Nothing

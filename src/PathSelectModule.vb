@@ -9,6 +9,11 @@ Public Module PathSelectModule
     Public Const PATH_MODE_FILE As Integer = 0
     Public Const PATH_MODE_FOLDER As Integer = 1
 
+    ' -------------------- Dialog Type (SelectPath mode) --------------------
+    Public Enum E_DIALOG_TYPE As Integer
+        OPEN_FILE = PATH_MODE_FILE
+    End Enum
+
 
     ' Path entry and selection common routine
     Public Function SelectPath(mode As Integer, ByRef selectedPath As String, initialDirectory As String, Optional title As String = "", Optional filter As String = "All Files (*.*)|*.*") As Boolean

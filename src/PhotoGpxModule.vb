@@ -123,7 +123,7 @@ Public Module PhotoGpxModule
             Return False
         End If
 
-        If requireFileExists AndAlso Not IO.File.Exists(photoPath) Then
+        If requireFileExists AndAlso Not System.IO.File.Exists(photoPath) Then
             photoIndex = -1
             meta = Nothing
             photoPath = ""
@@ -142,7 +142,7 @@ Public Module PhotoGpxModule
             Return ""
         End If
 
-        Return IO.Path.GetFileName(photoPath)
+        Return System.IO.Path.GetFileName(photoPath)
     End Function
 
     ''' <summary>
@@ -187,7 +187,7 @@ Public Module PhotoGpxModule
 
         Dim list As New List(Of T_PHOTO_META)
 
-        If String.IsNullOrEmpty(folder) OrElse Not IO.Directory.Exists(folder) Then
+        If String.IsNullOrEmpty(folder) OrElse Not System.IO.Directory.Exists(folder) Then
             PhotoList = list
             Return list
         End If
@@ -199,7 +199,7 @@ Public Module PhotoGpxModule
         End If
 
         If Not String.IsNullOrEmpty(exifToolFullPath) Then
-            If IO.File.Exists(exifToolFullPath) Then
+            If System.IO.File.Exists(exifToolFullPath) Then
                 CM.DebOut($"[PHT][LOD][EXF] {exifToolFullPath}", 1073741824)
                 ' When the tool path exists, loading is handed over entirely. If the tool fails,
                 ' its empty list is returned and the built-in reader is not tried.
@@ -1064,12 +1064,12 @@ Public Module PhotoGpxModule
 
         Dim list As New List(Of T_PHOTO_META)
 
-        If String.IsNullOrEmpty(folder) OrElse Not IO.Directory.Exists(folder) Then
+        If String.IsNullOrEmpty(folder) OrElse Not System.IO.Directory.Exists(folder) Then
             PhotoList = list
             Return list
         End If
 
-        If String.IsNullOrEmpty(exifToolPath) OrElse Not IO.File.Exists(exifToolPath) Then
+        If String.IsNullOrEmpty(exifToolPath) OrElse Not System.IO.File.Exists(exifToolPath) Then
             CM.DebOut($"[PHT][EXF][NG] exiftool not found path={exifToolPath}", 1073741824)
             PhotoList = list
             Return list
@@ -1089,12 +1089,12 @@ Public Module PhotoGpxModule
         End If
 
         ' GetTempFileName creates the file. The Finally block deletes it on every exit path.
-        Dim tmpList As String = IO.Path.GetTempFileName()
+        Dim tmpList As String = System.IO.Path.GetTempFileName()
 
         Try
             ' Written as UTF-8 without a byte-order mark, to match "-charset filename=utf8" in the
             ' argument base.
-            IO.File.WriteAllLines(tmpList, targets, New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False))
+            System.IO.File.WriteAllLines(tmpList, targets, New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False))
 
             Dim args As String = BuildExifToolArgs(tmpList)
 
@@ -1218,8 +1218,8 @@ Public Module PhotoGpxModule
 
         Finally
             Try
-                If IO.File.Exists(tmpList) Then
-                    IO.File.Delete(tmpList)
+                If System.IO.File.Exists(tmpList) Then
+                    System.IO.File.Delete(tmpList)
                 End If
             Catch
             End Try
@@ -1237,15 +1237,15 @@ Public Module PhotoGpxModule
     Private Function CollectTargetPhotoFiles(folder As String, includeSubfolders As Boolean) As List(Of String)
         Dim out As New List(Of String)
 
-        If String.IsNullOrEmpty(folder) OrElse Not IO.Directory.Exists(folder) Then
+        If String.IsNullOrEmpty(folder) OrElse Not System.IO.Directory.Exists(folder) Then
             Return out
         End If
 
-        Dim searchOpt As IO.SearchOption =
+        Dim searchOpt As System.IO.SearchOption =
         If(includeSubfolders, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly)
 
-        For Each f As String In IO.Directory.EnumerateFiles(folder, "*.*", searchOpt)
-            Dim ext As String = IO.Path.GetExtension(f)
+        For Each f As String In System.IO.Directory.EnumerateFiles(folder, "*.*", searchOpt)
+            Dim ext As String = System.IO.Path.GetExtension(f)
             If String.IsNullOrEmpty(ext) Then Continue For
             ext = ext.ToLowerInvariant()
             If Not PhotoExtJudge.IsTargetExt(ext) Then Continue For

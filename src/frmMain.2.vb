@@ -535,6 +535,7 @@ Partial Public Class frmMain
         Ret += SaveFormLayout(iniFMame, findgpxForm, Nothing, "FIND", False)
         Ret += SaveFormLayout(iniFMame, walkForm, Nothing, "WALK", False)
         Ret += SaveFormLayout(iniFMame, statsForm, Nothing, "STATS", False)
+        statsForm.SaveStatsExtColumns(iniFMame)
         Ret += SaveFormLayout(iniFMame, slopeForm, Nothing, "SLOPE", False)
         Return Ret
     End Function
@@ -698,6 +699,17 @@ Partial Public Class frmMain
     End Function
     Public Function SaveParam(ByVal iniFName As String) As UInt32
         Dim ini As New iniFile(iniFName)
+
+        ' LoadSlope / LoadStats / LoadTimeZone / LoadParam の逆 (gap, distance は km で保存)
+        ini.WriteValueInt("SLOPE", "index", prmSlope.idx)
+        ini.WriteValueInt("SLOPE", "win_siz", prmSlope.win_siz)
+        ini.WriteValueSingle("SLOPE", "gap", prmSlope.gap / 1000)
+        ini.WriteValueSingle("SLOPE", "distance", prmSlope.distance / 1000)
+        ini.WriteValueInt("STATS", "mode", prmStats.OutlierMode)
+        ini.WriteValueBool("STATS", "zero", prmStats.ExcludeZero)
+        If Not Globals.skipTimeZone Then ini.WriteValueString("TIMEZONE", "id", Globals.myTimeZone.Id)
+        ini.WriteValueBool("STREETVIEW", "mode", prmStreetView.mode)
+        ini.WriteValueString("SCRIPT", "dir", ScriptDir)
 
         Return 0
     End Function

@@ -788,7 +788,7 @@ Partial Public Class frmMain
     ''' Only progress aimed at "MAIN" is shown. Calls from other threads are posted to the UI thread
     ''' with BeginInvoke, so the caller does not wait.
     ''' </summary>
-    Private Sub OnProgressChanged(percent As Integer, message As String, flgDoEvents As Boolean, tgt As String)
+    Friend Sub OnProgressChanged(percent As Integer, message As String, flgDoEvents As Boolean, tgt As String)
         If tgt = "MAIN" Then
 
             If Me.InvokeRequired Then
@@ -1179,7 +1179,7 @@ Partial Public Class frmMain
             End Using
         End If
 
-        Dim screenPoint As Point = Point.Round(point(0))
+        Dim screenPoint As Point = Drawing.Point.Round(point(0))
 
         Return mapForm.GMC.ClientRectangle.Contains(screenPoint)
     End Function

@@ -259,7 +259,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub mnuToolVI_Click(sender As Object, e As EventArgs)
+    Private Sub mnuToolVI_Click(sender As Object, e As EventArgs) Handles mnuToolVIx2.Click, mnuToolVIx4.Click, mnuToolVIx8.Click, mnuToolVIx16.Click
 
         If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
 
@@ -332,7 +332,7 @@ Partial Public Class frmMain
         Return MessageBox.Show("Interpolation changed the points." & vbCrLf & "Rebuild photo links now?", "Photo Link", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Yes
     End Function
 
-    Private Sub IndexToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub IndexToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles mnuEditJumpIndex.Click
 
         If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
 
@@ -340,7 +340,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub mnuEditJumpDistStart_Click(sender As Object, e As EventArgs)
+    Private Sub mnuEditJumpDistStart_Click(sender As Object, e As EventArgs) Handles mnuEditJumpDistStart.Click
 
         If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
 
@@ -349,7 +349,7 @@ Partial Public Class frmMain
     End Sub
 
 
-    Private Sub mnuEditJumpDistEnd_Click(sender As Object, e As EventArgs)
+    Private Sub mnuEditJumpDistEnd_Click(sender As Object, e As EventArgs) Handles mnuEditJumpDistEnd.Click
 
         If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
 
@@ -430,7 +430,7 @@ Partial Public Class frmMain
         slopeForm.Refresh()
     End Sub
 
-    Private Sub mnuToolSP_Click(sender As Object, e As EventArgs)
+    Private Sub mnuToolSP_Click(sender As Object, e As EventArgs) Handles mnuToolSP.Click
         If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
         SegementProfile()
     End Sub
@@ -449,6 +449,266 @@ Partial Public Class frmMain
     Private Sub InputToolStripMenuItem_Click(sender As Object, e As EventArgs)
         InputBox("AAAA")
     End Sub
+
+#Region "右クリック"
+    ''' <summary>
+    ''' Search (and its separator) shows only on the columns GpxSearch can search, so Opening
+    ''' applies this by the clicked column.
+    ''' </summary>
+    Private Function CreateMenuColumnRules() As Dictionary(Of String, Boolean())
+        Dim searchable(Globals.LVW_LAST) As Boolean
+        For i As Integer = 0 To Globals.LVW_LAST
+            searchable(i) = GpxSearch.CanSearchField(i)
+        Next
+        Return New Dictionary(Of String, Boolean()) From {{"tsmSearch", searchable}, {"tsmSearchBar", searchable}}
+    End Function
+
+    ''' <summary>
+    ''' Records the row and column under the mouse for the Click handlers and backs up the items'
+    ''' Enabled before the column rules change it. An empty list shows no menu.
+    ''' </summary>
+    Private Sub ctxLvwGpx_Opening(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles ctxLvwGpx.Opening
+        If lvwGpx.Items.Count = 0 Then
+            e.Cancel = True
+            Exit Sub
+        End If
+
+        Dim pt As Point = lvwGpx.PointToClient(Cursor.Position)
+        m_CtxLvwItem = lvwGpx.HitTest(pt).Item
+        _clickedColumnIndex = ListViewUtils.GetColumnIndexAtX(lvwGpx, pt.X)
+
+        m_CtxEnabledBackup = New Dictionary(Of ToolStripItem, Boolean)
+        For Each it As ToolStripItem In ctxLvwGpx.Items
+            m_CtxEnabledBackup(it) = it.Enabled
+        Next
+        For Each menuName As String In MenuColumnRules.Keys
+            MenuUtils.ApplyTopMenuByRule(ctxLvwGpx, _clickedColumnIndex, menuName, MenuColumnRules)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' m_CtxLvwItem stays set: the items' Click handlers read it after the menu has closed.
+    ''' </summary>
+    Private Sub ctxLvwGpx_Closed(sender As Object, e As ToolStripDropDownClosedEventArgs) Handles ctxLvwGpx.Closed
+        If m_CtxEnabledBackup Is Nothing Then Exit Sub
+        For Each kv As KeyValuePair(Of ToolStripItem, Boolean) In m_CtxEnabledBackup
+            kv.Key.Enabled = kv.Value
+        Next
+        m_CtxEnabledBackup = Nothing
+    End Sub
+
+    Private Sub tsmEdit_Click(sender As Object, e As EventArgs) Handles tsmEdit.Click
+        If Not MenuTable.AllowMenu(MENU_TABLE_MAIN_CTX, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
+        MapAction(1, 1, True)
+    End Sub
+
+    ''' <summary>
+    ''' Set copies the right-clicked row into the map edit section's start or end; Reset clears it.
+    ''' The boundary pins are redrawn either way.
+    ''' </summary>
+    Private Sub tsmBoundary_Click(sender As Object, e As EventArgs) Handles tsmStartSet.Click, tsmStartReset.Click, tsmEndSet.Click, tsmEndReset.Click
+        If Not MenuTable.AllowMenu(MENU_TABLE_MAIN_CTX, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
+        If mapForm Is Nothing Then Exit Sub
+
+        Dim kind As Integer = If(sender Is tsmStartSet OrElse sender Is tsmStartReset, EDIT_SET_START, EDIT_SET_END)
+        Dim row As ListViewItem = Nothing
+        If sender Is tsmStartSet OrElse sender Is tsmEndSet Then
+            Dim gdt As T_GPX_LISTITEM = If(m_CtxLvwItem Is Nothing, Nothing, TryCast(m_CtxLvwItem.Tag, T_GPX_LISTITEM))
+            If gdt Is Nothing Then Exit Sub
+            row = GpxListViewRegister.CreateItem(gdt, m_CtxLvwItem.Index + 1, Nothing, False, False)
+        End If
+        mapForm.hdft(kind) = row
+        MapEditPinManager.ShowEditBoundaryPins(mapForm)
+    End Sub
+
+    Private Sub tsmSearch_Click(sender As Object, e As EventArgs) Handles tsmSearchMin.Click, tsmSearchMax.Click
+        If Not MenuTable.AllowMenu(MENU_TABLE_MAIN_CTX, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
+        If Not GpxSearch.CanSearchField(_clickedColumnIndex) Then Exit Sub
+
+        Dim idx As Integer
+        If sender Is tsmSearchMax Then
+            idx = GpxSearch.FindMaxIndex(lvwGpx, _clickedColumnIndex, 0, GpxSearch.SCH_DIR_FWD)
+        Else
+            idx = GpxSearch.FindMinIndex(lvwGpx, _clickedColumnIndex, 0, GpxSearch.SCH_DIR_FWD)
+        End If
+        If idx >= 0 Then JumpJump(lvwGpx, idx + 1)
+    End Sub
+
+    Private Sub tsmSelectClear_Click(sender As Object, e As EventArgs) Handles tsmSelectClear.Click
+        If Not MenuTable.AllowMenu(MENU_TABLE_MAIN_CTX, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
+        ListViewSelectClear()
+    End Sub
+
+    Private Sub tsmStatistics_Click(sender As Object, e As EventArgs) Handles tsmStatistics.Click
+        If Not MenuTable.AllowMenu(MENU_TABLE_MAIN_CTX, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
+        ShowStats(True, True)
+    End Sub
+#End Region
+
+    Private Sub lvwGpx_DragEnter(sender As Object, e As DragEventArgs) Handles lvwGpx.DragEnter
+        Dim dropped As String() = If(e.Data.GetDataPresent(DataFormats.FileDrop), CType(e.Data.GetData(DataFormats.FileDrop), String()), Nothing)
+        e.Effect = HandleDragEnter(dropped)
+    End Sub
+
+    ''' <summary>
+    ''' CheckOnClick items have already flipped themselves before Click.
+    ''' </summary>
+    Private Shared Sub ToggleChecked(item As ToolStripMenuItem)
+        If Not item.CheckOnClick Then item.Checked = Not item.Checked
+    End Sub
+
+    ''' <summary>
+    ''' Turning automatic recalculation on recalculates the loaded track at once.
+    ''' </summary>
+    Private Sub mnuEditReCalc_Click(sender As Object, e As EventArgs) Handles mnuEditReCalc.Click
+        If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
+        ToggleChecked(mnuEditReCalc)
+        If Not mnuEditReCalc.Checked OrElse MasterRows Is Nothing OrElse MasterRows.Count = 0 Then Exit Sub
+
+        GpxFileIO.RecalcMasterRows(Me)
+        InterpolationUpdate(False)
+    End Sub
+
+    Private Sub mnuFileOpenText_Click(sender As Object, e As EventArgs) Handles mnuFileOpenText.Click
+        If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
+
+        Using dlg As New OpenFileDialog()
+            dlg.Title = "Open Text File"
+            dlg.Filter = "Text / NMEA files (*.txt;*.nmea;*.log)|*.txt;*.nmea;*.log"
+            If dlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
+            InputTextFileProc.OpenFileText(Me, dlg.FileName)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Adjust: shows the map and fits its view to the track, as the map tool panel's Adjust does.
+    ''' </summary>
+    Private Sub mnuMapAds_Click(sender As Object, e As EventArgs) Handles mnuMapAds.Click
+        If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
+        If Not isMapView() Then MapAction(0, 0, True)
+        mapForm.AdjustMapView(mapForm.GMC, True)
+    End Sub
+
+    ''' <summary>
+    ''' Renumbers No, recomputes headings or recomputes slopes in the list, then commits the list to
+    ''' MasterRows and refreshes the map and statistics.
+    ''' </summary>
+    Private Sub mnuMapUpdate_Click(sender As Object, e As EventArgs) Handles mnuMapUpdateNo.Click, mnuMapUpdateHeadimg.Click, mnuMapUpdateSlope.Click
+        If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
+        If lvwGpx.Items.Count = 0 Then Exit Sub
+
+        If sender Is mnuMapUpdateNo Then
+            GpxListViewRegister.RenumberNoColumn(lvwGpx)
+        ElseIf sender Is mnuMapUpdateHeadimg Then
+            GpxFileIO.AssignHeading16(lvwGpx, 0, -1, "MAIN")
+        Else
+            GpxSlope.AssignSlope(lvwGpx, prmSlope.idx, prmSlope.win_siz, prmSlope.gap, prmSlope.distance, Me, "MAIN", -1)
+        End If
+        GpxFileIO.CommitMasterRowsFromLvwGpx(lvwGpx, Me, False)
+
+        If mapForm IsNot Nothing AndAlso mapForm.MAP_MODE = 0 AndAlso mapForm.isShow() Then
+            mapForm.ShowGpxData(lvwGpx, True, Nothing, True)
+            mapForm.UpdateGhostEx()
+        End If
+        ShowStats(True, False)
+    End Sub
+
+    Private Sub mnuToolGpxfromPhoto_Click(sender As Object, e As EventArgs) Handles mnuToolGpxfromPhoto.Click
+        If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
+
+        Dim folder As String = FolderSelectModule.SelectFolder("Select the photo folder")
+        If folder = "" Then Exit Sub
+
+        Using dlg As New SaveFileDialog()
+            dlg.Title = "Create GPX from Photos"
+            dlg.Filter = "GPX files (*.gpx)|*.gpx"
+            dlg.FileName = Path.GetFileName(folder) & ".gpx"
+            If dlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
+
+            Dim n As Integer = PhotoGpxModule.CreateGpxFromPhotos(folder, dlg.FileName, Globals.myTimeZone, Me)
+            If n > 0 Then CM.InfoMsg($"{n} points were written." & vbCrLf & dlg.FileName, "Create GPX")
+        End Using
+    End Sub
+
+    Private Sub mnuViewSensor_Click(sender As Object, e As EventArgs) Handles mnuViewHR.Click, mnuViewCadence.Click, mnuViewPower.Click, mnuViewAirTemp.Click
+        If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
+        ToggleChecked(DirectCast(sender, ToolStripMenuItem))
+        ApplySensorViewColumns()
+    End Sub
+
+#Region "Walk"
+    ''' <summary>
+    ''' Shows the list's selected row (or the first) in the walk window's Street View. Nothing
+    ''' happens when Street View is not used (mode False).
+    ''' </summary>
+    Public Sub ListView2StreetView(lvw As ListView, mode As Boolean, flgForced As Boolean)
+        If Not mode OrElse walkForm Is Nothing OrElse lvw Is Nothing OrElse lvw.Items.Count = 0 Then Exit Sub
+        Dim idx As Integer = If(lvw.SelectedIndices.Count > 0, lvw.SelectedIndices(0), 0)
+        walkForm.StreetViewIndex(idx, True, flgForced)
+    End Sub
+
+    ''' <summary>
+    ''' Turbo walk: shows the walk window and plays from the selected row in Boost mode, every
+    ''' stepEvery rows with intervalMs between steps.
+    ''' </summary>
+    Public Sub WalkGpxTurbo(stepEvery As Integer, intervalMs As Integer)
+        If lvwGpx.Items.Count = 0 OrElse walkForm Is Nothing Then Exit Sub
+        ShowWalk()
+        walkForm.chkWalkBoost.Checked = True
+        walkForm.StartPlayback(stepEvery, intervalMs, walkForm.Pitch, walkForm.Fov, 0, 0)
+    End Sub
+
+    Private Sub walkForm_PlaybackIndexChanged(index As Integer) Handles walkForm.PlaybackIndexChanged
+        SyncAllByIndex(index, SyncSource.LVW_KEY, True)
+        walkForm.UpdateWalkStats(index)
+    End Sub
+
+    ''' <summary>
+    ''' At the end of a walk the statistics are rebuilt for the walked range.
+    ''' </summary>
+    Private Sub walkForm_PlaybackCompleted() Handles walkForm.PlaybackCompleted
+        ShowStats(True, False)
+    End Sub
+
+    Private Sub walkForm_WalkHidden(flg As Boolean) Handles walkForm.WalkHidden
+        mnuMapWalk.Checked = False
+    End Sub
+
+    Private Sub walkForm_StreetViewEnabledChanged(enabled As Boolean) Handles walkForm.StreetViewEnabledChanged
+        ListView2StreetView(lvwGpx, enabled, False)
+    End Sub
+#End Region
+
+#Region "Race"
+    Private raceForm As frmRace
+    ''' <summary>
+    ''' Seconds between the rows of the race table.
+    ''' </summary>
+    Private Const RACE_INTERVAL_SEC As Integer = 1
+
+    Private Sub ShowRace()
+        If raceForm Is Nothing OrElse raceForm.IsDisposed Then raceForm = New frmRace(Me)
+        raceForm.InzRace(RACE_INTERVAL_SEC)
+    End Sub
+
+    Private Sub mnuMapRace_Click(sender As Object, e As EventArgs) Handles mnuMapRace.Click
+        If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
+        ShowRace()
+    End Sub
+
+    ''' <summary>
+    ''' The right-clicked row becomes the race start; the race window opens if it is not open.
+    ''' </summary>
+    Private Sub tsmRaceStart_Click(sender As Object, e As EventArgs) Handles tsmRaceStart.Click
+        If Not MenuTable.AllowMenu(MENU_TABLE_MAIN_CTX, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
+        Dim gdt As T_GPX_LISTITEM = If(m_CtxLvwItem Is Nothing, Nothing, TryCast(m_CtxLvwItem.Tag, T_GPX_LISTITEM))
+        If gdt Is Nothing Then Exit Sub
+
+        If raceForm Is Nothing OrElse raceForm.IsDisposed Then ShowRace()
+        raceForm.SetRaceParamStart(gdt.Latitude.ToString("R", Globalization.CultureInfo.InvariantCulture),
+                                   gdt.Longitude.ToString("R", Globalization.CultureInfo.InvariantCulture), gdt.Heading)
+    End Sub
+#End Region
 
     'フォームがコンポーネントの一覧をクリーンアップするために dispose をオーバーライドします。
     <System.Diagnostics.DebuggerNonUserCode()>

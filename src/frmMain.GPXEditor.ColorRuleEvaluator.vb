@@ -126,7 +126,7 @@ Public Module ColorRuleEvaluator
                 Return True
 
             Case CInt(frmMain.LvwColumn.atmp)
-                value = data.Gap
+                value = data.AirTemp
                 Return True
 
             Case CInt(frmMain.LvwColumn.slp)

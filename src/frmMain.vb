@@ -24,9 +24,9 @@ Partial Public Class frmMain
     Public findgpxForm As frmFindGPX
 
     'Walk
-    Public walkForm As frmWalk
+    Public WithEvents walkForm As frmWalk
     'Stats
-    Public statsForm As frmStats
+    Public statsForm As frmStatsExt
     'Slope
     Public slopeForm As frmSlopeProfile
 
@@ -177,4 +177,380 @@ Partial Public Class frmMain
     Friend WithEvents ToolStripMenuItem4 As System.Windows.Forms.ToolStripSeparator
     Friend WithEvents ToolStripMenuItem5 As System.Windows.Forms.ToolStripSeparator
     Friend WithEvents InputToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+
+    '===================================================================
+    ' 起動・終了
+    '===================================================================
+    Public Sub New()
+        LapStopwatch.SW_BEGIN("BOOT")
+        InitializeComponent()
+        ' InitializeComponent の後で設定し、フォントではなく DPI でスケールさせる
+        Me.AutoScaleMode = Globals.SCALE_MODE
+        ' Escape (frmMain_KeyDown) が lvwGpx にフォーカスがあっても届くように
+        Me.KeyPreview = True
+
+        dpiChange = New DpiChangeManager()
+        MENU_TABLE_MAIN = CreateMenuTableMain()
+        MENU_TABLE_MAIN_CTX = CreateMenuTableMainCtx()
+        MENU_TABLE_TRIALSP = CreateMenuTableTrialSp()
+        MenuColumnRules = CreateMenuColumnRules()
+        ' 実行時に読み込まれる(ロックされる)アセンブリ。欠けていれば起動しない
+        RUNTIME_FILE_TABLE = {"Newtonsoft.Json.dll", "System.Text.Json.dll", "zxing.dll",
+                              "MetadataExtractor.dll", "BouncyCastle.Cryptography.dll", "System.Data.SQLite.dll"}
+
+        MasterRows = New List(Of T_GPX_LISTITEM)
+        ViewRows = New List(Of T_GPX_LISTITEM)
+        ViewInterpMultiply = 1
+        ' GpxSlope.AssignSlope_Calc の mode 0..5
+        builtInSlope = New List(Of String) From {"Zero", "Raw", "Smoothed", "Distance Average", "Segment Grade", "Chart Grade"}
+        TITLEMSG = New TitleManager(Me, "Turbo GPX", "")
+
+        SetupListViewColumns(lvwGpx)
+        InitializeDpi()
+    End Sub
+
+    ''' <summary>
+    ''' Mono's WinForms has no DeviceDpi, so there the tool strips keep their design sizes.
+    ''' </summary>
+    Private Sub InitializeDpi()
+        Try
+            InitializeToolStripDpi(Me, DESIGN_DPI_192)
+            RegisterContextMenuStripDpi(Me, ctxLvwGpx)
+        Catch ex As MissingMethodException
+            DebOut("[DPI][INZ][SKIP][" & ex.Message & "]", &H40000000UI)
+        End Try
+    End Sub
+
+    Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        Globals.BOOT_MODE = Globals.BOOT_LOAD
+        '[Lock] Block (Core Block4): Shown で解除
+        AppInputBlocker.Block("MAIN", 0)
+
+        For Each runtimeFile As String In RUNTIME_FILE_TABLE
+            If Not RuntimeCheckModule.CheckRuntimeFile(runtimeFile) Then
+                ErrMsg("A file needed to run Turbo GPX is missing." & vbCrLf & runtimeFile, "")
+                Environment.Exit(Globals.EXIT_CODE_ERR_RUNTIME_NG)
+            End If
+        Next
+
+        ' 設定(.ini)
+        INI_FileName = CM.GetExeExtFileName("ini")
+        MakeAppDataFolder()
+        Dim ini As New iniFile(INI_FileName)
+        ini.EnsureIniUnicode(INI_FileName)
+        Dim ver As String = My.Application.Info.Version.ToString(2)
+        If Not CheckINIVersion(INI_FileName, ver) Then
+            ini.WriteValueString("VERSION", "version", ver)
+        End If
+        LoadINI(INI_FileName)
+
+        UiTextLoadDefault()
+        MapCacheManager.InitMapCache()
+        ColorPaletteManager.InitializeColorManager("")
+
+        ' 子フォーム: 非表示のまま終了まで保持する
+        mapForm = New frmMap(Me)
+        walkForm = New frmWalk(Me, lvwGpx, prmStreetView.mode)
+        findgpxForm = New frmFindGPX(Me, lvwGpx)
+        findgpxForm.LoadParam(INI_FileName, "FIND")
+        statsForm = New frmStatsExt(Me)
+        statsForm.LoadStatsExtColumns(INI_FileName)
+
+        ' ライセンス (NG ならプロセス終了) とメニュー
+        LicenseManager.StartupCheck()
+        ApplyLicenseMenus()
+
+        STPOutputSub(GetSlopCalcName(prmSlope.idx))
+        OutputlvwCount()
+    End Sub
+
+    ''' <summary>
+    ''' A user close asks first; closes by Windows or Application.Exit do not. The cleanup runs
+    ''' once: while it runs further close requests are refused, after it they pass.
+    ''' </summary>
+    Private Sub frmMain_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
+        If ClosingCleanupDone Then Return
+        If ClosingCleanupRunning Then
+            e.Cancel = True
+            Return
+        End If
+        If e.CloseReason = CloseReason.UserClosing AndAlso Not ConfirmDialogs.ConfirmExit() Then
+            e.Cancel = True
+            Return
+        End If
+
+        ClosingCleanupRunning = True
+        ClosingNow = True
+        Try
+            SaveINI(INI_FileName)
+            JsonWatchModule.StopJsonWatch()
+            ' 子フォームは UserClosing では Hide するだけなので、終了指示を立ててから閉じる
+            If walkForm IsNot Nothing Then walkForm.isAppExit = True : walkForm.Close()
+            If findgpxForm IsNot Nothing Then findgpxForm.isAppExit = True : findgpxForm.Close()
+            If statsForm IsNot Nothing Then statsForm.isAppExit = True : statsForm.Close()
+            If slopeForm IsNot Nothing Then slopeForm.isAppExit = True : slopeForm.Close()
+        Finally
+            ClosingCleanupRunning = False
+            ClosingCleanupDone = True
+        End Try
+    End Sub
+
+    '===================================================================
+    ' リストビュー
+    '===================================================================
+    ''' <summary>
+    ''' The 17 GPX columns 0..16 with the headers of Globals.LVW_COL_NAMES. Sensor columns start at
+    ''' LVW_COL_WIDTH_SENSOR; ApplySensorViewColumns hides the ones not in use.
+    ''' </summary>
+    Public Sub SetupListViewColumns(lvw As ListView)
+        lvw.BeginUpdate()
+        lvw.Columns.Clear()
+        For i As Integer = 0 To Globals.LVW_LAST
+            Dim width As Integer = LVW_COL_WIDTH_TYP100
+            Select Case i
+                Case LVW_CHK : width = LVW_COL_WIDTH_PHOTOLINK
+                Case LVW_NO : width = LVW_COL_WIDTH_TYP050
+                Case LVW_TIME : width = LVW_COL_WIDTH_TYP150
+                Case LVW_HR To LVW_ATMP : width = LVW_COL_WIDTH_SENSOR
+                Case LVW_LABL, LVW_DESC : width = LVW_COL_WIDTH_TYP200
+            End Select
+            Dim align As HorizontalAlignment = If(i >= LVW_NO AndAlso i <= LVW_SLOP OrElse i >= LVW_HR AndAlso i <= LVW_ATMP,
+                                                  HorizontalAlignment.Right, HorizontalAlignment.Left)
+            lvw.Columns.Add(New ColumnHeader() With {.Text = LVW_COL_NAMES(i), .Width = width, .TextAlign = align})
+        Next
+        lvw.EndUpdate()
+    End Sub
+
+    Public Function IsSensorListView(lvw As ListView) As Boolean
+        Return lvw IsNot Nothing AndAlso lvw.Columns.Count > LVW_ATMP
+    End Function
+
+    Public Function IsSensorColumn(i As Integer) As Boolean
+        Return i >= LVW_HR AndAlso i <= LVW_ATMP
+    End Function
+
+    ''' <summary>
+    ''' HR counts from 1 (0 is "none"); cadence, power and air temperature count when not NaN.
+    ''' </summary>
+    Public Sub GetLoadedSensorPresence(ByRef hr As Boolean, ByRef cad As Boolean, ByRef pwr As Boolean, ByRef atmp As Boolean)
+        hr = False : cad = False : pwr = False : atmp = False
+        If MasterRows Is Nothing Then Exit Sub
+        For Each r As T_GPX_LISTITEM In MasterRows
+            If r.HR > 0 Then hr = True
+            If Not Double.IsNaN(r.Cadence) Then cad = True
+            If Not Double.IsNaN(r.Power) Then pwr = True
+            If Not Double.IsNaN(r.AirTemp) Then atmp = True
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A sensor column shows when the loaded data has the sensor or its View menu item is
+    ''' checked. A hidden column keeps its last width in sensorWidth* and gets it back on show.
+    ''' </summary>
+    Public Sub ApplySensorViewColumns()
+        If Not IsSensorListView(lvwGpx) Then Exit Sub
+        Dim has(3) As Boolean
+        GetLoadedSensorPresence(has(0), has(1), has(2), has(3))
+        Dim menus() As ToolStripMenuItem = {mnuViewHR, mnuViewCadence, mnuViewPower, mnuViewAirTemp}
+        Dim widths() As Integer = {sensorWidthHR, sensorWidthCadence, sensorWidthPower, sensorWidthAirTemp}
+        For k As Integer = 0 To 3
+            Dim col As ColumnHeader = lvwGpx.Columns(LVW_HR + k)
+            If col.Width > 0 Then widths(k) = col.Width
+            If widths(k) <= 0 Then widths(k) = LVW_COL_WIDTH_SENSOR
+            col.Width = If(has(k) OrElse menus(k).Checked, widths(k), 0)
+        Next
+        sensorWidthHR = widths(0) : sensorWidthCadence = widths(1) : sensorWidthPower = widths(2) : sensorWidthAirTemp = widths(3)
+    End Sub
+
+    Public Sub UpdateSensorViewFromLoadedData()
+        ApplySensorViewColumns()
+    End Sub
+
+    '===================================================================
+    ' ステータスバー・ビジー
+    '===================================================================
+    Public Sub STPOutputSub(text As String)
+        stpSlope.Text = text
+    End Sub
+
+    Public Sub STPOutVIL(text As String)
+        stpInterpolation.Text = text
+    End Sub
+
+    Public Sub STPOutCount(n As Integer)
+        stpCount.Text = String.Format("Points: {0:#,0}", n)
+    End Sub
+
+    Public Sub OutputlvwCount()
+        STPOutCount(lvwGpx.Items.Count)
+    End Sub
+
+    ''' <summary>
+    ''' Name of slope method idx (GpxSlope.AssignSlope_Calc); an unknown idx is calculated as Raw.
+    ''' </summary>
+    Public Function GetSlopCalcName(idx As Integer) As String
+        If idx < 0 OrElse idx >= builtInSlope.Count Then idx = 1
+        Return builtInSlope(idx)
+    End Function
+
+    Public Function isBSY() As Boolean
+        Return bsySync
+    End Function
+
+    Public Sub setBSY()
+        bsySync = True
+    End Sub
+
+    Public Sub rstBSY()
+        bsySync = False
+    End Sub
+
+    '===================================================================
+    ' 地図・保存
+    '===================================================================
+    ''' <summary>
+    ''' mode: 0 view, 1 edit, 2 edit one (Globals.MAP_MODE_*); flgMC centres the map on the track.
+    ''' </summary>
+    Public Sub MapAction(mode As Integer, subMode As Integer, flgMC As Boolean)
+        ShowMapFromListView(lvwGpx, mode, subMode, 0, flgMC)
+    End Sub
+
+    ''' <summary>
+    ''' mode 0 saves all rows, 1 the selected rows. The dialog's file type (GPX, extended GPX, CSV)
+    ''' is Globals.FILE_SAVE_*.
+    ''' </summary>
+    Public Sub SaveFile(mode As Integer)
+        Using dlg As New SaveFileDialog()
+            dlg.Title = "Save GPX File"
+            dlg.Filter = "GPX files (*.gpx)|*.gpx|Extended GPX files (*.gpx)|*.gpx|CSV files (*.csv)|*.csv"
+            dlg.FilterIndex = FILE_SAVE_GPX
+            If keyBaseDir <> "" Then dlg.InitialDirectory = keyBaseDir
+            If dlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
+            keyBaseDir = IO.Path.GetDirectoryName(dlg.FileName)
+            SaveFileAs(dlg.FileName, mode, dlg.FilterIndex)
+        End Using
+    End Sub
+
+    Public Sub SaveFileAs(filePath As String, mode As Integer, kind As Integer)
+        Dim startNo As Integer = GetFirstDataNo(lvwGpx)
+        Dim endNo As Integer = GetLastDataNo(lvwGpx)
+        Select Case kind
+            Case FILE_SAVE_GPX, FILE_SAVE_GPX_EXTENDED
+                GpxFileIO.SaveGpxFromListView(lvwGpx, filePath, mode, Me, startNo, endNo, kind = FILE_SAVE_GPX_EXTENDED)
+            Case FILE_SAVE_CSV
+                GpxFileIO.SaveCsvFromListView(lvwGpx, filePath, mode, Me, startNo, endNo)
+        End Select
+    End Sub
+
+    '===================================================================
+    ' DPI (DpiChangeManager: Begin → Framework → ApplyAfterFramework → Application → Completed → End)
+    '===================================================================
+    Public Sub DpiApplyStartup()
+        Dim designDpi As Integer = GetToolStripDesignDpi(Me)
+        dpiChange.BeginChangeStartup(Me, designDpi, GetCurrentAutoScaleDpi(Me))
+        Try
+            dpiChange.FrameworkChanged(Me)
+            dpiChange.ApplyAfterFramework(Me)
+            dpiChange.ApplicationChanged(Me)
+            dpiChange.NotifyCompleted(Me)
+        Finally
+            dpiChange.EndChange()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' At start-up (no suggested rectangle) the tool strips go from design to current DPI; on a
+    ''' change, from old to new, with the list's column widths.
+    ''' </summary>
+    Public Sub DpiApplyAfterFramework(info As T_DPI_CHANGE_INFO) Implements IDpiChangeClient.DpiApplyAfterFramework
+        Try
+            If info.SuggestedRectangle.IsEmpty Then
+                ApplyToolStripDpiStartup(Me, info.NewDpi)
+                Exit Sub
+            End If
+            ApplyToolStripDpiChange(Me, info.OldDpi, info.NewDpi)
+        Catch ex As MissingMethodException
+            DebOut("[DPI][APL][SKIP][" & ex.Message & "]", &H40000000UI)
+            Exit Sub
+        End Try
+        If info.OldDpi <= 0 OrElse info.NewDpi <= 0 OrElse info.OldDpi = info.NewDpi Then Exit Sub
+        For Each col As ColumnHeader In lvwGpx.Columns
+            If col.Width > 0 Then col.Width = ScaleWidthByDpi(col.Width, info.NewDpi, info.OldDpi)
+        Next
+        sensorWidthHR = ScaleWidthByDpi(sensorWidthHR, info.NewDpi, info.OldDpi)
+        sensorWidthCadence = ScaleWidthByDpi(sensorWidthCadence, info.NewDpi, info.OldDpi)
+        sensorWidthPower = ScaleWidthByDpi(sensorWidthPower, info.NewDpi, info.OldDpi)
+        sensorWidthAirTemp = ScaleWidthByDpi(sensorWidthAirTemp, info.NewDpi, info.OldDpi)
+    End Sub
+
+    Public Sub DpiChangeCompleted(info As T_DPI_CHANGE_INFO) Implements IDpiChangeClient.DpiChangeCompleted
+        DebOut(String.Format("[DPI][END][{0}->{1}][{2}][{3}][{4}]", info.OldDpi, info.NewDpi,
+                             info.BoundsBeforeFramework, info.BoundsAfterFramework, info.BoundsAfterApplication), &H40000000UI)
+    End Sub
+
+    ''' <summary>
+    ''' One list row's data, kept in the row's Tag.
+    ''' </summary>
+    Public Class T_GPX_LISTITEM
+        Public TimeUtc As Date
+        Public Latitude As Double
+        Public Longitude As Double
+        Public Elevation As Double
+        Public Speed As Double
+        Public Distance As Double
+        Public Gap As Double
+        Public Slope As Double
+        Public Heading As String
+        Public HeadingDeg As Double
+        Public HR As Integer
+        Public Cadence As Double
+        Public Power As Double
+        Public AirTemp As Double
+        Public RawSpeed As Double
+        Public RawCourse As Double
+        Public Label As String
+        Public Description As String
+        Public MatchId As Integer
+        Public IsInterpolated As Boolean
+    End Class
+
+    Public Structure T_SLOPEMODE
+        Public idx As Integer
+        Public win_siz As Integer
+        Public gap As Single
+        Public distance As Single
+    End Structure
+
+    Public Structure T_STREETVIEWE
+        Public mode As Boolean
+    End Structure
+
+    Public Structure T_STATS
+        Public OutlierMode As Integer
+        Public ExcludeZero As Boolean
+    End Structure
+
+    Public Enum SyncSource
+        LVW_KEY
+        LVW_KEYBOARD_CURSOR
+        LVW_MOUSE
+        PINONLY
+    End Enum
+
+    ' Column indexes of lvwGpx (Globals.LVW_*)
+    Public Enum LvwColumn
+        maxz = LVW_ELEV
+        speed = LVW_SPED
+        dist = LVW_DIST
+        slp = LVW_SLOP
+        atmp = LVW_ATMP
+    End Enum
+
+    ' WM_COPYDATA payload
+    <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential)>
+    Public Structure COPYDATASTRUCT
+        Public dwData As IntPtr
+        Public cbData As Integer
+        Public lpData As IntPtr
+    End Structure
 End Class

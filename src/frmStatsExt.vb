@@ -1253,7 +1253,7 @@ Partial Public Class frmStatsExt
             End If
             e.Cancel = True
             Me.Hide()
-            MainForm.mnuMapStatsExt.Checked = False
+            MainForm.mnuMapStats.Checked = False
         Else
             CM.DebOut("[FRM][CLO][STS]", 1UI)
             e.Cancel = False
@@ -1264,13 +1264,33 @@ Partial Public Class frmStatsExt
     Private Sub frmStats_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         timStatsExt.Stop()
         ' The main form's reference is cleared so it does not keep using a closed window.
-        MainForm.statsExtForm = Nothing
+        MainForm.statsForm = Nothing
         CM.DebOut("[FRM][CLO][END][STS]", 1UI)
     End Sub
 
     Public Function isShow() As Boolean
         Return Me.Visible
     End Function
+
+    ''' <summary>
+    ''' The main window's entries. The whole track and a selection of two or more rows are rows of
+    ''' the same rebuild (DATA and SELECT), so both request it. lvw is always lvwGpx.
+    ''' </summary>
+    Public Sub BuildStats_ALL(lvw As ListView)
+        RequestStatsExtUpdate()
+    End Sub
+
+    Public Sub BuildStats_BySelection(lvw As ListView)
+        RequestStatsExtUpdate()
+    End Sub
+
+    ''' <summary>
+    ''' The walk window's entry updates only the WALK row. A hidden window is rebuilt in full, WALK
+    ''' row included, when it is shown.
+    ''' </summary>
+    Public Sub BuildStats_Walk(lvw As ListView, startIdx As Integer, endIdx As Integer, flg As Boolean)
+        UpdateStatsExtWalk(startIdx, endIdx)
+    End Sub
 
     Private Sub SetupStatsExtListViewSample()
         lvwStats.BeginUpdate()

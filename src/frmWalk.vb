@@ -174,6 +174,7 @@ Public Class frmWalk
                 .DefaultBackgroundColor = Color.Black,
                 .Visible = False
             }
+            AddHandler webview.NavigationCompleted, AddressOf WebView_NavigationCompleted
             pnlView.Controls.Add(webview)
             webviews.Add(webview)
         Next
@@ -606,6 +607,18 @@ Public Class frmWalk
         TITLEMSG.UpdateTitle(strTitle, 0, False)
 
     End Sub
+
+    ''' <summary>
+    ''' The walk's start and current row, clamped as UpdateWalkStats does. False while the window
+    ''' is hidden or before the walk has shown its first point.
+    ''' </summary>
+    Public Function GetStatsWalkRange(ByRef firstIdx As Integer, ByRef lastIdx As Integer) As Boolean
+        Dim n As Integer = GetItemCount(Me.SourceListView)
+        If Not Me.Visible OrElse currIdx < 0 OrElse n <= 0 Then Return False
+        lastIdx = Math.Min(currIdx, n - 1)
+        firstIdx = Math.Max(0, Math.Min(walkStartIdx, lastIdx))
+        Return True
+    End Function
 
 
     ''' <summary>

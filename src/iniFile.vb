@@ -52,6 +52,7 @@ Public Class iniFile
     End Sub
 
     Private Function ReadStringRaw(section As String, key As String, defValue As String) As String
+        If Not IsWin32 Then Return ManagedRead(section, key, defValue)
         Dim bufferSize As Integer = BUF_SIZE
         Dim sb As New StringBuilder(bufferSize)
 
@@ -155,7 +156,7 @@ Public Class iniFile
     End Function
 
     Public Sub WriteValueEx(section As String, key As String, value As String)
-        Dim nResult As Integer = WritePrivateProfileString(section, key, value, filePath)
+        Dim nResult As Integer = If(IsWin32, WritePrivateProfileString(section, key, value, filePath), ManagedWrite(section, key, value))
         ' WritePrivateProfileString returns 0 on failure. The error is logged and also shown to
         ' the user.
         If nResult = 0 Then
@@ -185,6 +186,66 @@ Public Class iniFile
         WriteValueEx(section, key, value.ToString())
     End Sub
 
+
+    ''' <summary>
+    ''' The profile API exists only on Windows (kernel32). Elsewhere (Mono) the same UTF-16 file is
+    ''' read and written here: [section] and key=value lines, names compared ignoring case.
+    ''' </summary>
+    Private Shared ReadOnly IsWin32 As Boolean = (Environment.OSVersion.Platform = PlatformID.Win32NT)
+
+    ''' <summary>
+    ''' Returns the line of key in section, or -1; secEnd is the line after the section's last
+    ''' entry (-1 when the section is missing).
+    ''' </summary>
+    Private Shared Function FindKey(lines As List(Of String), section As String, key As String, ByRef secEnd As Integer) As Integer
+        Dim inSec As Boolean = False
+        secEnd = -1
+        For i As Integer = 0 To lines.Count - 1
+            Dim t As String = lines(i).Trim()
+            If t.StartsWith("[") AndAlso t.EndsWith("]") Then
+                If inSec Then Return -1
+                inSec = String.Equals(t.Substring(1, t.Length - 2).Trim(), section, StringComparison.OrdinalIgnoreCase)
+                If inSec Then secEnd = i + 1
+            ElseIf inSec Then
+                Dim p As Integer = t.IndexOf("="c)
+                If p > 0 AndAlso String.Equals(t.Substring(0, p).Trim(), key, StringComparison.OrdinalIgnoreCase) Then Return i
+                If t <> "" Then secEnd = i + 1
+            End If
+        Next
+        Return -1
+    End Function
+
+    Private Function ManagedRead(section As String, key As String, defValue As String) As String
+        If Not File.Exists(filePath) Then Return defValue
+        Dim lines As New List(Of String)(File.ReadAllLines(filePath))
+        Dim secEnd As Integer
+        Dim i As Integer = FindKey(lines, section, key, secEnd)
+        If i < 0 Then Return defValue
+        Return lines(i).Substring(lines(i).IndexOf("="c) + 1).Trim()
+    End Function
+
+    Private Function ManagedWrite(section As String, key As String, value As String) As Integer
+        Try
+            Dim lines As New List(Of String)
+            If File.Exists(filePath) Then lines.AddRange(File.ReadAllLines(filePath))
+            Dim secEnd As Integer
+            Dim i As Integer = FindKey(lines, section, key, secEnd)
+            If i >= 0 Then
+                lines(i) = key & "=" & value
+            ElseIf secEnd >= 0 Then
+                lines.Insert(secEnd, key & "=" & value)
+            Else
+                lines.Add("[" & section & "]")
+                lines.Add(key & "=" & value)
+            End If
+            File.WriteAllLines(filePath, lines, New UnicodeEncoding(False, True))
+            Return 1
+        Catch ex As IOException
+            Return 0
+        Catch ex As UnauthorizedAccessException
+            Return 0
+        End Try
+    End Function
 
     ' 実効性の高いパスチェック関数
     ' 呼び出し風景

@@ -1,0 +1,196 @@
+Imports Xunit
+Imports Turbo_GPX
+
+Public Class FeatureTests
+
+    ' Three points heading north, 1 min then 4 min apart.
+    Private Const GPX As String =
+        "<?xml version=""1.0"" encoding=""UTF-8""?>" &
+        "<gpx version=""1.1"" creator=""test"" xmlns=""http://www.topografix.com/GPX/1/1""><trk><trkseg>" &
+        "<trkpt lat=""35.0"" lon=""139.0""><ele>10</ele><time>2024-01-01T00:00:00Z</time></trkpt>" &
+        "<trkpt lat=""35.00045"" lon=""139.0""><ele>15</ele><time>2024-01-01T00:01:00Z</time></trkpt>" &
+        "<trkpt lat=""35.0009"" lon=""139.0""><ele>20</ele><time>2024-01-01T00:05:00Z</time></trkpt>" &
+        "</trkseg></trk></gpx>"
+
+    Private Shared Function TempFile(ext As String, text As String) As String
+        Dim p As String = IO.Path.Combine(IO.Path.GetTempPath(), "feat_" & Guid.NewGuid().ToString("N") & ext)
+        IO.File.WriteAllText(p, text)
+        Return p
+    End Function
+
+    Private Shared Function ShowMain() As frmMain
+        Dim f As New frmMain()
+        f.Show()
+        Application.DoEvents()
+        Return f
+    End Function
+
+    ''' <summary>"$" & body & "*hh" with the NMEA checksum (XOR of the body's characters).</summary>
+    Private Shared Function Nmea(body As String) As String
+        Dim sum As Integer = 0
+        For Each c As Char In body
+            sum = sum Xor AscW(c)
+        Next
+        Return "$" & body & "*" & sum.ToString("X2")
+    End Function
+
+    <Fact>
+    Public Sub OpenFileText_NmeaFile_LoadsFixesIntoList()
+        Dim lines As String() = {
+            Nmea("GPRMC,030405.00,A,3530.0000,N,13945.0000,E,10.0,90.0,020124,,,A"),
+            Nmea("GPGGA,030405.00,3530.0000,N,13945.0000,E,1,08,1.0,12.5,M,39.0,M,,"),
+            "$GPGGA,030406.00,3530.0100,N,13945.0000,E,1,08,1.0,13.0,M,39.0,M,,*00",
+            Nmea("GPRMC,030407.00,V,,,,,,,020124,,,N"),
+            Nmea("GNGGA,030408.00,3530.0200,N,13945.0000,E,1,08,1.0,14.0,M,39.0,M,,"),
+            Nmea("GPRMC,235959.00,A,3530.0300,S,13945.0000,W,0.0,0.0,020124,,,A"),
+            Nmea("GPGGA,000001.00,3530.0400,S,13945.0000,W,1,08,1.0,15.0,M,39.0,M,,")}
+        Dim path As String = TempFile(".txt", String.Join(vbCrLf, lines))
+        Dim f = ShowMain()
+        Try
+            InputTextFileProc.OpenFileText(f, path)
+
+            ' Bad checksum and void RMC are skipped; GGA+RMC of one time make one point.
+            Assert.Equal(4, f.lvwGpx.Items.Count)
+            Dim r = f.MasterRows
+            Assert.Equal(35.5, r(0).Latitude, 9)
+            Assert.Equal(139.75, r(0).Longitude, 9)
+            Assert.Equal(12.5, r(0).Elevation, 9)
+            Assert.Equal(New Date(2024, 1, 2, 3, 4, 5), r(0).TimeUtc)
+            Assert.Equal(New Date(2024, 1, 2, 3, 4, 8), r(1).TimeUtc)
+            Assert.Equal(-(35.5 + 0.03 / 60), r(2).Latitude, 9)
+            Assert.Equal(-139.75, r(2).Longitude, 9)
+            ' A GGA without RMC after midnight takes the next day.
+            Assert.Equal(New Date(2024, 1, 3, 0, 0, 1), r(3).TimeUtc)
+        Finally
+            f.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SaveCsv_AllRowsAndSelection_WritesQuotedUtf8WithBom()
+        Dim f = ShowMain()
+        Try
+            f.OpenFileGpx(TempFile(".gpx", GPX), 3, 1, 1)
+            Dim csv As String = IO.Path.Combine(IO.Path.GetTempPath(), "feat_" & Guid.NewGuid().ToString("N") & ".csv")
+            GpxFileIO.SaveCsvFromListView(f.lvwGpx, csv, 0, f, 0, -1)
+
+            Dim bytes = IO.File.ReadAllBytes(csv)
+            Assert.Equal(New Byte() {&HEF, &HBB, &HBF}, bytes.Take(3).ToArray())
+            Dim lines = IO.File.ReadAllLines(csv)
+            Assert.Equal(4, lines.Length)
+            Assert.StartsWith("""No"",""Time"",""Latitude"",""Longitude""", lines(0))
+            Assert.StartsWith("""1"",", lines(1))
+            Assert.Contains("""35.0009000000""", lines(3))
+
+            f.lvwGpx.SelectedItems.Clear()
+            f.lvwGpx.Items(1).Selected = True
+            GpxFileIO.SaveCsvFromListView(f.lvwGpx, csv, 1, f, 0, -1)
+            lines = IO.File.ReadAllLines(csv)
+            Assert.Equal(2, lines.Length)
+            Assert.StartsWith("""2"",", lines(1))
+        Finally
+            f.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ParseGoogleMapsUrl_PrefersPlacePinAndReadsQuery()
+        Dim r = MapLocationParser.ParseGoogleMapsUrl(
+            "https://www.google.com/maps/place/Tokyo+Tower/@35.6500000,139.7400000,17z/data=!3m1!4b1!4m6!3m5!8m2!3d35.6585805!4d139.7454329")
+        Assert.True(r.Ok)
+        Assert.Equal(35.6585805, r.Latitude, 9)
+        Assert.Equal(139.7454329, r.Longitude, 9)
+        Assert.Equal("Tokyo Tower", r.Name)
+
+        r = MapLocationParser.ParseGoogleMapsUrl("https://maps.google.com/?q=-33.8568%2C151.2153")
+        Assert.True(r.Ok)
+        Assert.Equal(-33.8568, r.Latitude, 9)
+        Assert.Equal(151.2153, r.Longitude, 9)
+
+        Assert.False(MapLocationParser.ParseGoogleMapsUrl("https://maps.app.goo.gl/abc").Ok)
+    End Sub
+
+    <Fact>
+    Public Sub ParsePlusCode_FullCodeDecodesToCellCentre_ShortCodeRefused()
+        ' By hand (OLC): 8Q 7X MQ 4F 2R → lat -90+6*20+5*1+13*0.05+2*0.0025+0*0.000125 = 35.655,
+        ' lng -180+15*20+19*1+15*0.05+9*0.0025+16*0.000125 = 139.7745; centre + 0.0000625.
+        Dim r = MapLocationParser.ParsePlusCode("8Q7XMQ4F+2R")
+        Assert.True(r.Ok)
+        Assert.Equal(35.6550625, r.Latitude, 9)
+        Assert.Equal(139.7745625, r.Longitude, 9)
+
+        ' Padded code: 8Q7X = 35..36 N, 139..140 E, centre 35.5 / 139.5.
+        r = MapLocationParser.ParsePlusCode("8q7x0000+")
+        Assert.True(r.Ok)
+        Assert.Equal(35.5, r.Latitude, 9)
+        Assert.Equal(139.5, r.Longitude, 9)
+
+        Assert.False(MapLocationParser.ParsePlusCode("MQ4F+2R").Ok)
+        Assert.False(MapLocationParser.ParsePlusCode("8Q7XMQ4A+2R").Ok)
+    End Sub
+
+    <Fact>
+    Public Sub RecentFiles_RecordsNewestFirstAndReopens()
+        Dim a As String = TempFile(".gpx", GPX)
+        Dim b As String = TempFile(".gpx", GPX)
+        Dim f = ShowMain()
+        Try
+            f.OpenFileGpx(a, 3, 1, 1)
+            f.OpenFileGpx(b, 3, 1, 1)
+            f.OpenFileGpx(a, 3, 1, 1)
+            Dim texts = f.mnuFileRecent.DropDownItems.Cast(Of ToolStripItem)().Select(Function(x) x.Text).ToList()
+            Assert.EndsWith(a, texts(0))
+            Assert.EndsWith(b, texts(1))
+            Assert.Equal(1, texts.Where(Function(t) t.EndsWith(a)).Count())
+
+            f.ClearData(True, 0, 3, "", "")
+            Assert.Equal(0, f.lvwGpx.Items.Count)
+            f.mnuFileRecent.DropDownItems(1).PerformClick()
+            Application.DoEvents()
+            Assert.Equal(3, f.lvwGpx.Items.Count)
+            Assert.EndsWith(b, f.mnuFileRecent.DropDownItems(0).Text)
+        Finally
+            f.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DatetimeChangeUnit_FindsRowAfterTimeGap()
+        Dim f = ShowMain()
+        Try
+            f.OpenFileGpx(TempFile(".gpx", GPX), 3, 1, 1)
+            Using uc As New UcFindDatetimeChange()
+                Dim unit As ISearchUnit = uc
+                Dim msg As String = ""
+                Assert.False(unit.ValidateInputs(msg))
+                uc.nudSecA.Value = 120
+                Assert.True(unit.ValidateInputs(msg))
+                Assert.Equal(2, unit.FindNext(f.lvwGpx, 0, False))
+                uc.nudSecA.Value = 0
+                uc.nudSecB.Value = 90
+                Assert.Equal(1, unit.FindNext(f.lvwGpx, 0, False))
+                Assert.Equal(-1, unit.FindNext(f.lvwGpx, 2, False))
+            End Using
+        Finally
+            f.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PhotoPreview_ScalesLongEdgeAndAddsBorder()
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "feat_" & Guid.NewGuid().ToString("N") & ".png")
+        Using src As New Bitmap(400, 200)
+            Using g = Graphics.FromImage(src)
+                g.Clear(Color.Blue)
+            End Using
+            src.Save(path, Imaging.ImageFormat.Png)
+        End Using
+        Using bmp = PhotoPreviewLoader.LoadPreviewBitmap(path, 100, 3, Color.Red, "")
+            Assert.Equal(New Size(106, 56), bmp.Size)
+            Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(0, 0).ToArgb())
+            Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(53, 28).ToArgb())
+        End Using
+        Assert.Null(PhotoPreviewLoader.LoadPreviewBitmap(path & ".missing", 100, 3, Color.Red, ""))
+    End Sub
+
+End Class
