@@ -359,7 +359,8 @@ Module CM
     End Sub
 
     Public Function GetAppName() As String
-        Dim exePath As String = System.Reflection.Assembly.GetEntryAssembly().Location
+        ' A host without an entry assembly (a test runner) falls back to this program's own file.
+        Dim exePath As String = If(System.Reflection.Assembly.GetEntryAssembly(), System.Reflection.Assembly.GetExecutingAssembly()).Location
         Dim appName As String = Path.GetFileNameWithoutExtension(exePath)
 
         Return appName
@@ -793,7 +794,7 @@ Module CM
         CM.DebOut("[" & tag & "][DPI]" & "AutoScaleMode=" & ctrl.AutoScaleMode.ToString(), CM.LVL_DEBUG)
         CM.DebOut("[" & tag & "][DPI]" & "CurrentAutoScaleDimensions=" & ctrl.CurrentAutoScaleDimensions.ToString(), CM.LVL_DEBUG)            ' 実際に適用されたスケール（Fontベース）
         CM.DebOut("[" & tag & "][DPI]" & "AutoScaleDimensions=" & ctrl.AutoScaleDimensions.ToString(), CM.LVL_DEBUG)                      ' デザイン時の基準（96DPIで書かれたサイズ）
-        CM.DebOut("[" & tag & "][DPI]" & "DeviceDpi=" & ctrl.DeviceDpi.ToString(), CM.LVL_DEBUG)
+        CM.DebOut("[" & tag & "][DPI]" & "DeviceDpi=" & GetDeviceDpi(ctrl).ToString(), CM.LVL_DEBUG)
         CM.DebOut("[" & tag & "][DPI]" & "Font=" & ctrl.Font.Name & "," & ctrl.Font.Size.ToString(), CM.LVL_DEBUG)
 
     End Sub

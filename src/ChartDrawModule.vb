@@ -197,7 +197,7 @@ Public Module ChartDrawModule
 		' The base DPI is recorded before the axes are built and scaled.
 		InitializeChartDpi(chart)
 		PrepareChartBase(chart)
-		ApplyChartDpi(chart, chart.DeviceDpi)
+		ApplyChartDpi(chart, GetDeviceDpi(chart))
 
 	End Sub
 
@@ -372,7 +372,7 @@ Public Module ChartDrawModule
 			EnsureStripLineCount(axX, 2, 1, StringAlignment.Near, StringAlignment.Near)
 			EnsureStripLineCount(axY, 2, 2, StringAlignment.Far, StringAlignment.Far)
 
-			Dim fontSize As Single = GetChartCursorFontSize(chart, chart.DeviceDpi)
+			Dim fontSize As Single = GetChartCursorFontSize(chart, GetDeviceDpi(chart))
 			ApplyStripLineFontDpi(axX, fontSize)
 			ApplyStripLineFontDpi(axY, fontSize)
 
@@ -671,7 +671,7 @@ Public Module ChartDrawModule
 
 		' The DPI seen on the first call becomes the base. All later font scaling is relative to
 		' it, because the constant font sizes are applied at this DPI.
-		baseDpi = chart.DeviceDpi
+		baseDpi = GetDeviceDpi(chart)
 		If baseDpi <= 0 Then baseDpi = 96
 
 		state = New T_CHART_DPI_STATE()
@@ -693,7 +693,7 @@ Public Module ChartDrawModule
 		End If
 		' The fallback order is the requested DPI, then the chart's current DPI, then the recorded
 		' base DPI.
-		If dpi <= 0 Then dpi = chart.DeviceDpi
+		If dpi <= 0 Then dpi = GetDeviceDpi(chart)
 		If dpi <= 0 Then dpi = state.BaseDpi
 		axisFontSize = DpiScaleModule.ScaleFontSizeByDpi(CHART_AXIS_FONT_SIZE, dpi, state.BaseDpi)
 		cursorFontSize = GetChartCursorFontSize(chart, dpi)
@@ -739,7 +739,7 @@ Public Module ChartDrawModule
 			Return CHART_CURSOR_FONT_SIZE
 		End If
 
-		If dpi <= 0 Then dpi = chart.DeviceDpi
+		If dpi <= 0 Then dpi = GetDeviceDpi(chart)
 		If dpi <= 0 Then dpi = state.BaseDpi
 
 		Return DpiScaleModule.ScaleFontSizeByDpi(CHART_CURSOR_FONT_SIZE, dpi, state.BaseDpi)
@@ -784,7 +784,7 @@ Public Module ChartDrawModule
 		PrepareChartBase(chart)
 		' PrepareChartBase recreates the axes with unscaled 8 pt fonts, so scaling must be applied
 		' again afterwards.
-		ApplyChartDpi(chart, chart.DeviceDpi)
+		ApplyChartDpi(chart, GetDeviceDpi(chart))
 		area = chart.ChartAreas(0)
 		def = GetChartDef(chartKind)
 		area.AxisX.Title = def.AxisXTitle

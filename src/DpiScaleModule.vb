@@ -23,6 +23,24 @@ Public Module DpiScaleModule
     ''' </summary>
     Private ReadOnly contextMenuRendererDpiAttached As New HashSet(Of ToolStripRenderer)
 
+    ''' <summary>
+    ''' The control's DeviceDpi. A WinForms without that property (Mono) gives the screen DPI.
+    ''' </summary>
+    Public Function GetDeviceDpi(ctrl As Control) As Integer
+        Try
+            Return ReadDeviceDpi(ctrl)
+        Catch ex As MissingMethodException
+            Using g As Graphics = ctrl.CreateGraphics()
+                Return CInt(g.DpiX)
+            End Using
+        End Try
+    End Function
+
+    <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Function ReadDeviceDpi(ctrl As Control) As Integer
+        Return ctrl.DeviceDpi
+    End Function
+
     Public Function GetCurrentAutoScaleDpi(target As [ContainerControl],
                                    Optional defaultDpi As Integer = DEFAULT_CURRENT_AUTOSCALE_DPI) As Integer
         Dim currentDpi As Integer = defaultDpi
@@ -157,7 +175,7 @@ Public Module DpiScaleModule
             state.AppliedDpi = ctx.DesignDpi
             ' StartupDpi is the root's DeviceDpi at registration; the font and padding baselines
             ' are taken relative to it.
-            state.StartupDpi = root.DeviceDpi
+            state.StartupDpi = GetDeviceDpi(root)
             If state.StartupDpi <= 0 Then state.StartupDpi = ctx.DesignDpi
             ' The base font is copied field by field so a scaled font can be rebuilt later without
             ' holding on to the root's Font object.
@@ -352,7 +370,7 @@ Public Module DpiScaleModule
         Dim info As T_MENU_STRIP_PADDING = Nothing
         If menuStripPadding.TryGetValue(target, info) Then Return
 
-        Dim deviceDpi As Integer = target.DeviceDpi
+        Dim deviceDpi As Integer = GetDeviceDpi(target)
         If deviceDpi <= 0 Then deviceDpi = designDpi
 
         Dim devicePadding As Padding = target.Padding
@@ -435,7 +453,7 @@ Public Module DpiScaleModule
                                             designDpi As Integer)
         If target Is Nothing OrElse designDpi <= 0 Then Return
 
-        Dim deviceDpi As Integer = target.DeviceDpi
+        Dim deviceDpi As Integer = GetDeviceDpi(target)
         If deviceDpi <= 0 Then deviceDpi = designDpi
 
         For Each item As ToolStripItem In target.Items
@@ -668,7 +686,7 @@ Public Module DpiScaleModule
             Return
         End If
 
-        CM.DebOut($"[DPI][CMS][APL][IN ][Name:{target.Name}][Dev:{target.DeviceDpi}][Design:{designDpi}][Startup:{state.StartupDpi}][Applied:{state.AppliedDpi}][Img:{target.ImageScalingSize.Width}x{target.ImageScalingSize.Height}]", 1073741824UI)
+        CM.DebOut($"[DPI][CMS][APL][IN ][Name:{target.Name}][Dev:{GetDeviceDpi(target)}][Design:{designDpi}][Startup:{state.StartupDpi}][Applied:{state.AppliedDpi}][Img:{target.ImageScalingSize.Width}x{target.ImageScalingSize.Height}]", 1073741824UI)
 
         ScaleToolStripImage(target, newDpi, designDpi)
         EnsureToolStripMenuItemCheckImageDpi(newDpi)
@@ -710,7 +728,7 @@ Public Module DpiScaleModule
         AttachToolStripDropDownDpiSync(target)
         target.PerformLayout()
 
-        CM.DebOut($"[DPI][CMS][APL][OUT][Name:{target.Name}][Dev:{target.DeviceDpi}][Applied:{state.AppliedDpi}][Img:{target.ImageScalingSize.Width}x{target.ImageScalingSize.Height}][Client:{target.ClientSize.Width}x{target.ClientSize.Height}]", 1073741824UI)
+        CM.DebOut($"[DPI][CMS][APL][OUT][Name:{target.Name}][Dev:{GetDeviceDpi(target)}][Applied:{state.AppliedDpi}][Img:{target.ImageScalingSize.Width}x{target.ImageScalingSize.Height}][Client:{target.ClientSize.Width}x{target.ClientSize.Height}]", 1073741824UI)
     End Sub
 
     Private Sub ContextMenuStrip_Opening_DpiSync(sender As Object,
@@ -728,7 +746,7 @@ Public Module DpiScaleModule
 
         ' The target DPI comes from the root's DeviceDpi rather than the menu's, so the menu
         ' follows the window it was registered with.
-        Dim newDpi As Integer = root.DeviceDpi
+        Dim newDpi As Integer = GetDeviceDpi(root)
         ' The renderer is checked on each opening because the menu's Renderer may have been
         ' replaced since registration; renderers already hooked are skipped.
         AttachContextMenuRendererDpi(target)
@@ -767,7 +785,7 @@ Public Module DpiScaleModule
         ' only with a ToolStripProfessionalRenderer, whose color table supplies the colors.
         If target Is Nothing OrElse state Is Nothing OrElse
            state.AppliedDpi <= 0 OrElse
-           state.AppliedDpi = target.DeviceDpi Then
+           state.AppliedDpi = GetDeviceDpi(target) Then
             Return
         End If
 
@@ -844,7 +862,7 @@ Public Module DpiScaleModule
             Return dropDownState.AppliedDpi
         End If
 
-        Return target.DeviceDpi
+        Return GetDeviceDpi(target)
     End Function
 
     Private Sub RescaleToolStripFamily(root As Control,
@@ -960,7 +978,7 @@ Public Module DpiScaleModule
         If owner Is Nothing Then Return
 
         Dim state As T_DROPDOWN_DPI_STATE = Nothing
-        Dim newDpi As Integer = dropDown.DeviceDpi
+        Dim newDpi As Integer = GetDeviceDpi(dropDown)
         Dim oldDpi As Integer = GetToolStripAppliedDpi(owner)
         Dim base As Integer
 
@@ -991,7 +1009,7 @@ Public Module DpiScaleModule
     End Sub
 
     Public Function GetDPI(frm As Form) As Integer
-        Dim dpi As Integer = frm.DeviceDpi
+        Dim dpi As Integer = GetDeviceDpi(frm)
 
         CM.DebOut($"[DPI][Name:{frm.Name}][DPI:{dpi}]", 1073741824UI)
         Return dpi

@@ -107,7 +107,7 @@ Public Module InputTextFileProc
 
         For Each raw As String In lines
             Dim f() As String = SplitSentence(raw)
-            If f Is Nothing OrElse f(0).Length < 6 Then Continue For
+            If f Is Nothing OrElse f(0).Length < 5 Then Continue For
             Dim typ As String = f(0).Substring(f(0).Length - 3)
             If typ <> "GGA" AndAlso typ <> "RMC" Then Continue For
             sentences += 1

@@ -21,15 +21,14 @@ Public NotInheritable Class LicenseManager
 
     ''' <summary>
     ''' Called from frmMain's Load. Sets LICENSE_MODE; without a valid key and after the trial the
-    ''' user may register, otherwise the program ends with EXIT_CODE_ERR_LICENSE_NG.
+    ''' program tells the user and ends with EXIT_CODE_ERR_LICENSE_NG.
     ''' </summary>
     Public Shared Sub StartupCheck()
         LICENSE_MODE = CheckLevel()
         If LICENSE_MODE <> LicenseCore.LIC_LEVEL_NG Then Exit Sub
 
-        If CM.ConfirmMsg($"The trial period ({Globals.TRIALDAYS} days) has ended." & vbCrLf &
-                         "Register a license now?", LIC_TITLE) = DialogResult.Yes AndAlso RegistPrompt() Then Exit Sub
-        CM.ErrMsg("No valid license. The program will exit.", LIC_TITLE)
+        CM.ErrMsg($"The trial period ({Globals.TRIALDAYS} days) has ended and no valid license is registered." & vbCrLf &
+                  "The program will exit.", LIC_TITLE)
         Environment.Exit(Globals.EXIT_CODE_ERR_LICENSE_NG)
     End Sub
 

@@ -203,7 +203,7 @@ Public Module MapEditJsonIO
         ' The licence limit counts rows already in the list. Example: with a limit of 500 and 480
         ' existing rows in append mode, 20 rows load. With 520 existing rows the value is clamped
         ' to 0 and nothing is added.
-        Dim available As Integer = Math.Max(0, limit - baseIndex)
+        Dim available As Integer = If(limit < 0, Integer.MaxValue, Math.Max(0, limit - baseIndex))
 
         ' Build all items first so that the current state is untouched on failure
         Try

@@ -52,7 +52,7 @@ Public Class MapToolPanel
         UiModeController.CtrlModeChangeExRows(CtrlTableEx, LicenseManager.LICENSE_MODE, Me, Nothing)
         ' Layout runs after the mode change because hidden buttons take no slot and the panel
         ' height shrinks.
-        UpdatePanelLayout(DeviceDpi)
+        UpdatePanelLayout(GetDeviceDpi(Me))
         BringToFront()
     End Sub
 
@@ -230,8 +230,8 @@ Public Class MapToolPanel
     ''' chosen edge when the map is resized.
     ''' </summary>
     Public Sub SetPanelSide(gmap As GMap.NET.WindowsForms.GMapControl, pos As Integer)
-        Dim margin = ScalePanel(PANEL_MARGIN, DeviceDpi)
-        UpdatePanelLayout(DeviceDpi)
+        Dim margin = ScalePanel(PANEL_MARGIN, GetDeviceDpi(Me))
+        UpdatePanelLayout(GetDeviceDpi(Me))
         Select Case pos
             Case PANEL_POS_RIGHT
                 Anchor = AnchorStyles.Top Or AnchorStyles.Right
@@ -252,7 +252,7 @@ Public Class MapToolPanel
                 Top = gmap.Height - Height - margin
             Case PANEL_POS_CUSTOM
                 Anchor = AnchorStyles.Top Or AnchorStyles.Left
-                Location = New Point(ScalePanel(50, DeviceDpi), ScalePanel(50, DeviceDpi))
+                Location = New Point(ScalePanel(50, GetDeviceDpi(Me)), ScalePanel(50, GetDeviceDpi(Me)))
             ' Unknown positions are placed the same as PANEL_POS_RIGHT.
             Case Else
                 Anchor = AnchorStyles.Top Or AnchorStyles.Right

@@ -273,7 +273,7 @@ Friend NotInheritable Class MouseZoomForm
         ' 192 is the design DPI, so without an owner the sizes stay unscaled at 320, 8 and 2.
         Dim dpi As Integer = 192
         If ownerForm IsNot Nothing AndAlso Not ownerForm.IsDisposed Then
-            dpi = ownerForm.DeviceDpi
+            dpi = GetDeviceDpi(ownerForm)
         End If
         Dim scaledSize As Size = New Size(ScaleIntegerByDpi(320, dpi), ScaleIntegerByDpi(320, dpi))
         If ClientSize <> scaledSize Then

@@ -87,7 +87,6 @@ Public Module RecentFileModule
             AddHandler item.Click, AddressOf RecentItem_Click
             m_Menu.DropDownItems.Add(item)
         Next
-        m_Menu.Enabled = (m_List.Count > 0)
     End Sub
 
     ''' <summary>

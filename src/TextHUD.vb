@@ -59,7 +59,7 @@ Public Class TextHUD
 
 		' The font size given by the caller is treated as belonging to the DPI at construction. If
 		' the DPI is unknown it falls back to 96.
-		_hudFontBaseDpi = Me.DeviceDpi
+		_hudFontBaseDpi = GetDeviceDpi(Me)
 		If _hudFontBaseDpi <= 0 Then
 			_hudFontBaseDpi = 96
 		End If
@@ -99,7 +99,7 @@ Public Class TextHUD
 		Call CM.DumpFormDpiInfo(Me, "HUD")
 		' Adds the panel to the map only once, even if InitHUD is called again.
 		If Me.Parent Is gmap = False Then gmap.Controls.Add(Me)
-		ApplyDpiLayout(Me.DeviceDpi)
+		ApplyDpiLayout(GetDeviceDpi(Me))
         MapHUD_Clear() : Visible = False
     End Sub
 
@@ -115,7 +115,7 @@ Public Class TextHUD
 			_rows = n
 			' Reallocating clears all current texts. New rows show blank until the next update.
 			ReDim _hudTexts(_rows - 1)
-			ApplyDpiLayout(Me.DeviceDpi)
+			ApplyDpiLayout(GetDeviceDpi(Me))
 			Invalidate()
 		End If
 	End Sub
@@ -134,7 +134,7 @@ Public Class TextHUD
         End If
         If _autoResizeByText = True Then
             ' In auto-resize mode every update measures and resizes the panel again.
-            ApplyDpiLayout(Me.DeviceDpi)
+            ApplyDpiLayout(GetDeviceDpi(Me))
         End If
         Invalidate()
     End Sub
@@ -241,7 +241,7 @@ Public Class TextHUD
     End Function
 
     Private Sub TextHUD_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-		ApplyDpiLayout(Me.DeviceDpi)
+		ApplyDpiLayout(GetDeviceDpi(Me))
 	End Sub
 
 End Class

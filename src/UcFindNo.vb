@@ -36,6 +36,6 @@ Public Class UcFindNo
     Private Sub UcFindNo_Load(sender As Object, e As EventArgs) _
         Handles MyBase.Load
         nudFindNo.Minimum = 1
-        nudFindNo.Maximum = LicenseManager.GetCount()
+        nudFindNo.Maximum = If(LicenseManager.GetCount() < 0, Integer.MaxValue, LicenseManager.GetCount())
     End Sub
 End Class

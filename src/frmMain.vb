@@ -243,6 +243,10 @@ Partial Public Class frmMain
             ini.WriteValueString("VERSION", "version", ver)
         End If
         LoadINI(INI_FileName)
+        RecentFileModule.InitRecentFiles(mnuFileRecent, INI_FileName, AddressOf OpenRecentFileCore, AddressOf ShowRecentFileMissing)
+
+        ' ライセンス (NG ならプロセス終了): 子フォームの作成前に決める
+        LicenseManager.StartupCheck()
 
         UiTextLoadDefault()
         MapCacheManager.InitMapCache()
@@ -256,8 +260,7 @@ Partial Public Class frmMain
         statsForm = New frmStatsExt(Me)
         statsForm.LoadStatsExtColumns(INI_FileName)
 
-        ' ライセンス (NG ならプロセス終了) とメニュー
-        LicenseManager.StartupCheck()
+        ' ライセンスのメニュー
         ApplyLicenseMenus()
 
         STPOutputSub(GetSlopCalcName(prmSlope.idx))

@@ -54,7 +54,6 @@ Partial Class frmMap
         Me.nudGhostStart = New System.Windows.Forms.NumericUpDown()
         Me.pnlGhostGoal = New System.Windows.Forms.Panel()
         Me.nudGhostGoal = New System.Windows.Forms.NumericUpDown()
-        CType(Me.chtMap, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.dgvMapEdit, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.nudViewTrackWidth, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.tbrGhostPin, System.ComponentModel.ISupportInitialize).BeginInit()
@@ -78,7 +77,7 @@ Partial Class frmMap
         '
         Me.GMC.Dock = System.Windows.Forms.DockStyle.Fill
         Me.GMC.MinZoom = Global.Turbo_GPX.default_value.ZOOM_MINIMUM
-        Me.GMC.MaxZoom = Global.Turbo_GPX.Globals.AUTO_MAX_ZOOM
+        Me.GMC.MaxZoom = Global.Turbo_GPX.default_value.ZOOM_MAXIMUM
         Me.GMC.Name = "GMC"
         '
         'chtMap
@@ -165,7 +164,6 @@ Partial Class frmMap
         Me.cmbGhostHUDPos.Name = "cmbGhostHUDPos"
         Me.tbrGhostPin.Maximum = 255
         Me.tbrGhostPin.TickFrequency = 32
-        Me.tbrGhostPin.Value = 128
         Me.tbrGhostPin.Name = "tbrGhostPin"
         Me.tbrGhostPin.Size = New System.Drawing.Size(285, 45)
         '
@@ -197,7 +195,6 @@ Partial Class frmMap
         Me.MainMenuStrip = Me.mnuMap
         Me.Name = "frmMap"
         Me.Text = "Map"
-        CType(Me.chtMap, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.dgvMapEdit, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.nudViewTrackWidth, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.tbrGhostPin, System.ComponentModel.ISupportInitialize).EndInit()

@@ -275,7 +275,7 @@ Public Class frmSlopeProfile
         ChtSegmentProfile.ChartAreas.Add(areaGrade)
 
         'Scale chart fonts to the current screen DPI.
-        ApplySlopeProfileChartDpi(ChtSegmentProfile.DeviceDpi)
+        ApplySlopeProfileChartDpi(GetDeviceDpi(ChtSegmentProfile))
 
         'Segment Profile表領域に枠囲みをする。
         ApplySegmentProfileChartLayout()
@@ -293,6 +293,7 @@ Public Class frmSlopeProfile
     End Sub
 
     'Respond to DPI changes while the program is running.
+#If Not MONO Then
     Protected Overrides Sub OnDpiChanged(ByVal e As DpiChangedEventArgs)
 
         '既定の処理を実行する。
@@ -305,6 +306,7 @@ Public Class frmSlopeProfile
         ApplySegmentProfileChartLayout()
 
     End Sub
+#End If
 
     'Scale chart fonts used by this form to the target DPI.
     Private Sub ApplySlopeProfileChartDpi(ByVal dpi As Integer)
@@ -369,7 +371,7 @@ Public Class frmSlopeProfile
         '--------------------------------------------------------------------------------
 
         'Get the current screen DPI.
-        Dim displayDpi As Integer = ChtSegmentProfile.DeviceDpi
+        Dim displayDpi As Integer = GetDeviceDpi(ChtSegmentProfile)
         ' A DeviceDpi of 0 or less falls back to the 192 DPI design, which gives a scale of 1.
         If (displayDpi <= 0) Then
             displayDpi = 192
@@ -643,7 +645,7 @@ Public Class frmSlopeProfile
         title.ForeColor = Color.DimGray
 
         'Get the current screen DPI.
-        Dim dpi As Integer = ChtSegmentProfile.DeviceDpi
+        Dim dpi As Integer = GetDeviceDpi(ChtSegmentProfile)
         If (dpi <= 0) Then
             dpi = 192
         End If

@@ -1099,6 +1099,7 @@ Partial Public Class frmStatsExt
         RegisterContextMenuStripDpi(Me, statsExtRowContextMenu)
     End Sub
 
+#If Not MONO Then
     Protected Overrides Sub OnDpiChanged(e As DpiChangedEventArgs)
         ' The busy flag stops the resize events raised during scaling from laying out the header
         ' halfway through. The previous value is restored rather than cleared, so an outer busy
@@ -1117,6 +1118,7 @@ Partial Public Class frmStatsExt
         End Try
         If Not oldLayoutBusy Then LayoutStatsExtGroupHeader()
     End Sub
+#End If
 
     Private Sub ApplyStatsExtColumnDpiChange(oldDpi As Integer, newDpi As Integer)
         If oldDpi <= 0 OrElse newDpi <= 0 OrElse oldDpi = newDpi Then Exit Sub
@@ -1578,7 +1580,7 @@ Partial Public Class frmStatsExt
     End Sub
 
     Private Sub frmStatsExt_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
-        ApplyToolStripDpiStartup(Me, Me.DeviceDpi)
+        ApplyToolStripDpiStartup(Me, GetDeviceDpi(Me))
         AdjustStatsExtGroupHeaderHeight()
         LayoutStatsExtGroupHeader()
     End Sub

@@ -127,6 +127,8 @@ Public Class frmWalk
 
         Me.SourceListView = lvw
         Me.TitleMe = Me.Text
+        ' Made here, not in Load: the main form sets the title while this window is still hidden.
+        TITLEMSG = New TitleManager(Me, TitleMe, "")
         Me.MainForm = main
 
     End Sub
@@ -137,7 +139,6 @@ Public Class frmWalk
 
 
     Private Sub frmWalk_Load(sender As Object, e As EventArgs) Handles Me.Load
-        TITLEMSG = New TitleManager(Me, TitleMe, "")
         Me.BuildViewStack()
         isLoaded = True
         ' Captured before PanelViewChange(False) shrinks the form, so the first switch to Street

@@ -1,0 +1,118 @@
+Imports Xunit
+Imports Turbo_GPX
+
+Public Class LicenceTests
+
+    ''' <summary>Runs act in a fresh settings folder (its own INI), then restores folder and level.</summary>
+    Private Shared Sub InFreshSettings(act As Action)
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "lic_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Dim mode = LicenseManager.LICENSE_MODE
+        Globals.DATA_BASE_DIR = dir
+        Try
+            act()
+        Finally
+            Globals.DATA_BASE_DIR = ""
+            LicenseManager.LICENSE_MODE = mode
+            IO.Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    ''' <summary>Runs act while a timer closes each modal box it opens; returns their captions.</summary>
+    Private Shared Function CloseBoxes(act As Action) As List(Of String)
+        Dim closed As New List(Of String)
+        Dim t As New Windows.Forms.Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                   If f.Modal Then closed.Add(f.Text) : f.Close()
+                               Next
+                           End Sub
+        t.Start()
+        Try
+            act()
+        Finally
+            t.Stop() : t.Dispose()
+        End Try
+        Return closed
+    End Function
+
+    <Fact>
+    Public Sub FreshStart_IsTrial_WithinTrialDays_NgAfter()
+        InFreshSettings(
+            Sub()
+                LicenseManager.StartupCheck()   ' first start: recorded, TRIAL, no box
+                Assert.Equal(MenuTable.MENU_LVL_TRIAL, LicenseManager.LICENSE_MODE)
+
+                LicenseManager.RecordFirstStart(Date.Now.AddDays(-Globals.TRIALDAYS).AddMinutes(5))
+                Assert.Equal(MenuTable.MENU_LVL_TRIAL, LicenseManager.CheckLevel())
+                LicenseManager.RecordFirstStart(Date.Now.AddDays(-Globals.TRIALDAYS))
+                Assert.Equal(MenuTable.MENU_LVL_NG, LicenseManager.CheckLevel())
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub UnreadableFirstStart_DoesNotRestartTrial()
+        InFreshSettings(
+            Sub()
+                Dim ini As New iniFile(CM.GetExeExtFileName("ini"))
+                ini.WriteValueString("LICENSE", "first", "2099-01-01")   ' edited by hand
+                Assert.Equal(MenuTable.MENU_LVL_NG, LicenseManager.CheckLevel())
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub MadeUpKey_IsRefused_LevelAndSettingsUnchanged()
+        InFreshSettings(
+            Sub()
+                LicenseManager.LICENSE_MODE = LicenseManager.CheckLevel()
+                Dim ok As Boolean = True
+                CloseBoxes(Sub() ok = LicenseManager.Regist("someone", Convert.ToBase64String(New Byte(255) {})))
+                Assert.False(ok)
+                Assert.Equal(MenuTable.MENU_LVL_TRIAL, LicenseManager.LICENSE_MODE)
+                Assert.Equal("", New iniFile(CM.GetExeExtFileName("ini")).ReadValueString("LICENSE", "key", ""))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub MenuAboveLevel_IsDisabledAndRefused_TrialEnablesAll()
+        Dim mode = LicenseManager.LICENSE_MODE
+        Dim f As New frmMain()
+        Try
+            LicenseManager.LICENSE_MODE = MenuTable.MENU_LVL_NG   ' every row needs TRIAL
+            f.ApplyLicenseMenus()
+            Assert.False(f.mnuFileOpenNew.Enabled)
+            Assert.False(f.tsmCopy.Enabled)
+            ' Map ▸ View's own handler: refused with MenuTable's message, no map.
+            Dim boxes = CloseBoxes(Sub() GetType(frmMain).GetMethod("ViewToolStripMenuItem_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+                                       Invoke(f, {f.mnuMapView, EventArgs.Empty}))
+            Assert.Single(boxes)
+
+            LicenseManager.LICENSE_MODE = MenuTable.MENU_LVL_TRIAL
+            f.ApplyLicenseMenus()
+            Assert.True(f.mnuFileOpenNew.Enabled)
+            Assert.True(f.mnuToolVIx16.Enabled)
+            Assert.True(f.tsmSelInvert.Enabled)
+            Assert.False(f.mnuDebug.Available)
+            Assert.Contains("TRIAL", f.Text)
+        Finally
+            LicenseManager.LICENSE_MODE = mode
+            f.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub VersionWindow_ShowsTrialBadge()
+        Dim mode = LicenseManager.LICENSE_MODE
+        LicenseManager.LICENSE_MODE = MenuTable.MENU_LVL_TRIAL
+        Dim v As New frmVersion()
+        Try
+            v.Show()
+            Assert.True(v.pbxTRIAL.Visible)
+            Assert.False(v.pbxBOOSTUP.Visible)
+        Finally
+            v.Dispose()
+            LicenseManager.LICENSE_MODE = mode
+        End Try
+    End Sub
+
+End Class

@@ -1,0 +1,126 @@
+Imports Xunit
+Imports Turbo_GPX
+Imports GMap.NET
+Imports GMap.NET.WindowsForms
+
+Public Class MapTests
+
+    ' Four points about 50 m apart, two in the 09:00 hour and two in the 10:00 hour (Tokyo).
+    Private Const GPX As String =
+        "<?xml version=""1.0"" encoding=""UTF-8""?>" &
+        "<gpx version=""1.1"" creator=""test"" xmlns=""http://www.topografix.com/GPX/1/1""><trk><trkseg>" &
+        "<trkpt lat=""35.0"" lon=""139.0""><ele>10</ele><time>2024-01-01T00:50:00Z</time></trkpt>" &
+        "<trkpt lat=""35.00045"" lon=""139.0""><ele>15</ele><time>2024-01-01T00:55:00Z</time></trkpt>" &
+        "<trkpt lat=""35.0009"" lon=""139.0""><ele>20</ele><time>2024-01-01T01:05:00Z</time></trkpt>" &
+        "<trkpt lat=""35.00135"" lon=""139.0""><ele>25</ele><time>2024-01-01T01:10:00Z</time></trkpt>" &
+        "</trkseg></trk></gpx>"
+
+    Private Shared Function OpenMainWithTrack() As frmMain
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "map_" & Guid.NewGuid().ToString("N") & ".gpx")
+        IO.File.WriteAllText(path, GPX)
+        Dim f As New frmMain()
+        f.Show()
+        Application.DoEvents()
+        f.OpenFileGpx(path, 3, 1, 1)   ' File ▸ Open ▸ New
+        Return f
+    End Function
+
+    Private Shared Sub Pump(until As Func(Of Boolean))
+        Dim sw = Diagnostics.Stopwatch.StartNew()
+        While Not until() AndAlso sw.ElapsedMilliseconds < 5000
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
+    Private Shared Function Overlay(f As frmMain, id As String) As GMapOverlay
+        Return f.mapForm.GMC.Overlays.First(Function(o) o.Id = id)
+    End Function
+
+    <Fact>
+    Public Sub MapView_ShowsTrackMarkersAndCursor_RowSelectionMovesCursor()
+        Dim f = OpenMainWithTrack()
+        Try
+            f.mnuMapView.PerformClick()   ' Map ▸ View
+            Assert.True(f.mapForm.Visible)
+            Dim track = Overlay(f, "track")
+            Assert.Equal(4, track.Routes.Single().Points.Count)
+            Assert.Equal(4, track.Markers.Count)
+            Assert.Equal(f.lvwGpx.Items(2).Name, track.Markers(2).Tag)
+            Assert.Equal(35.0, f.mapForm.cursorOverlay.Markers.Single().Position.Lat, 6)
+
+            f.lvwGpx.Items(2).Selected = True
+            Pump(Function() Math.Abs(f.mapForm.cursorOverlay.Markers.Last().Position.Lat - 35.0009) < 0.000001)
+            Assert.Equal(35.0009, f.mapForm.cursorOverlay.Markers.Single().Position.Lat, 6)
+        Finally
+            f.mapForm.Dispose()
+            f.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ColorCoding_HourChange_RecolorsTrackPerHour()
+        Dim f = OpenMainWithTrack()
+        Try
+            f.mnuMapView.PerformClick()
+            f.mapForm.cmbColorCoding.SelectedIndex = MapColorMode.HourChange
+            Assert.True(f.mapForm.renderedColorCodingActive)
+            Assert.Equal({0, 2}, f.mapForm.renderedSegments.Select(Function(s) s.StartIdx).ToArray())
+            Dim routes = Overlay(f, "track").Routes
+            Assert.Equal(2, routes.Count)
+            Assert.NotEqual(routes(0).Stroke.Color, routes(1).Stroke.Color)
+
+            f.mapForm.cmbColorCoding.SelectedIndex = MapColorMode.None
+            Assert.False(f.mapForm.renderedColorCodingActive)
+            Assert.Single(Overlay(f, "track").Routes)
+        Finally
+            f.mapForm.Dispose()
+            f.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MapEdit_ShowsEditListWithStartAndEndPins()
+        Dim f = OpenMainWithTrack()
+        Try
+            ' Start and end rows as the list's context menu Start/End ▸ Set stores them.
+            f.mapForm.hdft(EDIT_SET_START) = GpxListViewRegister.CreateItem(CType(f.lvwGpx.Items(0).Tag, frmMain.T_GPX_LISTITEM), 1)
+            f.mapForm.hdft(EDIT_SET_END) = GpxListViewRegister.CreateItem(CType(f.lvwGpx.Items(3).Tag, frmMain.T_GPX_LISTITEM), 4)
+            f.mnuMapEdit.PerformClick()   ' Map ▸ Edit
+            Assert.True(f.mapForm.lvwMap.Visible)
+            Assert.Equal(f.lvwGpx.Columns.Count, f.mapForm.lvwMap.Columns.Count)
+            Dim pins = f.mapForm.pinOverlay.Markers.Select(Function(m) m.Position.Lat).OrderBy(Function(x) x).ToArray()
+            Assert.Equal(2, pins.Length)
+            Assert.Equal(35.0, pins(0), 6)
+            Assert.Equal(35.00135, pins(1), 6)
+
+            Dim idx = f.mapForm.AddPinOnMap(f.mapForm.lvwMap, New PointLatLng(35.0005, 139.001), True, Nothing, False).Result
+            Assert.Equal(0, idx)
+            Assert.Equal("1", f.mapForm.lvwMap.Items(0).SubItems(LVW_NO).Text)
+            Assert.Equal(f.mapForm.lvwMap.Items(0).Name, f.mapForm.editOverlay.Markers.Single().Tag)
+        Finally
+            f.mapForm.Dispose()
+            f.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EditOne_GridLatitudeMovesThePoint()
+        Dim f = OpenMainWithTrack()
+        Try
+            f.lvwGpx.Items(1).Selected = True
+            f.tsmEditNow.PerformClick()   ' list context menu ▸ Edit Now
+            Dim grid = f.mapForm.dgvMapEdit
+            Assert.True(grid.Visible)
+            Assert.Equal(35.00045, f.mapForm.editOneOverlay.Markers.Single().Position.Lat, 6)
+
+            Dim latRow = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.HeaderCell.Value) = "Latitude")
+            latRow.Cells(0).Value = "35.5"
+            Assert.Equal(35.5, f.mapForm.editOneOverlay.Markers.Single().Position.Lat, 6)
+        Finally
+            f.mapForm.Dispose()
+            f.Dispose()
+        End Try
+    End Sub
+
+End Class
