@@ -156,8 +156,12 @@ Friend Class StatsExtListView : Inherits ListView
     End Sub
 
     Public Function GetHorizontalScrollPosition() As Integer
-        ' Zero is the horizontal bar, the same value as SB_HORZ.
-        Return GetScrollPos(Handle, 0)
+        ' Zero is the horizontal bar, the same value as SB_HORZ. Without user32 (Mono) it reads 0.
+        Try
+            Return GetScrollPos(Handle, 0)
+        Catch ex As TypeLoadException
+            Return 0
+        End Try
     End Function
 
     Public Sub SetGroupHeaderVisible(groupIndex As Integer, visible As Boolean)

@@ -209,16 +209,9 @@ Partial Public Class frmMain
         InitializeDpi()
     End Sub
 
-    ''' <summary>
-    ''' Mono's WinForms has no DeviceDpi, so there the tool strips keep their design sizes.
-    ''' </summary>
     Private Sub InitializeDpi()
-        Try
-            InitializeToolStripDpi(Me, DESIGN_DPI_192)
-            RegisterContextMenuStripDpi(Me, ctxLvwGpx)
-        Catch ex As MissingMethodException
-            DebOut("[DPI][INZ][SKIP][" & ex.Message & "]", &H40000000UI)
-        End Try
+        InitializeToolStripDpi(Me, DESIGN_DPI_192)
+        RegisterContextMenuStripDpi(Me, ctxLvwGpx)
     End Sub
 
     Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -466,16 +459,11 @@ Partial Public Class frmMain
     ''' change, from old to new, with the list's column widths.
     ''' </summary>
     Public Sub DpiApplyAfterFramework(info As T_DPI_CHANGE_INFO) Implements IDpiChangeClient.DpiApplyAfterFramework
-        Try
-            If info.SuggestedRectangle.IsEmpty Then
-                ApplyToolStripDpiStartup(Me, info.NewDpi)
-                Exit Sub
-            End If
-            ApplyToolStripDpiChange(Me, info.OldDpi, info.NewDpi)
-        Catch ex As MissingMethodException
-            DebOut("[DPI][APL][SKIP][" & ex.Message & "]", &H40000000UI)
+        If info.SuggestedRectangle.IsEmpty Then
+            ApplyToolStripDpiStartup(Me, info.NewDpi)
             Exit Sub
-        End Try
+        End If
+        ApplyToolStripDpiChange(Me, info.OldDpi, info.NewDpi)
         If info.OldDpi <= 0 OrElse info.NewDpi <= 0 OrElse info.OldDpi = info.NewDpi Then Exit Sub
         For Each col As ColumnHeader In lvwGpx.Columns
             If col.Width > 0 Then col.Width = ScaleWidthByDpi(col.Width, info.NewDpi, info.OldDpi)

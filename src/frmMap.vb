@@ -94,23 +94,16 @@ Public Class frmMap
         cmbColorCoding.SelectedIndex = DEFAULT_COLOR_CODING
         cmbGhostHUDPos.SelectedIndex = TextHUD.PANEL_POS1_LEFT_BOTTOM
 
-        ' HUDs and tool panel sit inside the map. Mono's WinForms has no DeviceDpi and its chart is
-        ' mostly unimplemented, so there they stay out (as frmMain's DPI set-up does).
-        NoDpi(Sub()
-                  hud = New MapHUD()
-                  hud.MapHUD_Init(GMC)
-                  hud.SetPanelSide(GMC, MapHUD.PANEL_POS_RIGHT)
-              End Sub)
-        NoDpi(Sub()
-                  ghostHud = New TextHUD(24, 1, Nothing, Color.White, Color.Black, 160, 0, Color.Black, 255, True)
-                  ghostHud.InitHUD(GMC)
-              End Sub)
-        NoDpi(Sub()
-                  toolPanel = New MapToolPanel()
-                  toolPanel.InitMapToolPanel(Me, GMC)
-                  toolPanel.SetPanelSide(GMC, MapToolPanel.PANEL_POS_LEFT)
-              End Sub)
-        NoDpi(Sub() ChartDrawModule.setup_chart_common(chtMap))
+        ' HUDs and tool panel sit inside the map.
+        hud = New MapHUD()
+        hud.MapHUD_Init(GMC)
+        hud.SetPanelSide(GMC, MapHUD.PANEL_POS_RIGHT)
+        ghostHud = New TextHUD(24, 1, Nothing, Color.White, Color.Black, 160, 0, Color.Black, 255, True)
+        ghostHud.InitHUD(GMC)
+        toolPanel = New MapToolPanel()
+        toolPanel.InitMapToolPanel(Me, GMC)
+        toolPanel.SetPanelSide(GMC, MapToolPanel.PANEL_POS_LEFT)
+        ChartDrawModule.setup_chart_common(chtMap)
 
         If Not String.IsNullOrEmpty(MainForm.INI_FileName) AndAlso IO.File.Exists(MainForm.INI_FileName) Then
             MainForm.LoadFormLayout(MainForm.INI_FileName, Me, lvwMap, "MAP")
@@ -119,14 +112,6 @@ Public Class frmMap
             MapSourceRegistry.ApplyMapSource(GMC, "OSM")
         End If
         ModeChange(MAP_MODE_VIEW)
-    End Sub
-
-    Private Sub NoDpi(act As Action)
-        Try
-            act()
-        Catch ex As Exception When TypeOf ex Is MissingMethodException OrElse TypeOf ex Is NotImplementedException
-            DebOut("[MAP][DPI][SKIP][" & ex.Message & "]", &H40000000UI)
-        End Try
     End Sub
 
     Private Shared Function RowData(lvw As ListView, i As Integer) As frmMain.T_GPX_LISTITEM
@@ -224,7 +209,7 @@ Public Class frmMap
         trackLvw = lvw
         trackMarkers = flgMarker
         chartPoints = GpxViewBase.GetSnapshot(lvw).Select(Function(g, i) GpxPoint.FromDomain(g, i + 1)).ToList()
-        NoDpi(Sub() ChartDrawModule.DrawGpxChart(chartPoints, chtMap, ChartDrawModule.CHART_SLOT1_DEFAULT_KIND, DEFAULT_SLOPE_CHART_MIN, DEFAULT_SLOPE_CHART_MAX, 0))
+        ChartDrawModule.DrawGpxChart(chartPoints, chtMap, ChartDrawModule.CHART_SLOT1_DEFAULT_KIND, DEFAULT_SLOPE_CHART_MIN, DEFAULT_SLOPE_CHART_MAX, 0)
         progress?.Invoke(30, msg, False, "MAIN")
         ColorCodinChenge(cmbColorCoding.SelectedIndex)
         progress?.Invoke(70, msg, False, "MAIN")
@@ -299,8 +284,8 @@ Public Class frmMap
         renderedSegments = New List(Of TimeSegment)
         renderedColorCodingActive = False
         PhotoPosMarkerController.ClearPhotoPosMarker(Me)
-        NoDpi(Sub() ChartDrawModule.ClearChartData(chtMap))
-        NoDpi(Sub() hud?.MapHUD_Clear())
+        ChartDrawModule.ClearChartData(chtMap)
+        hud?.MapHUD_Clear()
         GMC.Refresh()
     End Sub
 
@@ -354,7 +339,7 @@ Public Class frmMap
     End Sub
 
     Public Sub UpdateHUD(item As ListViewItem)
-        NoDpi(Sub() hud?.MapHUD_Update(item))
+        hud?.MapHUD_Update(item)
         UpdateGhostHud()
     End Sub
 
@@ -494,12 +479,12 @@ Public Class frmMap
         Dim v = ChartDrawModule.GetGpxChartValueAt(chartPoints, index, kind, 0)
         Dim gd, gv As Double
         Dim hasGhost = showGhost AndAlso GhostManagerModule.TryGetFirstGhostChartValue(RowData(MainForm.lvwGpx, index), index, GhostAfterGoalStep, kind, gd, gv)
-        NoDpi(Sub() ChartDrawModule.ShowChartCursor(chtMap, chartPoints(index).Distance / 1000.0, v, ChartDrawModule.FormatGpxChartValue(kind, v), Color.Red, Nothing,
-                                                    If(hasGhost, gd, CType(Nothing, Double?)), If(hasGhost, gv, CType(Nothing, Double?)), ChartDrawModule.FormatGpxChartValue(kind, gv)))
+        ChartDrawModule.ShowChartCursor(chtMap, chartPoints(index).Distance / 1000.0, v, ChartDrawModule.FormatGpxChartValue(kind, v), Color.Red, Nothing,
+                                        If(hasGhost, gd, CType(Nothing, Double?)), If(hasGhost, gv, CType(Nothing, Double?)), ChartDrawModule.FormatGpxChartValue(kind, gv))
     End Sub
 
     Public Sub ClearAllChartCursors()
-        NoDpi(Sub() ChartDrawModule.ClearChartCursor(chtMap))
+        ChartDrawModule.ClearChartCursor(chtMap)
     End Sub
 
     Private Sub chkGhostOnChart_CheckedChanged(sender As Object, e As EventArgs) Handles chkGhostOnChart.CheckedChanged
@@ -522,8 +507,9 @@ Public Class frmMap
     ''' <summary>Inserts one point at insertIndex (appends when out of range); returns its row index.</summary>
     Public Function AddPointToLVW(lvw As ListView, pt As PointLatLng, elev As Double, flgMarker As Boolean, flgSilent As Boolean, obj As Object, insertIndex As Integer) As Integer
         If lvw Is Nothing Then Return -1
+        ' Values a placed pin does not have are absent (NaN), as in GpxPoint.
         Dim gdt As New frmMain.T_GPX_LISTITEM With {.Latitude = pt.Lat, .Longitude = pt.Lng, .Elevation = elev,
-            .Speed = Double.NaN, .Slope = Double.NaN, .HeadingDeg = Double.NaN, .Cadence = Double.NaN, .Power = Double.NaN, .AirTemp = Double.NaN}
+            .HeadingDeg = Double.NaN, .Cadence = Double.NaN, .Power = Double.NaN, .AirTemp = Double.NaN}
         Dim idx As Integer = GpxListViewRegister.AddGpxListViewAt(lvw, gdt, insertIndex, flgSilent)
         GpxListViewRegister.RenumberNoColumn(lvw)
         If flgMarker AndAlso lvw Is lvwMap Then MapEditMarkersDirect.AddMarkerForRow(lvwMap, editOverlay, idx)
@@ -640,11 +626,9 @@ Public Class frmMap
             ghostHud.Visible = False
             Return
         End If
-        NoDpi(Sub()
-                  Dim lines = GhostMapModule.BuildGhostHudLinesMulti(Globals.GhostHudDataList, Globals.GhostHudMask, False)
-                  ghostHud.SetRowCount(lines.Length)
-                  ghostHud.TextHUD_Update(lines)
-              End Sub)
+        Dim lines = GhostMapModule.BuildGhostHudLinesMulti(Globals.GhostHudDataList, Globals.GhostHudMask, False)
+        ghostHud.SetRowCount(lines.Length)
+        ghostHud.TextHUD_Update(lines)
         PlaceGhostHud()
         ghostHud.Visible = True
     End Sub

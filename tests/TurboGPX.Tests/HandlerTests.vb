@@ -156,7 +156,7 @@ Public Class HandlerTests
 
             SetCtxRow(f, 2)
             Run(f, "tsmBoundary_Click", f.tsmEndSet)
-            Assert.Equal("3", f.mapForm.hdft(Globals.EDIT_SET_END).Text)
+            Assert.Equal("3", f.mapForm.hdft(Globals.EDIT_SET_END).SubItems(Globals.LVW_NO).Text)
             Run(f, "tsmBoundary_Click", f.tsmEndReset)
             Assert.Null(f.mapForm.hdft(Globals.EDIT_SET_END))
 
