@@ -19,7 +19,7 @@ case "$1" in
     dotnet build tests/TurboGPX.Tests/TurboGPX.Tests.vbproj -nologo -v q -clp:NoSummary
     runner="$(dotnet nuget locals global-packages -l | sed 's/^[^:]*: *//')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
     set +e
-    run mono "$runner" tests/TurboGPX.Tests/bin/Debug/net48/TurboGPX.Tests.dll -parallel none -noshadow -noappdomain | tee /tmp/turbogpx-test.log
+    run mono "$runner" tests/TurboGPX.Tests/bin/Debug/net48/TurboGPX.Tests.dll -parallel none -noshadow | tee /tmp/turbogpx-test.log
     rc=${PIPESTATUS[0]}
     sed -nE 's/.*Total: ([0-9]+), Errors: ([0-9]+), Failed: ([0-9]+), Skipped: ([0-9]+).*/echo "$((\1-\2-\3-\4)) passed, $((\2+\3)) failed, \4 skipped"/p' /tmp/turbogpx-test.log | tail -1 | bash
     exit $rc ;;
