@@ -746,7 +746,7 @@ Public Module GpxFileIO
     ''' point, overwriting any values read from the file. Slope is computed only when slopePassMode
     ''' is 0. mainForm is read only in that case, so Nothing is allowed with mode 1.
     ''' </summary>
-    Private Sub PostProcessDomain(
+    Friend Sub PostProcessDomain(
         ByVal rows As List(Of frmMain.T_GPX_LISTITEM),
         ByVal baseDistance As Double,
         ByVal mainForm As frmMain,
@@ -1449,7 +1449,7 @@ Public Module GpxFileIO
         Return rows
     End Function
 
-    Private Function CloneGpxItem(ByVal src As frmMain.T_GPX_LISTITEM) As frmMain.T_GPX_LISTITEM
+    Friend Function CloneGpxItem(ByVal src As frmMain.T_GPX_LISTITEM) As frmMain.T_GPX_LISTITEM
         Return New frmMain.T_GPX_LISTITEM() With {
         .TimeUtc = src.TimeUtc,
         .Latitude = src.Latitude,

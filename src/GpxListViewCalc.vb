@@ -10,7 +10,7 @@ Public Module GpxListViewCalc
     ''' endIdx (-1 = last) are recomputed from their Tags in the same way a load does (gap from the
     ''' previous point, distance continuing from the previous row, speed from gap and time step);
     ''' slope runs over the whole list with slopeMode, heading through AssignHeading16. A Nothing
-    ''' slopeMode skips the slope. noProgress True shows no progress.
+    ''' slopeMode skips the slope. The recalculation reports its progress as a load does.
     ''' </summary>
     Public Sub RecalcGpxListView(lvw As ListView, startIdx As Integer, endIdx As Integer,
                                  flgNo As Boolean, flgSpeed As Boolean, flgDistance As Boolean,
@@ -25,40 +25,34 @@ Public Module GpxListViewCalc
         If flgNo Then GpxListViewRegister.RenumberNoColumn(lvw)
 
         If flgSpeed OrElse flgDistance OrElse flgGap Then
-            Dim prgText As String = "Recalculating GPX List"
-            ProgressHub.PROGRESS_BEGIN(prgText, False, tgt, noProgress)
+            ' The row before startIdx heads the run, so gap, distance and speed follow from it by the
+            ' same rule as a load (GpxFileIO.PostProcessDomain, without its slope pass).
+            Dim headIdx As Integer = Math.Max(0, firstIdx - 1)
+            Dim rows As New List(Of frmMain.T_GPX_LISTITEM)
+            For i As Integer = headIdx To lastIdx
+                rows.Add(GpxFileIO.CloneGpxItem(CType(lvw.Items(i).Tag, frmMain.T_GPX_LISTITEM)))
+            Next
+            GpxFileIO.PostProcessDomain(rows, If(firstIdx = 0, 0.0, rows(0).Distance), mainForm, 1, tgt)
+
             ListViewBoost.WithRedrawSuspended(lvw, Sub()
                                                        For i As Integer = firstIdx To lastIdx
                                                            Dim it As ListViewItem = lvw.Items(i)
-                                                           Dim cur As frmMain.T_GPX_LISTITEM = TryCast(it.Tag, frmMain.T_GPX_LISTITEM)
-                                                           Dim prev As frmMain.T_GPX_LISTITEM = If(i > 0, TryCast(lvw.Items(i - 1).Tag, frmMain.T_GPX_LISTITEM), Nothing)
-                                                           If cur Is Nothing Then Continue For
-                                                           Dim gap As Double = 0.0
-                                                           Dim speedKmH As Double = 0.0
-                                                           If prev IsNot Nothing Then
-                                                               gap = GeoDistance.GetDistanceMeters(prev.Latitude, prev.Longitude, cur.Latitude, cur.Longitude)
-                                                               ' Same rule as a load: speed stays 0 without both times or a positive step.
-                                                               If cur.TimeUtc <> DateTime.MinValue AndAlso prev.TimeUtc <> DateTime.MinValue Then
-                                                                   Dim sec As Double = (cur.TimeUtc - prev.TimeUtc).TotalSeconds
-                                                                   If sec > 0.0 Then speedKmH = gap / 1000.0 / (sec / 3600.0)
-                                                               End If
-                                                           End If
+                                                           Dim cur As frmMain.T_GPX_LISTITEM = CType(it.Tag, frmMain.T_GPX_LISTITEM)
+                                                           Dim r As frmMain.T_GPX_LISTITEM = rows(i - headIdx)
                                                            If flgGap Then
-                                                               cur.Gap = gap
-                                                               GpxSlope.SetSubItemTextIfChanged(it, LVW_DGAP, gap.ToString("F2", CultureInfo.InvariantCulture))
+                                                               cur.Gap = r.Gap
+                                                               GpxSlope.SetSubItemTextIfChanged(it, LVW_DGAP, r.Gap.ToString("F2", CultureInfo.InvariantCulture))
                                                            End If
                                                            If flgDistance Then
-                                                               cur.Distance = If(prev IsNot Nothing, prev.Distance + gap, 0.0)
-                                                               GpxSlope.SetSubItemTextIfChanged(it, LVW_DIST, cur.Distance.ToString("F2", CultureInfo.InvariantCulture))
+                                                               cur.Distance = r.Distance
+                                                               GpxSlope.SetSubItemTextIfChanged(it, LVW_DIST, r.Distance.ToString("F2", CultureInfo.InvariantCulture))
                                                            End If
                                                            If flgSpeed Then
-                                                               cur.Speed = speedKmH
-                                                               GpxSlope.SetSubItemTextIfChanged(it, LVW_SPED, speedKmH.ToString("F2", CultureInfo.InvariantCulture))
+                                                               cur.Speed = r.Speed
+                                                               GpxSlope.SetSubItemTextIfChanged(it, LVW_SPED, r.Speed.ToString("F2", CultureInfo.InvariantCulture))
                                                            End If
-                                                           ProgressHub.PROGRESS_UPDATEEX(i - firstIdx + 1, lastIdx - firstIdx + 1, prgText, 5, False, tgt, noProgress, 100)
                                                        Next
                                                    End Sub)
-            ProgressHub.PROGRESS_END(prgText, False, tgt, noProgress)
         End If
 
         If flgSlope AndAlso slopeMode.HasValue Then

@@ -1,24 +1,21 @@
 ''' <summary>
 ''' The UI text ids the program knows, and which controls each form's table translates. Ids are
-''' TGX_ssss_nnnn: screen 0005 is frmStatsExt (01xx form, 02xx columns, 03xx menus, 04xx row names),
+''' TGX_ssss_nnnn: screen 0005 is frmStatsExt (02xx columns, 03xx menus, 04xx row names),
 ''' 1005 its messages.
 ''' </summary>
 Public Module UiTextTable
 
     ''' <summary>
     ''' Controls of frmStatsExt translated by UiTextApply. Its columns, menus and row names are set
-    ''' in code (frmStatsExt.ApplyUiTextCurrent), so only the window title is listed.
+    ''' in code (frmStatsExt.ApplyUiTextCurrent), and the code names no id for another control.
     ''' </summary>
-    Public ReadOnly UI_TEXT_TABLE_STATS_EXT As T_UI_TEXT() = {
-        New T_UI_TEXT("frmStatsExt", "TGX_0005_0100")
-    }
+    Public ReadOnly UI_TEXT_TABLE_STATS_EXT As T_UI_TEXT() = {}
 
     ''' <summary>
     ''' Every id the program reads. Use = UI_TEXT_USE_NO would keep a user file from replacing it.
     ''' </summary>
     Private ReadOnly UI_TEXT_USE_TABLE As T_UI_TEXT_USE() = {
-        New T_UI_TEXT_USE("TGX_0005_0100", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0200", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0201", UI_TEXT_USE_YES),
-        New T_UI_TEXT_USE("TGX_0005_0202", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0203", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0204", UI_TEXT_USE_YES),
+        New T_UI_TEXT_USE("TGX_0005_0200", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0201", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0202", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0203", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0204", UI_TEXT_USE_YES),
         New T_UI_TEXT_USE("TGX_0005_0205", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0206", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0207", UI_TEXT_USE_YES),
         New T_UI_TEXT_USE("TGX_0005_0208", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0209", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0210", UI_TEXT_USE_YES),
         New T_UI_TEXT_USE("TGX_0005_0211", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0212", UI_TEXT_USE_YES), New T_UI_TEXT_USE("TGX_0005_0213", UI_TEXT_USE_YES),
