@@ -3,28 +3,6 @@ Imports Turbo_GPX
 
 Public Class FeatureTests
 
-    ' Three points heading north, 1 min then 4 min apart.
-    Private Const GPX As String =
-        "<?xml version=""1.0"" encoding=""UTF-8""?>" &
-        "<gpx version=""1.1"" creator=""test"" xmlns=""http://www.topografix.com/GPX/1/1""><trk><trkseg>" &
-        "<trkpt lat=""35.0"" lon=""139.0""><ele>10</ele><time>2024-01-01T00:00:00Z</time></trkpt>" &
-        "<trkpt lat=""35.00045"" lon=""139.0""><ele>15</ele><time>2024-01-01T00:01:00Z</time></trkpt>" &
-        "<trkpt lat=""35.0009"" lon=""139.0""><ele>20</ele><time>2024-01-01T00:05:00Z</time></trkpt>" &
-        "</trkseg></trk></gpx>"
-
-    Private Shared Function TempFile(ext As String, text As String) As String
-        Dim p As String = IO.Path.Combine(IO.Path.GetTempPath(), "feat_" & Guid.NewGuid().ToString("N") & ext)
-        IO.File.WriteAllText(p, text)
-        Return p
-    End Function
-
-    Private Shared Function ShowMain() As frmMain
-        Dim f As New frmMain()
-        f.Show()
-        Application.DoEvents()
-        Return f
-    End Function
-
     ''' <summary>"$" & body & "*hh" with the NMEA checksum (XOR of the body's characters).</summary>
     Private Shared Function Nmea(body As String) As String
         Dim sum As Integer = 0
@@ -44,7 +22,7 @@ Public Class FeatureTests
             Nmea("GNGGA,030408.00,3530.0200,N,13945.0000,E,1,08,1.0,14.0,M,39.0,M,,"),
             Nmea("GPRMC,235959.00,A,3530.0300,S,13945.0000,W,0.0,0.0,020124,,,A"),
             Nmea("GPGGA,000001.00,3530.0400,S,13945.0000,W,1,08,1.0,15.0,M,39.0,M,,")}
-        Dim path As String = TempFile(".txt", String.Join(vbCrLf, lines))
+        Dim path As String = WriteTemp(String.Join(vbCrLf, lines), ".txt")
         Dim f = ShowMain()
         Try
             InputTextFileProc.OpenFileText(f, path)
@@ -61,33 +39,6 @@ Public Class FeatureTests
             Assert.Equal(-139.75, r(2).Longitude, 9)
             ' A GGA without RMC after midnight takes the next day.
             Assert.Equal(New Date(2024, 1, 3, 0, 0, 1), r(3).TimeUtc)
-        Finally
-            f.Dispose()
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub SaveCsv_AllRowsAndSelection_WritesQuotedUtf8WithBom()
-        Dim f = ShowMain()
-        Try
-            f.OpenFileGpx(TempFile(".gpx", GPX), 3, 1, 1)
-            Dim csv As String = IO.Path.Combine(IO.Path.GetTempPath(), "feat_" & Guid.NewGuid().ToString("N") & ".csv")
-            GpxFileIO.SaveCsvFromListView(f.lvwGpx, csv, 0, f, 0, -1)
-
-            Dim bytes = IO.File.ReadAllBytes(csv)
-            Assert.Equal(New Byte() {&HEF, &HBB, &HBF}, bytes.Take(3).ToArray())
-            Dim lines = IO.File.ReadAllLines(csv)
-            Assert.Equal(4, lines.Length)
-            Assert.StartsWith("""No"",""Time"",""Latitude"",""Longitude""", lines(0))
-            Assert.StartsWith("""1"",", lines(1))
-            Assert.Contains("""35.0009000000""", lines(3))
-
-            f.lvwGpx.SelectedItems.Clear()
-            f.lvwGpx.Items(1).Selected = True
-            GpxFileIO.SaveCsvFromListView(f.lvwGpx, csv, 1, f, 0, -1)
-            lines = IO.File.ReadAllLines(csv)
-            Assert.Equal(2, lines.Length)
-            Assert.StartsWith("""2"",", lines(1))
         Finally
             f.Dispose()
         End Try
@@ -131,8 +82,8 @@ Public Class FeatureTests
 
     <Fact>
     Public Sub RecentFiles_RecordsNewestFirstAndReopens()
-        Dim a As String = TempFile(".gpx", GPX)
-        Dim b As String = TempFile(".gpx", GPX)
+        Dim a As String = WriteTemp(TrackGpx(), ".gpx")
+        Dim b As String = WriteTemp(TrackGpx(), ".gpx")
         Dim f = ShowMain()
         Try
             f.OpenFileGpx(a, 3, 1, 1)
@@ -155,22 +106,24 @@ Public Class FeatureTests
     End Sub
 
     <Fact>
-    Public Sub DatetimeChangeUnit_FindsRowAfterTimeGap()
-        Dim f = ShowMain()
+    Public Sub FindWindow_DatetimeChange_FindsRowAfterTimeGap()
+        Dim f = OpenMainWithTrack(TrackGpx({0, 1, 5}))   ' 1 min then 4 min apart
         Try
-            f.OpenFileGpx(TempFile(".gpx", GPX), 3, 1, 1)
-            Using uc As New UcFindDatetimeChange()
-                Dim unit As ISearchUnit = uc
-                Dim msg As String = ""
-                Assert.False(unit.ValidateInputs(msg))
-                uc.nudSecA.Value = 120
-                Assert.True(unit.ValidateInputs(msg))
-                Assert.Equal(2, unit.FindNext(f.lvwGpx, 0, False))
-                uc.nudSecA.Value = 0
-                uc.nudSecB.Value = 90
-                Assert.Equal(1, unit.FindNext(f.lvwGpx, 0, False))
-                Assert.Equal(-1, unit.FindNext(f.lvwGpx, 2, False))
-            End Using
+            f.menuEditFind.PerformClick()   ' Edit ▸ Find
+            Dim fw As frmFindGPX = f.findgpxForm
+            fw.cmbKind.SelectedIndex = 10   ' DateTime Change
+            Dim uc = fw.pnlFindParam.Controls.OfType(Of UcFindDatetimeChange)().Single()
+            Dim unit As ISearchUnit = uc
+            Dim msg As String = ""
+            Assert.False(unit.ValidateInputs(msg))
+            uc.nudSecA.Value = 120
+            Assert.True(unit.ValidateInputs(msg))
+            fw.btnFind.PerformClick()
+            Assert.Equal(2, f.lvwGpx.SelectedIndices(0))
+            uc.nudSecA.Value = 0
+            uc.nudSecB.Value = 90
+            Assert.Equal(1, unit.FindNext(f.lvwGpx, 0, False))
+            Assert.Equal(-1, unit.FindNext(f.lvwGpx, 2, False))
         Finally
             f.Dispose()
         End Try
@@ -178,7 +131,7 @@ Public Class FeatureTests
 
     <Fact>
     Public Sub PhotoPreview_ScalesLongEdgeAndAddsBorder()
-        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "feat_" & Guid.NewGuid().ToString("N") & ".png")
+        Dim path As String = TempPath(".png")
         Using src As New Bitmap(400, 200)
             Using g = Graphics.FromImage(src)
                 g.Clear(Color.Blue)

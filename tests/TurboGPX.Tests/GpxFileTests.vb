@@ -3,26 +3,11 @@ Imports Turbo_GPX
 
 Public Class GpxFileTests
 
-    ' Three points heading north, 1 min and about 50 m apart, with Garmin HR/cadence/air
-    ' temperature (TrackPointExtension v1) and power (PowerExtension).
-    Private Shared Function Pt(lat As String, ele As Integer, min As Integer, hr As Integer, cad As Integer, pwr As Integer) As String
-        Return $"<trkpt lat=""{lat}"" lon=""139.0""><ele>{ele}</ele><time>2024-01-01T00:0{min}:00Z</time><extensions>" &
-               $"<gpxtpx:TrackPointExtension><gpxtpx:atemp>21.5</gpxtpx:atemp><gpxtpx:hr>{hr}</gpxtpx:hr><gpxtpx:cad>{cad}</gpxtpx:cad></gpxtpx:TrackPointExtension>" &
-               $"<gpxpx:PowerExtension><gpxpx:PowerInWatts>{pwr}</gpxpx:PowerInWatts></gpxpx:PowerExtension></extensions></trkpt>"
-    End Function
-
-    Private Shared ReadOnly GPX As String =
-        "<?xml version=""1.0"" encoding=""UTF-8""?>" &
-        "<gpx version=""1.1"" creator=""test"" xmlns=""http://www.topografix.com/GPX/1/1""" &
-        " xmlns:gpxtpx=""http://www.garmin.com/xmlschemas/TrackPointExtension/v1""" &
-        " xmlns:gpxpx=""http://www.garmin.com/xmlschemas/PowerExtension/v1"">" &
-        "<metadata><name>Morning Ride</name></metadata><trk><trkseg>" &
-        Pt("35.0", 10, 0, 120, 80, 200) & Pt("35.00045", 15, 1, 130, 85, 210) & Pt("35.0009", 20, 2, 140, 90, 220) &
-        "</trkseg></trk></gpx>"
-
-    Private Shared Function TempPath(ext As String) As String
-        Return IO.Path.Combine(IO.Path.GetTempPath(), "gpxf_" & Guid.NewGuid().ToString("N") & ext)
-    End Function
+    ' TrackGpx's three points with Garmin HR/cadence/air temperature (TrackPointExtension v1) and
+    ' power (PowerExtension): HR 120, 130, 140; cadence 80, 85, 90; power 200, 210, 220.
+    Private Shared ReadOnly GPX As String = TrackGpx(ext:=Function(i) _
+        $"<gpxtpx:TrackPointExtension><gpxtpx:atemp>21.5</gpxtpx:atemp><gpxtpx:hr>{120 + 10 * i}</gpxtpx:hr><gpxtpx:cad>{80 + 5 * i}</gpxtpx:cad></gpxtpx:TrackPointExtension>" &
+        $"<gpxpx:PowerExtension><gpxpx:PowerInWatts>{200 + 10 * i}</gpxpx:PowerInWatts></gpxpx:PowerExtension>", name:="Morning Ride")
 
     Private Shared Function Rows(f As frmMain) As List(Of frmMain.T_GPX_LISTITEM)
         Return f.lvwGpx.Items.Cast(Of ListViewItem)().Select(Function(it) CType(it.Tag, frmMain.T_GPX_LISTITEM)).ToList()
@@ -30,18 +15,15 @@ Public Class GpxFileTests
 
     <Fact>
     Public Sub OpenSaveReopen_RowsCarryFileValues_AndRoundTripUnchanged()
-        Dim src As String = TempPath(".gpx")
         Dim saved As String = TempPath(".gpx")
-        IO.File.WriteAllText(src, GPX)
-        Dim f As New frmMain()
+        Dim f = ShowMain()
         Try
-            f.Show()
-            Application.DoEvents()
             f.mnuEditReCalc.Checked = True
-            f.OpenFileGpx(src, 3, 1, 1)
+            f.OpenFileGpx(WriteTemp(GPX, ".gpx"), 3, 1, 1)
 
             Dim first = Rows(f)
             Assert.Equal(3, first.Count)
+            Assert.Contains("3", f.stpCount.Text)
             Assert.Equal("Morning Ride", GpxMeta.Load.Meta_Name)
             Assert.Equal(New DateTime(2024, 1, 1, 0, 1, 0, DateTimeKind.Utc), first(1).TimeUtc)
             Assert.Equal(35.00045, first(1).Latitude, 9)
@@ -79,17 +61,62 @@ Public Class GpxFileTests
             Next
         Finally
             f.Dispose()
-            IO.File.Delete(src)
             If IO.File.Exists(saved) Then IO.File.Delete(saved)
         End Try
     End Sub
 
     <Fact>
-    Public Sub ProgressHub_ReportsReachMainStatusStrip()
-        Dim f As New frmMain()
+    Public Sub SaveFile_PlainGpx_SelectedExtended_AndCsv()
+        Dim f = OpenMainWithTrack(GPX)
         Try
-            f.Show()
-            Application.DoEvents()
+            Dim all = TempPath(".gpx"), sel = TempPath(".gpx"), csv = TempPath(".csv")
+            f.SaveFileAs(all, 0, Globals.FILE_SAVE_GPX)
+            f.SaveFileAs(csv, 0, Globals.FILE_SAVE_CSV)
+            Assert.Equal(New Byte() {&HEF, &HBB, &HBF}, IO.File.ReadAllBytes(csv).Take(3).ToArray())
+            Dim lines = IO.File.ReadAllLines(csv)
+            Assert.Equal(4, lines.Length)
+            Assert.StartsWith("""No"",""Time"",""Latitude"",""Longitude""", lines(0))
+            Assert.StartsWith("""1"",", lines(1))
+            Assert.Contains("""35.0009000000""", lines(3))
+
+            f.lvwGpx.Items(0).Selected = True
+            f.lvwGpx.Items(2).Selected = True
+            f.SaveFileAs(sel, 1, Globals.FILE_SAVE_GPX_EXTENDED)
+            f.SaveFileAs(csv, 1, Globals.FILE_SAVE_CSV)
+            lines = IO.File.ReadAllLines(csv)
+            Assert.Equal(3, lines.Length)
+            Assert.StartsWith("""3"",", lines(2))
+
+            f.OpenFileGpx(all, 3, 1, 1)
+            Assert.Equal(3, f.lvwGpx.Items.Count)
+            f.OpenFileGpx(sel, 3, 1, 1)
+            Assert.Equal(2, f.lvwGpx.Items.Count)
+            Assert.Equal(120, Rows(f)(0).HR)   ' extended keeps HR
+        Finally
+            f.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OpenAdd_AppendsRows_NumberingAndDistanceContinue()
+        Dim f = OpenMainWithTrack()
+        Try
+            f.OpenFileGpx(WriteTemp(TrackGpx({10, 11, 12}), ".gpx"), 0, 1, 1)   ' File ▸ Open ▸ Add
+            Dim r = Rows(f)
+            Assert.Equal(6, r.Count)
+            Assert.Equal("4", f.lvwGpx.Items(3).SubItems(Globals.LVW_NO).Text)
+            ' The whole list is recalculated: the added track joins the last point (about 100 m back).
+            Assert.Equal(r(2).Distance + r(3).Gap, r(3).Distance, 6)
+            Assert.InRange(r(5).Distance, 299.0, 301.0)
+        Finally
+            f.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ProgressHub_ReportsReachMainStatusStrip()
+        Dim f = ShowMain()
+        Try
             ProgressHub.PROGRESS_BEGIN("Loading GPX Data", False, "MAIN", False)
             Assert.Equal("Loading GPX Data", f.stpMsg.Text.Trim())
             Assert.Equal(0, f.stpBar.Value)

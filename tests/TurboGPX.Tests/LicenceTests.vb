@@ -3,36 +3,13 @@ Imports Turbo_GPX
 
 Public Class LicenceTests
 
-    ''' <summary>Runs act in a fresh settings folder (its own INI), then restores folder and level.</summary>
-    Private Shared Sub InFreshSettings(act As Action)
-        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "lic_" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(dir)
-        Dim mode = LicenseManager.LICENSE_MODE
-        Globals.DATA_BASE_DIR = dir
-        Try
-            act()
-        Finally
-            Globals.DATA_BASE_DIR = ""
-            LicenseManager.LICENSE_MODE = mode
-            IO.Directory.Delete(dir, True)
-        End Try
-    End Sub
-
-    ''' <summary>Runs act while a timer closes each modal box it opens; returns their captions.</summary>
+    ''' <summary>Runs act while each modal box it opens is closed; returns their captions.</summary>
     Private Shared Function CloseBoxes(act As Action) As List(Of String)
         Dim closed As New List(Of String)
-        Dim t As New Windows.Forms.Timer With {.Interval = 100}
-        AddHandler t.Tick, Sub()
-                               For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                   If f.Modal Then closed.Add(f.Text) : f.Close()
-                               Next
-                           End Sub
-        t.Start()
-        Try
-            act()
-        Finally
-            t.Stop() : t.Dispose()
-        End Try
+        WithModal(act, Sub(b)
+                           closed.Add(b.Text)
+                           b.Close()
+                       End Sub)
         Return closed
     End Function
 
@@ -83,8 +60,7 @@ Public Class LicenceTests
             Assert.False(f.mnuFileOpenNew.Enabled)
             Assert.False(f.tsmCopy.Enabled)
             ' Map ▸ View's own handler: refused with MenuTable's message, no map.
-            Dim boxes = CloseBoxes(Sub() GetType(frmMain).GetMethod("ViewToolStripMenuItem_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
-                                       Invoke(f, {f.mnuMapView, EventArgs.Empty}))
+            Dim boxes = CloseBoxes(Sub() Run(f, "ViewToolStripMenuItem_Click", f.mnuMapView))
             Assert.Single(boxes)
 
             LicenseManager.LICENSE_MODE = MenuTable.MENU_LVL_TRIAL
@@ -103,14 +79,20 @@ Public Class LicenceTests
     <Fact>
     Public Sub VersionWindow_ShowsTrialBadge()
         Dim mode = LicenseManager.LICENSE_MODE
-        LicenseManager.LICENSE_MODE = MenuTable.MENU_LVL_TRIAL
-        Dim v As New frmVersion()
+        Dim f = ShowMain()
+        Dim trial, boost As Boolean
         Try
-            v.Show()
-            Assert.True(v.pbxTRIAL.Visible)
-            Assert.False(v.pbxBOOSTUP.Visible)
+            LicenseManager.LICENSE_MODE = MenuTable.MENU_LVL_TRIAL
+            WithModal(Sub() f.mnuOherVer.PerformClick(),   ' Help ▸ Version, modal until the timer closes it
+                      Sub(v)
+                          trial = CType(v, frmVersion).pbxTRIAL.Visible
+                          boost = CType(v, frmVersion).pbxBOOSTUP.Visible
+                          v.Close()
+                      End Sub)
+            Assert.True(trial)
+            Assert.False(boost)
         Finally
-            v.Dispose()
+            f.Dispose()
             LicenseManager.LICENSE_MODE = mode
         End Try
     End Sub

@@ -6,32 +6,7 @@ Imports GMap.NET.WindowsForms
 Public Class MapTests
 
     ' Four points about 50 m apart, two in the 09:00 hour and two in the 10:00 hour (Tokyo).
-    Private Const GPX As String =
-        "<?xml version=""1.0"" encoding=""UTF-8""?>" &
-        "<gpx version=""1.1"" creator=""test"" xmlns=""http://www.topografix.com/GPX/1/1""><trk><trkseg>" &
-        "<trkpt lat=""35.0"" lon=""139.0""><ele>10</ele><time>2024-01-01T00:50:00Z</time></trkpt>" &
-        "<trkpt lat=""35.00045"" lon=""139.0""><ele>15</ele><time>2024-01-01T00:55:00Z</time></trkpt>" &
-        "<trkpt lat=""35.0009"" lon=""139.0""><ele>20</ele><time>2024-01-01T01:05:00Z</time></trkpt>" &
-        "<trkpt lat=""35.00135"" lon=""139.0""><ele>25</ele><time>2024-01-01T01:10:00Z</time></trkpt>" &
-        "</trkseg></trk></gpx>"
-
-    Private Shared Function OpenMainWithTrack() As frmMain
-        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "map_" & Guid.NewGuid().ToString("N") & ".gpx")
-        IO.File.WriteAllText(path, GPX)
-        Dim f As New frmMain()
-        f.Show()
-        Application.DoEvents()
-        f.OpenFileGpx(path, 3, 1, 1)   ' File ▸ Open ▸ New
-        Return f
-    End Function
-
-    Private Shared Sub Pump(until As Func(Of Boolean))
-        Dim sw = Diagnostics.Stopwatch.StartNew()
-        While Not until() AndAlso sw.ElapsedMilliseconds < 5000
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
-    End Sub
+    Private Shared ReadOnly GPX As String = TrackGpx({50, 55, 65, 70})
 
     Private Shared Function Overlay(f As frmMain, id As String) As GMapOverlay
         Return f.mapForm.GMC.Overlays.First(Function(o) o.Id = id)
@@ -39,7 +14,7 @@ Public Class MapTests
 
     <Fact>
     Public Sub MapView_ShowsTrackMarkersAndCursor_RowSelectionMovesCursor()
-        Dim f = OpenMainWithTrack()
+        Dim f = OpenMainWithTrack(GPX)
         Try
             f.mnuMapView.PerformClick()   ' Map ▸ View
             Assert.True(f.mapForm.Visible)
@@ -60,7 +35,7 @@ Public Class MapTests
 
     <Fact>
     Public Sub ColorCoding_HourChange_RecolorsTrackPerHour()
-        Dim f = OpenMainWithTrack()
+        Dim f = OpenMainWithTrack(GPX)
         Try
             f.mnuMapView.PerformClick()
             f.mapForm.cmbColorCoding.SelectedIndex = MapColorMode.HourChange
@@ -81,12 +56,14 @@ Public Class MapTests
 
     <Fact>
     Public Sub MapEdit_ShowsEditListWithStartAndEndPins()
-        Dim f = OpenMainWithTrack()
+        Dim f = OpenMainWithTrack(GPX)
         Try
-            ' Start and end rows as the list's context menu Start/End ▸ Set stores them.
-            f.mapForm.hdft(EDIT_SET_START) = GpxListViewRegister.CreateItem(CType(f.lvwGpx.Items(0).Tag, frmMain.T_GPX_LISTITEM), 1)
-            f.mapForm.hdft(EDIT_SET_END) = GpxListViewRegister.CreateItem(CType(f.lvwGpx.Items(3).Tag, frmMain.T_GPX_LISTITEM), 4)
             f.mnuMapEdit.PerformClick()   ' Map ▸ Edit
+            SetCtxRow(f, 0)
+            Run(f, "tsmBoundary_Click", f.tsmStartSet)   ' list context menu Start ▸ Set
+            SetCtxRow(f, 3)
+            Run(f, "tsmBoundary_Click", f.tsmEndSet)
+            Assert.Equal("4", f.mapForm.hdft(EDIT_SET_END).SubItems(LVW_NO).Text)
             Assert.True(f.mapForm.lvwMap.Visible)
             Assert.Equal(f.lvwGpx.Columns.Count, f.mapForm.lvwMap.Columns.Count)
             Dim pins = f.mapForm.pinOverlay.Markers.Select(Function(m) m.Position.Lat).OrderBy(Function(x) x).ToArray()
@@ -98,6 +75,10 @@ Public Class MapTests
             Assert.Equal(0, idx)
             Assert.Equal("1", f.mapForm.lvwMap.Items(0).SubItems(LVW_NO).Text)
             Assert.Equal(f.mapForm.lvwMap.Items(0).Name, f.mapForm.editOverlay.Markers.Single().Tag)
+
+            Run(f, "tsmBoundary_Click", f.tsmEndReset)
+            Assert.Null(f.mapForm.hdft(EDIT_SET_END))
+            Assert.DoesNotContain(f.mapForm.pinOverlay.Markers, Function(m) Math.Abs(m.Position.Lat - 35.00135) < 0.000001)
         Finally
             f.mapForm.Dispose()
             f.Dispose()
@@ -106,7 +87,7 @@ Public Class MapTests
 
     <Fact>
     Public Sub EditOne_GridLatitudeMovesThePoint()
-        Dim f = OpenMainWithTrack()
+        Dim f = OpenMainWithTrack(GPX)
         Try
             f.lvwGpx.Items(1).Selected = True
             f.tsmEditNow.PerformClick()   ' list context menu ▸ Edit Now
