@@ -7,7 +7,6 @@ Imports System.IO
 Public Module RecentFileModule
 
     Private Const INI_SECTION As String = "RECENT"
-    Private Const RECENT_MAX As Integer = 10
 
     Private Structure T_RECENT_FILE
         Public Kind As Integer
@@ -35,7 +34,7 @@ Public Module RecentFileModule
 
         If m_IniFile <> "" Then
             Dim ini As New iniFile(m_IniFile)
-            Dim n As Integer = Math.Min(ini.ReadValueInt(INI_SECTION, "Count", 0), RECENT_MAX)
+            Dim n As Integer = Math.Min(ini.ReadValueInt(INI_SECTION, "Count", 0), MAX_RECENT_FILES)
             For i As Integer = 1 To n
                 Dim p As String = ini.ReadValueString(INI_SECTION, "Path" & i.ToString(), "")
                 If p = "" Then Continue For
@@ -48,7 +47,7 @@ Public Module RecentFileModule
 
     ''' <summary>
     ''' Puts an opened file at the top of the list (moving it if already listed), keeps at most
-    ''' RECENT_MAX entries, saves the list and rebuilds the menu.
+    ''' MAX_RECENT_FILES entries, saves the list and rebuilds the menu.
     ''' </summary>
     Public Sub NotifyRecentFileOpened(kind As Integer, path As String)
         If String.IsNullOrWhiteSpace(path) Then Exit Sub
@@ -56,7 +55,7 @@ Public Module RecentFileModule
 
         RemoveEntry(full)
         m_List.Insert(0, New T_RECENT_FILE With {.Kind = kind, .Path = full})
-        If m_List.Count > RECENT_MAX Then m_List.RemoveRange(RECENT_MAX, m_List.Count - RECENT_MAX)
+        If m_List.Count > MAX_RECENT_FILES Then m_List.RemoveRange(MAX_RECENT_FILES, m_List.Count - MAX_RECENT_FILES)
 
         SaveRecentFiles()
         RefreshRecentMenu()

@@ -121,6 +121,7 @@ Partial Public Class frmMain
                 End Try
             End If
         End Using
+        OutputlvwCount()
     End Sub
     ''' <summary>
     ''' Checks a single file and the licence headroom, then loads it into lvwGpx and refreshes the

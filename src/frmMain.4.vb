@@ -475,7 +475,7 @@ Partial Public Class frmMain
 
         Dim pt As Point = lvwGpx.PointToClient(Cursor.Position)
         m_CtxLvwItem = lvwGpx.HitTest(pt).Item
-        _clickedColumnIndex = ListViewUtils.GetColumnIndexAtX(lvwGpx, pt.X)
+        _clickedColumnIndex = ListViewUtils.GetColumnIndexAtX(lvwGpx, pt.X - lvwGpx.Items(0).Bounds.X)
 
         m_CtxEnabledBackup = New Dictionary(Of ToolStripItem, Boolean)
         For Each it As ToolStripItem In ctxLvwGpx.Items
@@ -569,7 +569,7 @@ Partial Public Class frmMain
         InterpolationUpdate(False)
     End Sub
 
-    Private Sub mnuFileOpenText_Click(sender As Object, e As EventArgs) Handles mnuFileOpenText.Click
+    Private Sub mnuFileOpenText_Click(sender As Object, e As EventArgs) Handles mnuFileOpenText.Click, NMEAToolStripMenuItem.Click
         If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
 
         Using dlg As New OpenFileDialog()

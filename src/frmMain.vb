@@ -340,25 +340,25 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' A sensor column shows when the loaded data has the sensor or its View menu item is
-    ''' checked. A hidden column keeps its last width in sensorWidth* and gets it back on show.
+    ''' A sensor column shows exactly when its View menu item is checked. A hidden column keeps its
+    ''' last width in sensorWidth* and gets it back on show.
     ''' </summary>
     Public Sub ApplySensorViewColumns()
         If Not IsSensorListView(lvwGpx) Then Exit Sub
-        Dim has(3) As Boolean
-        GetLoadedSensorPresence(has(0), has(1), has(2), has(3))
         Dim menus() As ToolStripMenuItem = {mnuViewHR, mnuViewCadence, mnuViewPower, mnuViewAirTemp}
         Dim widths() As Integer = {sensorWidthHR, sensorWidthCadence, sensorWidthPower, sensorWidthAirTemp}
         For k As Integer = 0 To 3
             Dim col As ColumnHeader = lvwGpx.Columns(LVW_HR + k)
             If col.Width > 0 Then widths(k) = col.Width
             If widths(k) <= 0 Then widths(k) = LVW_COL_WIDTH_SENSOR
-            col.Width = If(has(k) OrElse menus(k).Checked, widths(k), 0)
+            col.Width = If(menus(k).Checked, widths(k), 0)
         Next
         sensorWidthHR = widths(0) : sensorWidthCadence = widths(1) : sensorWidthPower = widths(2) : sensorWidthAirTemp = widths(3)
     End Sub
 
+    ''' <summary>The loaded data sets each sensor item's check; the columns follow.</summary>
     Public Sub UpdateSensorViewFromLoadedData()
+        GetLoadedSensorPresence(mnuViewHR.Checked, mnuViewCadence.Checked, mnuViewPower.Checked, mnuViewAirTemp.Checked)
         ApplySensorViewColumns()
     End Sub
 

@@ -25,6 +25,13 @@ Public Class FeatureTests
         Dim path As String = WriteTemp(String.Join(vbCrLf, lines), ".txt")
         Dim f = ShowMain()
         Try
+            ' File ▸ Open ▸ NMEA... asks for the text file as Text... does.
+            Dim title As String = Nothing
+            WithModal(Sub() f.NMEAToolStripMenuItem.PerformClick(), Sub(b)
+                                                                         title = b.Text
+                                                                         b.Close()
+                                                                     End Sub)
+            Assert.Equal("Open Text File", title)
             InputTextFileProc.OpenFileText(f, path)
 
             ' Bad checksum and void RMC are skipped; GGA+RMC of one time make one point.
@@ -100,6 +107,11 @@ Public Class FeatureTests
             Application.DoEvents()
             Assert.Equal(3, f.lvwGpx.Items.Count)
             Assert.EndsWith(b, f.mnuFileRecent.DropDownItems(0).Text)
+
+            For i As Integer = 1 To 9                   ' eleven files in all: nine are kept
+                f.OpenFileGpx(WriteTemp(TrackGpx(), ".gpx"), 3, 1, 1)
+            Next
+            Assert.Equal(9, f.mnuFileRecent.DropDownItems.Count)
         Finally
             f.Dispose()
         End Try

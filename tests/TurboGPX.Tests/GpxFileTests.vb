@@ -108,6 +108,10 @@ Public Class GpxFileTests
             ' The whole list is recalculated: the added track joins the last point (about 100 m back).
             Assert.Equal(r(2).Distance + r(3).Gap, r(3).Distance, 6)
             Assert.InRange(r(5).Distance, 299.0, 301.0)
+
+            ' File ▸ Open ▸ Add cancelled: the strip still counts the list.
+            WithModal(Sub() f.mnuFileOpenAdd.PerformClick(), Sub(b) b.Close())
+            Assert.Contains("6", f.stpCount.Text)
         Finally
             f.Dispose()
         End Try

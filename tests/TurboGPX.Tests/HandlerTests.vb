@@ -13,10 +13,15 @@ Public Class HandlerTests
             Assert.True(opening.Cancel)
 
             f.OpenFileGpx(WriteTemp(TrackGpx(), ".gpx"), 3, 1, 1)
-            For i As Integer = 0 To Globals.LVW_ELEV - 1
-                f.lvwGpx.Columns(i).Width = 20
+            ' Columns 100 px wide, the list scrolled 485 px right: a right-click on Elevation.
+            For i As Integer = 0 To f.lvwGpx.Columns.Count - 1
+                f.lvwGpx.Columns(i).Width = 100
             Next
-            Dim cell As New Point(20 * Globals.LVW_ELEV + 5, f.lvwGpx.Items(0).Bounds.Top + 3)
+            Application.DoEvents()
+            Dim hScroll = GetType(ListView).GetField("h_scroll", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)   ' Mono's
+            DirectCast(hScroll.GetValue(f.lvwGpx), ScrollBar).Value = 485
+            Application.DoEvents()
+            Dim cell As New Point(100 * Globals.LVW_ELEV - 485 + 5, f.lvwGpx.Items(0).Bounds.Top + 3)
             Cursor.Position = f.lvwGpx.PointToScreen(cell)
             opening = New CancelEventArgs()
             Run(f, "ctxLvwGpx_Opening", f.ctxLvwGpx, opening)

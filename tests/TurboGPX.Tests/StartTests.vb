@@ -24,11 +24,16 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub SensorColumns_ShowWhenDataHasThem_OrViewMenuAsks()
+    Public Sub SensorColumns_DataSetsViewChecks_ViewMenuTogglesColumn()
         Dim f = OpenMainWithTrack(GPX)
         Try
-            Assert.True(f.lvwGpx.Columns(Globals.LVW_HR).Width > 0)      ' HR in the file
-            Assert.Equal(0, f.lvwGpx.Columns(Globals.LVW_CAD).Width)    ' no cadence
+            Assert.True(f.mnuViewHR.Checked)                              ' HR in the file
+            Assert.True(f.lvwGpx.Columns(Globals.LVW_HR).Width > 0)
+            Assert.False(f.mnuViewCadence.Checked)                        ' no cadence
+            Assert.Equal(0, f.lvwGpx.Columns(Globals.LVW_CAD).Width)
+            f.mnuViewHR.PerformClick()                                    ' View ▸ Heart Rate hides it
+            Application.DoEvents()
+            Assert.Equal(0, f.lvwGpx.Columns(Globals.LVW_HR).Width)
             f.mnuViewCadence.PerformClick()   ' View ▸ Cadence
             Application.DoEvents()
             Assert.True(f.mnuViewCadence.Checked)
