@@ -142,13 +142,14 @@ Public Class frmRace
             li.Distance = cumDist
             li.Heading = head
 
-            If 11 < it.SubItems.Count Then li.Label = GetSubText(it, 11)
-            If 12 < it.SubItems.Count Then li.Description = GetSubText(it, 12)
+            If Globals.LVW_LABL < it.SubItems.Count Then li.Label = GetSubText(it, Globals.LVW_LABL)
+            If Globals.LVW_DESC < it.SubItems.Count Then li.Description = GetSubText(it, Globals.LVW_DESC)
 
             Dim lvi As New ListViewItem(outIdx.ToString())
             ' Pads the item to dst's column count so every column has a subitem.
             EnsureSubItemsCapacity(lvi, dst.Columns.Count)
             GpxListViewRegister.ApplyToSubItems(lvi, li, False, False, Nothing)
+            lvi.SubItems(Globals.LVW_NO).Text = outIdx.ToString()
             dst.Items.Add(lvi)
 
             prevLat = lat

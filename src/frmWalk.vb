@@ -1429,7 +1429,7 @@ tv As Integer)
         If Not TryGetLatLon(Me.SourceListView, idx, lat, lon) Then Exit Sub
 
         Dim heading As Double = 0.0R
-        Call TryGetHeadingDegrees(Me.SourceListView, idx, heading)
+        Call GetStreetViewHeading(idx, heading)
 
         Dim url As String = Me.BuildStreetViewUrl(lat, lon, heading, Me.Pitch, Me.Fov)
 

@@ -130,11 +130,15 @@ Public Class HandlerTests
 
     <Fact>
     Public Sub Race_OpensTable_AndContextStartFillsStart()
-        Dim f = OpenMainWithTrack()
+        Dim f = OpenMainWithTrack(TrackGpx().Replace("<ele>10</ele>", "<ele>10</ele><name>Start</name><desc>Gate</desc>"))
         Try
             Run(f, "mnuMapRace_Click", f.mnuMapRace)
             Dim race = Application.OpenForms.OfType(Of frmRace)().Single()
-            Assert.Equal(121, race.lvwUnits(race.IDX_MY_GPX).Items.Count)   ' 2 min at 1 s
+            Dim units = race.lvwUnits(race.IDX_MY_GPX)
+            Assert.Equal(121, units.Items.Count)   ' 2 min at 1 s
+            Assert.Equal("1", units.Items(0).SubItems(Globals.LVW_NO).Text)
+            Assert.Equal("Start", units.Items(0).SubItems(Globals.LVW_LABL).Text)
+            Assert.Equal("Gate", units.Items(0).SubItems(Globals.LVW_DESC).Text)
 
             SetCtxRow(f, 2)
             Run(f, "tsmRaceStart_Click", f.tsmRaceStart)
@@ -152,12 +156,13 @@ Public Class HandlerTests
             f.ShowWalk()
             Dim w As frmWalk = f.walkForm
             w.ChangeStreetView(True)
+            w.chkWalkSTVReverse.Checked = True   ' Reverse View
             w.InzPlay(frmWalk.PLAY_MANUAL)   ' shows row 0
             w.ManualTick()                   ' steps to row 1
             Application.DoEvents()
 
             Dim pt = DirectCast(f.lvwGpx.Items(1).Tag, frmMain.T_GPX_LISTITEM)
-            Dim heading As Double = If(Double.IsNaN(pt.HeadingDeg), 0, pt.HeadingDeg)
+            Dim heading As Double = (If(Double.IsNaN(pt.HeadingDeg), 0, pt.HeadingDeg) + 180.0R) Mod 360.0R
             Assert.Equal(w.BuildStreetViewUrl(pt.Latitude, pt.Longitude, heading, w.Pitch, w.Fov), w.GetCurrentGoogleMapsUrl())
             Assert.Equal(1, f.lvwGpx.SelectedIndices(0))
             Dim first, last As Integer
