@@ -80,17 +80,20 @@ Public Class LicenceTests
     Public Sub VersionWindow_ShowsTrialBadge()
         Dim mode = LicenseManager.LICENSE_MODE
         Dim f = ShowMain()
-        Dim trial, boost As Boolean
+        Dim trial, boost, images As Boolean
         Try
             LicenseManager.LICENSE_MODE = MenuTable.MENU_LVL_TRIAL
             WithModal(Sub() f.mnuOherVer.PerformClick(),   ' Help ▸ Version, modal until the timer closes it
                       Sub(v)
-                          trial = CType(v, frmVersion).pbxTRIAL.Visible
-                          boost = CType(v, frmVersion).pbxBOOSTUP.Visible
+                          Dim ver = CType(v, frmVersion)
+                          trial = ver.pbxTRIAL.Visible
+                          boost = ver.pbxBOOSTUP.Visible
+                          images = ver.pbxLogo.Image IsNot Nothing AndAlso ver.pbxTRIAL.BackgroundImage IsNot Nothing
                           v.Close()
                       End Sub)
             Assert.True(trial)
             Assert.False(boost)
+            Assert.True(images)                           ' the logo and the badge draw
         Finally
             f.Dispose()
             LicenseManager.LICENSE_MODE = mode
