@@ -515,7 +515,7 @@ Partial Public Class frmMain
         If sender Is tsmStartSet OrElse sender Is tsmEndSet Then
             Dim gdt As T_GPX_LISTITEM = If(m_CtxLvwItem Is Nothing, Nothing, TryCast(m_CtxLvwItem.Tag, T_GPX_LISTITEM))
             If gdt Is Nothing Then Exit Sub
-            row = GpxListViewRegister.CreateItem(gdt, m_CtxLvwItem.Index + 1, Nothing, False, False)
+            row = GpxListViewRegister.CreateItem(GpxFileIO.CloneGpxItem(gdt), m_CtxLvwItem.Index + 1, Globals.myTimeZone, False, False)
         End If
         mapForm.hdft(kind) = row
         MapEditPinManager.ShowEditBoundaryPins(mapForm)

@@ -64,6 +64,8 @@ Public Class MapTests
             SetCtxRow(f, 3)
             Run(f, "tsmBoundary_Click", f.tsmEndSet)
             Assert.Equal("4", f.mapForm.hdft(EDIT_SET_END).SubItems(LVW_NO).Text)
+            Assert.Equal(f.lvwGpx.Items(3).SubItems(LVW_TIME).Text, f.mapForm.hdft(EDIT_SET_END).SubItems(LVW_TIME).Text)   ' list's time zone
+            Assert.NotSame(f.lvwGpx.Items(3).Tag, f.mapForm.hdft(EDIT_SET_END).Tag)
             Assert.True(f.mapForm.lvwMap.Visible)
             Assert.Equal(f.lvwGpx.Columns.Count, f.mapForm.lvwMap.Columns.Count)
             Dim pins = f.mapForm.pinOverlay.Markers.Select(Function(m) m.Position.Lat).OrderBy(Function(x) x).ToArray()
