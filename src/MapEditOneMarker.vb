@@ -122,7 +122,7 @@ Friend Module MapEditOneMarker
     ' ------------------------------------------------------------------------------------------
     ' ここが唯一の読み取り口：値はすべて「文字列」として取得し、その後に検証/変換
     ' ------------------------------------------------------------------------------------------
-    Private Function TryGetLatLng(dgv As DataGridView, ByRef lat As Double, ByRef lng As Double) As Boolean
+    Public Function TryGetLatLng(dgv As DataGridView, ByRef lat As Double, ByRef lng As Double) As Boolean
         lat = 0 : lng = 0
         If dgv Is Nothing Then Return False
 
@@ -145,7 +145,7 @@ Friend Module MapEditOneMarker
         Return (okLat AndAlso okLng)
     End Function
 
-    Private Function TryGetRowNo(dgv As DataGridView, ByRef rowNo As Integer) As Boolean
+    Public Function TryGetRowNo(dgv As DataGridView, ByRef rowNo As Integer) As Boolean
         rowNo = -1
         If dgv Is Nothing Then Return False
 
@@ -213,7 +213,8 @@ Friend Module MapEditOneMarker
         ' Tag is the grid No as an Integer, unlike list markers whose Tag is the item Name.
         marker.Tag = lvwNo
 
-        marker.ToolTipText = PinBitmapFactory.MakeMarkerTips(lvwNo, lat, lng)
+        ' MakeMarkerTips takes the row index and shows it plus one, so the grid's No goes in as No - 1.
+        marker.ToolTipText = PinBitmapFactory.MakeMarkerTips(lvwNo - 1, lat, lng)
         marker.ToolTipMode = MarkerTooltipMode.OnMouseOver
     End Sub
 

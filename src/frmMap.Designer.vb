@@ -30,6 +30,8 @@ Partial Class frmMap
         Me.lvwMap = New System.Windows.Forms.ListView()
         Me.dgvMapEdit = New System.Windows.Forms.DataGridView()
         Me.colMapEditValue = New System.Windows.Forms.DataGridViewTextBoxColumn()
+        Me.btnMapEditOK = New System.Windows.Forms.Button()
+        Me.btnMapEditReset = New System.Windows.Forms.Button()
         Me.lblTrack = New System.Windows.Forms.Label()
         Me.cmbColorCoding = New System.Windows.Forms.ComboBox()
         Me.nudViewTrackWidth = New System.Windows.Forms.NumericUpDown()
@@ -94,7 +96,7 @@ Partial Class frmMap
         Me.pnlSide.WrapContents = False
         Me.pnlSide.Name = "pnlSide"
         Me.pnlSide.Size = New System.Drawing.Size(310, 700)
-        Me.pnlSide.Controls.AddRange(New System.Windows.Forms.Control() {Me.lblCount, Me.lvwMap, Me.dgvMapEdit, Me.lblTrack, Me.cmbColorCoding, Me.nudViewTrackWidth, Me.chkMapViewHeadingUp, Me.lblPins, Me.txtPinCursor, Me.txtPinStart, Me.txtPinEnd, Me.txtPinEdit, Me.txtPinPhoto, Me.lblGhost, Me.txtGhostFile, Me.txtGhostPin, Me.chkGhostTrack, Me.chkGhostMarker, Me.chkGhostRaw, Me.chkGhostCross, Me.chkGhostOnChart, Me.cmbGhostHUDPos, Me.tbrGhostPin, Me.pnlGhostStart, Me.pnlGhostGoal})
+        Me.pnlSide.Controls.AddRange(New System.Windows.Forms.Control() {Me.lblCount, Me.lvwMap, Me.dgvMapEdit, Me.btnMapEditOK, Me.btnMapEditReset, Me.lblTrack, Me.cmbColorCoding, Me.nudViewTrackWidth, Me.chkMapViewHeadingUp, Me.lblPins, Me.txtPinCursor, Me.txtPinStart, Me.txtPinEnd, Me.txtPinEdit, Me.txtPinPhoto, Me.lblGhost, Me.txtGhostFile, Me.txtGhostPin, Me.chkGhostTrack, Me.chkGhostMarker, Me.chkGhostRaw, Me.chkGhostCross, Me.chkGhostOnChart, Me.cmbGhostHUDPos, Me.tbrGhostPin, Me.pnlGhostStart, Me.pnlGhostGoal})
         Me.lblCount.AutoSize = True
         Me.lblCount.Name = "lblCount"
         Me.lvwMap.FullRowSelect = True
@@ -111,6 +113,10 @@ Partial Class frmMap
         Me.colMapEditValue.AutoSizeMode = System.Windows.Forms.DataGridViewAutoSizeColumnMode.Fill
         Me.colMapEditValue.HeaderText = "Value"
         Me.colMapEditValue.Name = "colMapEditValue"
+        Me.btnMapEditOK.Name = "btnMapEditOK"
+        Me.btnMapEditOK.Text = "OK"
+        Me.btnMapEditReset.Name = "btnMapEditReset"
+        Me.btnMapEditReset.Text = "Reset"
         Me.lblTrack.AutoSize = True
         Me.lblTrack.Name = "lblTrack"
         Me.lblTrack.Text = "Color coding / track width"
@@ -218,6 +224,8 @@ Partial Class frmMap
     Friend WithEvents lvwMap As System.Windows.Forms.ListView
     Friend WithEvents dgvMapEdit As System.Windows.Forms.DataGridView
     Friend WithEvents colMapEditValue As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents btnMapEditOK As System.Windows.Forms.Button
+    Friend WithEvents btnMapEditReset As System.Windows.Forms.Button
     Friend WithEvents lblTrack As System.Windows.Forms.Label
     Friend WithEvents cmbColorCoding As System.Windows.Forms.ComboBox
     Friend WithEvents nudViewTrackWidth As System.Windows.Forms.NumericUpDown

@@ -172,6 +172,8 @@ Public Class frmMap
         MAP_MODE = MapMode
         lvwMap.Visible = (MapMode = MAP_MODE_EDIT)
         dgvMapEdit.Visible = (MapMode = MAP_MODE_EDITONE)
+        btnMapEditOK.Visible = (MapMode = MAP_MODE_EDITONE)
+        btnMapEditReset.Visible = (MapMode = MAP_MODE_EDITONE)
         If MapMode <> MAP_MODE_VIEW Then cursorOverlay.Markers.Clear()
         If MapMode <> MAP_MODE_EDIT Then
             MapEditMarkersDirect.ClearAll(editOverlay)
@@ -549,6 +551,29 @@ Public Class frmMap
             If CStr(r.HeaderCell.Value) = key Then r.Cells(0).Value = value
         Next
         Globals.m_IsMapEditUpdating = False
+    End Sub
+
+    ''' <summary>
+    ''' Edit one: OK writes the grid's point into the main-list row its No names, recalculated and
+    ''' committed as the list's delete does; Reset puts that row's point back into the grid.
+    ''' </summary>
+    Private Sub btnMapEditOKReset_Click(sender As Object, e As EventArgs) Handles btnMapEditOK.Click, btnMapEditReset.Click
+        Dim lvw = MainForm.lvwGpx
+        Dim no As Integer, lat, lng As Double
+        Dim g = If(MapEditOneMarker.TryGetRowNo(dgvMapEdit, no), RowData(lvw, no - 1), Nothing)
+        If g Is Nothing Then Return
+        If sender Is btnMapEditReset Then
+            SetEditOneValue("Latitude", g.Latitude.ToString("F10", Globalization.CultureInfo.InvariantCulture), True)
+            SetEditOneValue("Longitude", g.Longitude.ToString("F10", Globalization.CultureInfo.InvariantCulture), True)
+        ElseIf MapEditOneMarker.TryGetLatLng(dgvMapEdit, lat, lng) Then
+            g.Latitude = lat
+            g.Longitude = lng
+            GpxListViewRegister.FillItem(lvw.Items(no - 1), g)
+            Dim re = MainForm.mnuEditReCalc.Checked
+            GpxListViewCalc.RecalcGpxListView(lvw, 0, -1, True, re, re, True, re, re, MainForm.prmSlope, MainForm, "MAIN", False)
+            GpxFileIO.CommitMasterRowsFromLvwGpx(lvw, MainForm, False)
+        End If
+        MapEditOneMarker.ApplyFromGrid(dgvMapEdit)
     End Sub
 
     Private Sub lvwMap_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lvwMap.SelectedIndexChanged

@@ -100,6 +100,17 @@ Public Class MapTests
             Dim latRow = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.HeaderCell.Value) = "Latitude")
             latRow.Cells(0).Value = "35.5"
             Assert.Equal(35.5, f.mapForm.editOneOverlay.Markers.Single().Position.Lat, 6)
+            Assert.StartsWith("No.2 ", f.mapForm.editOneOverlay.Markers.Single().ToolTipText)
+
+            f.mapForm.btnMapEditOK.PerformClick()   ' OK: into row No 2, distances recalculated
+            Assert.Equal(35.5, f.MasterRows(1).Latitude, 6)
+            Assert.StartsWith("35.5", f.lvwGpx.Items(1).SubItems(LVW_LATI).Text)
+            Assert.InRange(f.MasterRows(1).Distance, 55000.0, 56000.0)
+
+            latRow.Cells(0).Value = "36"
+            f.mapForm.btnMapEditReset.PerformClick()   ' Reset: the row's point back into the grid
+            Assert.Equal(35.5, Double.Parse(CStr(latRow.Cells(0).Value), Globalization.CultureInfo.InvariantCulture), 6)
+            Assert.Equal(35.5, f.mapForm.editOneOverlay.Markers.Single().Position.Lat, 6)
         Finally
             f.mapForm.Dispose()
             f.Dispose()
