@@ -45,6 +45,7 @@ Partial Class frmMap
         Me.lblGhost = New System.Windows.Forms.Label()
         Me.txtGhostFile = New System.Windows.Forms.TextBox()
         Me.txtGhostPin = New System.Windows.Forms.TextBox()
+        Me.btnGhostGenerate = New System.Windows.Forms.Button()
         Me.chkGhostTrack = New System.Windows.Forms.CheckBox()
         Me.chkGhostMarker = New System.Windows.Forms.CheckBox()
         Me.chkGhostRaw = New System.Windows.Forms.CheckBox()
@@ -96,7 +97,7 @@ Partial Class frmMap
         Me.pnlSide.WrapContents = False
         Me.pnlSide.Name = "pnlSide"
         Me.pnlSide.Size = New System.Drawing.Size(310, 700)
-        Me.pnlSide.Controls.AddRange(New System.Windows.Forms.Control() {Me.lblCount, Me.lvwMap, Me.dgvMapEdit, Me.btnMapEditOK, Me.btnMapEditReset, Me.lblTrack, Me.cmbColorCoding, Me.nudViewTrackWidth, Me.chkMapViewHeadingUp, Me.lblPins, Me.txtPinCursor, Me.txtPinStart, Me.txtPinEnd, Me.txtPinEdit, Me.txtPinPhoto, Me.lblGhost, Me.txtGhostFile, Me.txtGhostPin, Me.chkGhostTrack, Me.chkGhostMarker, Me.chkGhostRaw, Me.chkGhostCross, Me.chkGhostOnChart, Me.cmbGhostHUDPos, Me.tbrGhostPin, Me.pnlGhostStart, Me.pnlGhostGoal})
+        Me.pnlSide.Controls.AddRange(New System.Windows.Forms.Control() {Me.lblCount, Me.lvwMap, Me.dgvMapEdit, Me.btnMapEditOK, Me.btnMapEditReset, Me.lblTrack, Me.cmbColorCoding, Me.nudViewTrackWidth, Me.chkMapViewHeadingUp, Me.lblPins, Me.txtPinCursor, Me.txtPinStart, Me.txtPinEnd, Me.txtPinEdit, Me.txtPinPhoto, Me.lblGhost, Me.txtGhostFile, Me.txtGhostPin, Me.btnGhostGenerate, Me.chkGhostTrack, Me.chkGhostMarker, Me.chkGhostRaw, Me.chkGhostCross, Me.chkGhostOnChart, Me.cmbGhostHUDPos, Me.tbrGhostPin, Me.pnlGhostStart, Me.pnlGhostGoal})
         Me.lblCount.AutoSize = True
         Me.lblCount.Name = "lblCount"
         Me.lvwMap.FullRowSelect = True
@@ -150,6 +151,8 @@ Partial Class frmMap
         Me.txtGhostFile.Size = New System.Drawing.Size(285, 19)
         Me.txtGhostPin.Name = "txtGhostPin"
         Me.txtGhostPin.Size = New System.Drawing.Size(285, 19)
+        Me.btnGhostGenerate.Name = "btnGhostGenerate"
+        Me.btnGhostGenerate.Text = "Generate"
         Me.chkGhostTrack.AutoSize = True
         Me.chkGhostTrack.Name = "chkGhostTrack"
         Me.chkGhostTrack.Text = "Ghost track"
@@ -239,6 +242,7 @@ Partial Class frmMap
     Friend WithEvents lblGhost As System.Windows.Forms.Label
     Friend WithEvents txtGhostFile As System.Windows.Forms.TextBox
     Friend WithEvents txtGhostPin As System.Windows.Forms.TextBox
+    Friend WithEvents btnGhostGenerate As System.Windows.Forms.Button
     Friend WithEvents chkGhostTrack As System.Windows.Forms.CheckBox
     Friend WithEvents chkGhostMarker As System.Windows.Forms.CheckBox
     Friend WithEvents chkGhostRaw As System.Windows.Forms.CheckBox

@@ -606,6 +606,35 @@ Public Class frmMap
         GMC.Refresh()
     End Sub
 
+    ''' <summary>
+    ''' Generate: clears the old ghost and makes one from the GPX in txtGhostFile; a ghost JSON there
+    ''' is first loaded into the form, then each of its enabled ghosts is made with its own settings.
+    ''' </summary>
+    Private Sub btnGhostGenerate_Click(sender As Object, e As EventArgs) Handles btnGhostGenerate.Click
+        ClearGhost(MainForm.lvwGpx)
+        Dim msg As String = ""
+        If IO.Path.GetExtension(txtGhostFile.Text).Equals(".json", StringComparison.OrdinalIgnoreCase) Then
+            If GhostJsonModule.LoadGhostJsonFileToForm(Me, txtGhostFile.Text, msg) Then
+                Dim mode = If(chkGhostRaw.Checked, GhostManagerModule.E_GHOST_START_MODE.RawStart, GhostManagerModule.E_GHOST_START_MODE.Nearest)
+                For i = 0 To GhostJsonData.Ghosts.Count - 1
+                    Dim gh = GhostJsonData.Ghosts(i)
+                    If Not gh.Enabled Then Continue For
+                    msg = GhostMapModule.BuildGenerateGhostUiMessage(GhostMapModule.GenerateGhostBySetting(Me, MainForm.lvwGpx, gh.GpxFileName, gh.CursorFolder,
+                              chkGhostCross.Checked, mode, gh.CursorOpacity, gh.ShowTrack, gh.ShowCursor, ghostOverlay, i))
+                    If msg <> "" Then Exit For
+                Next
+            End If
+        Else
+            msg = GhostMapModule.BuildGenerateGhostUiMessage(GhostMapModule.GenerateGhost(Me, MainForm.lvwGpx, txtGhostFile.Text, txtGhostPin.Text, chkGhostCross.Checked))
+        End If
+        If msg <> "" Then
+            CM.ErrMsg(msg)
+            Return
+        End If
+        UpdateHeadingUpControl()
+        UpdateGhostEx()
+    End Sub
+
     Private Sub Ghost_Changed(sender As Object, e As EventArgs) Handles tbrGhostPin.ValueChanged, chkGhostTrack.CheckedChanged, chkGhostMarker.CheckedChanged
         UpdateGhostEx()
     End Sub

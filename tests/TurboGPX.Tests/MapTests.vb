@@ -117,4 +117,32 @@ Public Class MapTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Ghost_GenerateFromSecondGpx_ShowsTrackAndCursorByTime()
+        Dim f = OpenMainWithTrack(GPX)
+        Try
+            f.mnuMapView.PerformClick()
+            Dim m = f.mapForm
+            Dim boxes As New List(Of String)
+            WithModal(Sub() m.btnGhostGenerate.PerformClick(), Sub(b)   ' empty ghost file box
+                                                                     boxes.Add(b.Text)
+                                                                     b.Close()
+                                                                 End Sub)
+            Assert.EndsWith("Error", boxes.Single())
+
+            m.txtGhostFile.Text = WriteTemp(TrackGpx({50, 60, 70, 80}), ".gpx")   ' the same way at half the pace
+            m.chkGhostTrack.Checked = True
+            m.chkGhostMarker.Checked = True
+            m.btnGhostGenerate.PerformClick()
+            Dim ghost = m.ghostOverlay
+            Assert.Equal(35.00135, ghost.Routes.Single(Function(r) r.IsVisible).Points.Max(Function(p) p.Lat), 6)
+            f.lvwGpx.Items(2).Selected = True   ' 15 min in: the ghost is halfway between its points 2 and 3
+            Pump(Function() Math.Abs(ghost.Markers.Single(Function(k) k.IsVisible).Position.Lat - 35.000675) < 0.000001)
+            Assert.Equal(35.000675, ghost.Markers.Single(Function(k) k.IsVisible).Position.Lat, 6)
+        Finally
+            f.mapForm.Dispose()
+            f.Dispose()
+        End Try
+    End Sub
+
 End Class
