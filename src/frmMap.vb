@@ -172,6 +172,8 @@ Public Class frmMap
         MAP_MODE = MapMode
         lvwMap.Visible = (MapMode = MAP_MODE_EDIT)
         dgvMapEdit.Visible = (MapMode = MAP_MODE_EDITONE)
+        btnMapEditOK.Visible = (MapMode = MAP_MODE_EDITONE)
+        btnMapEditReset.Visible = (MapMode = MAP_MODE_EDITONE)
         If MapMode <> MAP_MODE_VIEW Then cursorOverlay.Markers.Clear()
         If MapMode <> MAP_MODE_EDIT Then
             MapEditMarkersDirect.ClearAll(editOverlay)
@@ -551,6 +553,29 @@ Public Class frmMap
         Globals.m_IsMapEditUpdating = False
     End Sub
 
+    ''' <summary>
+    ''' Edit one: OK writes the grid's point into the main-list row its No names, recalculated and
+    ''' committed as the list's delete does; Reset puts that row's point back into the grid.
+    ''' </summary>
+    Private Sub btnMapEditOKReset_Click(sender As Object, e As EventArgs) Handles btnMapEditOK.Click, btnMapEditReset.Click
+        Dim lvw = MainForm.lvwGpx
+        Dim no As Integer, lat, lng As Double
+        Dim g = If(MapEditOneMarker.TryGetRowNo(dgvMapEdit, no), RowData(lvw, no - 1), Nothing)
+        If g Is Nothing Then Return
+        If sender Is btnMapEditReset Then
+            SetEditOneValue("Latitude", g.Latitude.ToString("F10", Globalization.CultureInfo.InvariantCulture), True)
+            SetEditOneValue("Longitude", g.Longitude.ToString("F10", Globalization.CultureInfo.InvariantCulture), True)
+        ElseIf MapEditOneMarker.TryGetLatLng(dgvMapEdit, lat, lng) Then
+            g.Latitude = lat
+            g.Longitude = lng
+            GpxListViewRegister.FillItem(lvw.Items(no - 1), g)
+            Dim re = MainForm.mnuEditReCalc.Checked
+            GpxListViewCalc.RecalcGpxListView(lvw, 0, -1, True, re, re, True, re, re, MainForm.prmSlope, MainForm, "MAIN", False)
+            GpxFileIO.CommitMasterRowsFromLvwGpx(lvw, MainForm, False)
+        End If
+        MapEditOneMarker.ApplyFromGrid(dgvMapEdit)
+    End Sub
+
     Private Sub lvwMap_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lvwMap.SelectedIndexChanged
         MapEditPinManager.ShowEditBoundaryPins(Me)
     End Sub
@@ -579,6 +604,35 @@ Public Class frmMap
         GhostMapModule.UpdateGhost(Me, idx, ghostOverlay, tbrGhostPin.Value, chkGhostTrack.Checked, chkGhostMarker.Checked)
         UpdateGhostHud()
         GMC.Refresh()
+    End Sub
+
+    ''' <summary>
+    ''' Generate: clears the old ghost and makes one from the GPX in txtGhostFile; a ghost JSON there
+    ''' is first loaded into the form, then each of its enabled ghosts is made with its own settings.
+    ''' </summary>
+    Private Sub btnGhostGenerate_Click(sender As Object, e As EventArgs) Handles btnGhostGenerate.Click
+        ClearGhost(MainForm.lvwGpx)
+        Dim msg As String = ""
+        If IO.Path.GetExtension(txtGhostFile.Text).Equals(".json", StringComparison.OrdinalIgnoreCase) Then
+            If GhostJsonModule.LoadGhostJsonFileToForm(Me, txtGhostFile.Text, msg) Then
+                Dim mode = If(chkGhostRaw.Checked, GhostManagerModule.E_GHOST_START_MODE.RawStart, GhostManagerModule.E_GHOST_START_MODE.Nearest)
+                For i = 0 To GhostJsonData.Ghosts.Count - 1
+                    Dim gh = GhostJsonData.Ghosts(i)
+                    If Not gh.Enabled Then Continue For
+                    msg = GhostMapModule.BuildGenerateGhostUiMessage(GhostMapModule.GenerateGhostBySetting(Me, MainForm.lvwGpx, gh.GpxFileName, gh.CursorFolder,
+                              chkGhostCross.Checked, mode, gh.CursorOpacity, gh.ShowTrack, gh.ShowCursor, ghostOverlay, i))
+                    If msg <> "" Then Exit For
+                Next
+            End If
+        Else
+            msg = GhostMapModule.BuildGenerateGhostUiMessage(GhostMapModule.GenerateGhost(Me, MainForm.lvwGpx, txtGhostFile.Text, txtGhostPin.Text, chkGhostCross.Checked))
+        End If
+        If msg <> "" Then
+            CM.ErrMsg(msg)
+            Return
+        End If
+        UpdateHeadingUpControl()
+        UpdateGhostEx()
     End Sub
 
     Private Sub Ghost_Changed(sender As Object, e As EventArgs) Handles tbrGhostPin.ValueChanged, chkGhostTrack.CheckedChanged, chkGhostMarker.CheckedChanged

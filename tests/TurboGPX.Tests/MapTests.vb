@@ -64,6 +64,8 @@ Public Class MapTests
             SetCtxRow(f, 3)
             Run(f, "tsmBoundary_Click", f.tsmEndSet)
             Assert.Equal("4", f.mapForm.hdft(EDIT_SET_END).SubItems(LVW_NO).Text)
+            Assert.Equal(f.lvwGpx.Items(3).SubItems(LVW_TIME).Text, f.mapForm.hdft(EDIT_SET_END).SubItems(LVW_TIME).Text)   ' list's time zone
+            Assert.NotSame(f.lvwGpx.Items(3).Tag, f.mapForm.hdft(EDIT_SET_END).Tag)
             Assert.True(f.mapForm.lvwMap.Visible)
             Assert.Equal(f.lvwGpx.Columns.Count, f.mapForm.lvwMap.Columns.Count)
             Dim pins = f.mapForm.pinOverlay.Markers.Select(Function(m) m.Position.Lat).OrderBy(Function(x) x).ToArray()
@@ -98,6 +100,45 @@ Public Class MapTests
             Dim latRow = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.HeaderCell.Value) = "Latitude")
             latRow.Cells(0).Value = "35.5"
             Assert.Equal(35.5, f.mapForm.editOneOverlay.Markers.Single().Position.Lat, 6)
+            Assert.StartsWith("No.2 ", f.mapForm.editOneOverlay.Markers.Single().ToolTipText)
+
+            f.mapForm.btnMapEditOK.PerformClick()   ' OK: into row No 2, distances recalculated
+            Assert.Equal(35.5, f.MasterRows(1).Latitude, 6)
+            Assert.StartsWith("35.5", f.lvwGpx.Items(1).SubItems(LVW_LATI).Text)
+            Assert.InRange(f.MasterRows(1).Distance, 55000.0, 56000.0)
+
+            latRow.Cells(0).Value = "36"
+            f.mapForm.btnMapEditReset.PerformClick()   ' Reset: the row's point back into the grid
+            Assert.Equal(35.5, Double.Parse(CStr(latRow.Cells(0).Value), Globalization.CultureInfo.InvariantCulture), 6)
+            Assert.Equal(35.5, f.mapForm.editOneOverlay.Markers.Single().Position.Lat, 6)
+        Finally
+            f.mapForm.Dispose()
+            f.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Ghost_GenerateFromSecondGpx_ShowsTrackAndCursorByTime()
+        Dim f = OpenMainWithTrack(GPX)
+        Try
+            f.mnuMapView.PerformClick()
+            Dim m = f.mapForm
+            Dim boxes As New List(Of String)
+            WithModal(Sub() m.btnGhostGenerate.PerformClick(), Sub(b)   ' empty ghost file box
+                                                                     boxes.Add(b.Text)
+                                                                     b.Close()
+                                                                 End Sub)
+            Assert.EndsWith("Error", boxes.Single())
+
+            m.txtGhostFile.Text = WriteTemp(TrackGpx({50, 60, 70, 80}), ".gpx")   ' the same way at half the pace
+            m.chkGhostTrack.Checked = True
+            m.chkGhostMarker.Checked = True
+            m.btnGhostGenerate.PerformClick()
+            Dim ghost = m.ghostOverlay
+            Assert.Equal(35.00135, ghost.Routes.Single(Function(r) r.IsVisible).Points.Max(Function(p) p.Lat), 6)
+            f.lvwGpx.Items(2).Selected = True   ' 15 min in: the ghost is halfway between its points 2 and 3
+            Pump(Function() Math.Abs(ghost.Markers.Single(Function(k) k.IsVisible).Position.Lat - 35.000675) < 0.000001)
+            Assert.Equal(35.000675, ghost.Markers.Single(Function(k) k.IsVisible).Position.Lat, 6)
         Finally
             f.mapForm.Dispose()
             f.Dispose()
