@@ -54,6 +54,13 @@ Public Class MapToolPanel
         ' height shrinks.
         UpdatePanelLayout(GetDeviceDpi(Me))
         BringToFront()
+        AddHandler gmap.OnMapZoomChanged, AddressOf ShowZoom
+        ShowZoom()
+    End Sub
+
+    ''' <summary>lblMCP_Zoom shows the map's zoom.</summary>
+    Private Sub ShowZoom()
+        lblMCP_Zoom.Text = CInt(target.Zoom).ToString("00")
     End Sub
 
     Public Sub SetButtonTransparent(btn As Button, color As Color, Optional alpha As Integer = 100)

@@ -85,6 +85,8 @@ Partial Public Class frmMain
         If Not ConfirmDialogs.ConfirmDelete(False) Then Return
 
         lvwDeleteFast(lvw, True)  ' ← 選択削除 (No:を付け直す)
+        ' The deleted rows were the selection, so the map's counter has no row to show.
+        mapForm.UpdateListViewCount(0, lvw.Items.Count)
 
         If 0 < lvw.Items.Count Then
             GpxListViewCalc.RecalcGpxListView(lvw, 0, -1, True,

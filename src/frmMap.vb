@@ -102,7 +102,6 @@ Public Class frmMap
         ghostHud.InitHUD(GMC)
         toolPanel = New MapToolPanel()
         toolPanel.InitMapToolPanel(Me, GMC)
-        toolPanel.SetPanelSide(GMC, MapToolPanel.PANEL_POS_LEFT)
         ChartDrawModule.setup_chart_common(chtMap)
 
         If Not String.IsNullOrEmpty(MainForm.INI_FileName) AndAlso IO.File.Exists(MainForm.INI_FileName) Then
@@ -151,6 +150,11 @@ Public Class frmMap
         Return 0
     End Function
 
+    ''' <summary>The tool panel is laid out once shown: on the hidden form no button is Visible, so none would get a slot.</summary>
+    Private Sub frmMap_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+        toolPanel.SetPanelSide(GMC, MapToolPanel.PANEL_POS_LEFT)
+    End Sub
+
     ''' <summary>A user close only hides the window; it closes for real at application exit.</summary>
     Private Sub frmMap_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         If isAppExit OrElse e.CloseReason <> CloseReason.UserClosing Then Return
@@ -188,7 +192,7 @@ Public Class frmMap
     End Sub
 
     Public Sub UpdateListViewCount(rowNo As Integer, total As Integer)
-        lblCount.Text = $"{rowNo} / {total}"
+        lblCount.Text = If(rowNo > 0, $"{rowNo} / {total}", "")
     End Sub
 
     Public Function AllowMapMenu(item As ToolStripItem) As Boolean
@@ -201,7 +205,7 @@ Public Class frmMap
 
     ''' <summary>
     ''' Draws lvw's track (route, and in view mode its markers when flgMarker), the chart and, in
-    ''' the edit modes, the edit list or the one-point grid. flgMC fits the map to the track.
+    ''' the edit modes, the edit list or the one-point grid. flgMC fits the map to the track (not with /FAJ).
     ''' </summary>
     Public Sub ShowGpxData(lvw As ListView, flgMarker As Boolean, progress As Action(Of Integer, String, Boolean, String), flgMC As Boolean)
         Const msg As String = "Drawing Map"
@@ -224,7 +228,7 @@ Public Class frmMap
             Case MAP_MODE_EDITONE
                 FillEditOne(lvw)
         End Select
-        If flgMC Then AdjustMapView(GMC, True)
+        If flgMC AndAlso Not Globals.flgSkipAutoAdjust Then AdjustMapView(GMC, True)
         GMC.Refresh()
         progress?.Invoke(100, msg, False, "MAIN")
     End Sub
@@ -286,6 +290,7 @@ Public Class frmMap
         PhotoPosMarkerController.ClearPhotoPosMarker(Me)
         ChartDrawModule.ClearChartData(chtMap)
         hud?.MapHUD_Clear()
+        UpdateListViewCount(0, 0)
         GMC.Refresh()
     End Sub
 
@@ -312,9 +317,9 @@ Public Class frmMap
         If g IsNot Nothing Then GMC.Position = New PointLatLng(g.Latitude, g.Longitude)
     End Sub
 
-    ''' <summary>Centres on the track (the edit list in mode 1); flgZoom also zooms to fit it.</summary>
+    ''' <summary>Centres on the track (the edit list in mode 1 once it has rows); flgZoom also zooms to fit it.</summary>
     Public Sub AdjustMapView(gmc As GMapControl, flgZoom As Boolean)
-        Dim lvw As ListView = If(MAP_MODE = MAP_MODE_EDIT, lvwMap, trackLvw)
+        Dim lvw As ListView = If(MAP_MODE = MAP_MODE_EDIT AndAlso lvwMap.Items.Count > 0, lvwMap, trackLvw)
         If lvw Is Nothing Then Return
         Dim pts = Enumerable.Range(0, lvw.Items.Count).Select(Function(i) RowData(lvw, i)).Where(Function(g) g IsNot Nothing).ToList()
         If pts.Count = 0 Then Return

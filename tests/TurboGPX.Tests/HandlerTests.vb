@@ -43,6 +43,7 @@ Public Class HandlerTests
             Assert.Equal("1", f.lvwGpx.Items(0).SubItems(Globals.LVW_NO).Text)
             Assert.Equal(0.0, f.MasterRows(0).Distance, 6)
             Assert.InRange(f.MasterRows(1).Distance, 49.5, 50.5)   ' was about 100 m before the delete
+            Assert.Equal("", f.mapForm.lblCount.Text)   ' the map's "n / total" no longer names the deleted row
         Finally
             f.Dispose()
         End Try

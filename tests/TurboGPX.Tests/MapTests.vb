@@ -18,6 +18,11 @@ Public Class MapTests
         Try
             f.mnuMapView.PerformClick()   ' Map ▸ View
             Assert.True(f.mapForm.Visible)
+            Application.DoEvents()
+            Dim panel = f.mapForm.GMC.Controls.OfType(Of MapToolPanel)().Single()
+            Assert.True(panel.btnMCP_Ceneter.Bottom <= panel.Height)   ' the last button shown lies inside the panel
+            panel.btnMCP_Down.PerformClick()
+            Assert.Equal(CInt(f.mapForm.GMC.Zoom).ToString("00"), panel.lblMCP_Zoom.Text)
             Dim track = Overlay(f, "track")
             Assert.Equal(4, track.Routes.Single().Points.Count)
             Assert.Equal(4, track.Markers.Count)
@@ -27,6 +32,10 @@ Public Class MapTests
             f.lvwGpx.Items(2).Selected = True
             Pump(Function() Math.Abs(f.mapForm.cursorOverlay.Markers.Last().Position.Lat - 35.0009) < 0.000001)
             Assert.Equal(35.0009, f.mapForm.cursorOverlay.Markers.Single().Position.Lat, 6)
+            Assert.Equal("3 / 4", f.mapForm.lblCount.Text)
+
+            f.ClearData(True, 0, 3, "", "")   ' Edit ▸ Clear, confirmed
+            Assert.Equal("", f.mapForm.lblCount.Text)
         Finally
             f.mapForm.Dispose()
             f.Dispose()
@@ -59,6 +68,7 @@ Public Class MapTests
         Dim f = OpenMainWithTrack(GPX)
         Try
             f.mnuMapEdit.PerformClick()   ' Map ▸ Edit
+            Assert.True(f.mapForm.GMC.ViewArea.Contains(New PointLatLng(35.00135, 139.0)))   ' the track, while the edit list is empty
             SetCtxRow(f, 0)
             Run(f, "tsmBoundary_Click", f.tsmStartSet)   ' list context menu Start ▸ Set
             SetCtxRow(f, 3)
