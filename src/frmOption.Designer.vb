@@ -29,6 +29,8 @@ Partial Class frmOption
         Me.nudGap = New System.Windows.Forms.NumericUpDown()
         Me.lblDistance = New System.Windows.Forms.Label()
         Me.nudDistance = New System.Windows.Forms.NumericUpDown()
+        Me.lblMap = New System.Windows.Forms.Label()
+        Me.cmb_MAP = New System.Windows.Forms.ComboBox()
         Me.btnOK = New System.Windows.Forms.Button()
         Me.btnCancel = New System.Windows.Forms.Button()
         Me.grpSlope.SuspendLayout()
@@ -144,22 +146,37 @@ Partial Class frmOption
         Me.nudDistance.TabIndex = 3
         Me.nudDistance.TextAlign = System.Windows.Forms.HorizontalAlignment.Right
         '
+        'lblMap
+        '
+        Me.lblMap.Location = New System.Drawing.Point(12, 232)
+        Me.lblMap.Name = "lblMap"
+        Me.lblMap.Size = New System.Drawing.Size(90, 20)
+        Me.lblMap.Text = "Map source"
+        '
+        'cmb_MAP
+        '
+        Me.cmb_MAP.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        Me.cmb_MAP.Location = New System.Drawing.Point(110, 228)
+        Me.cmb_MAP.Name = "cmb_MAP"
+        Me.cmb_MAP.Size = New System.Drawing.Size(302, 21)
+        Me.cmb_MAP.TabIndex = 3
+        '
         'btnOK
         '
-        Me.btnOK.Location = New System.Drawing.Point(236, 228)
+        Me.btnOK.Location = New System.Drawing.Point(236, 260)
         Me.btnOK.Name = "btnOK"
         Me.btnOK.Size = New System.Drawing.Size(85, 28)
-        Me.btnOK.TabIndex = 3
+        Me.btnOK.TabIndex = 4
         Me.btnOK.Text = "OK"
         Me.btnOK.UseVisualStyleBackColor = True
         '
         'btnCancel
         '
         Me.btnCancel.DialogResult = System.Windows.Forms.DialogResult.Cancel
-        Me.btnCancel.Location = New System.Drawing.Point(327, 228)
+        Me.btnCancel.Location = New System.Drawing.Point(327, 260)
         Me.btnCancel.Name = "btnCancel"
         Me.btnCancel.Size = New System.Drawing.Size(85, 28)
-        Me.btnCancel.TabIndex = 4
+        Me.btnCancel.TabIndex = 5
         Me.btnCancel.Text = "Cancel"
         Me.btnCancel.UseVisualStyleBackColor = True
         '
@@ -169,11 +186,13 @@ Partial Class frmOption
         Me.AutoScaleDimensions = New System.Drawing.SizeF(96.0!, 96.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi
         Me.CancelButton = Me.btnCancel
-        Me.ClientSize = New System.Drawing.Size(424, 268)
+        Me.ClientSize = New System.Drawing.Size(424, 300)
         Me.Controls.Add(Me.chkStreetView)
         Me.Controls.Add(Me.lblTimeZone)
         Me.Controls.Add(Me.cmbTimeZone)
         Me.Controls.Add(Me.grpSlope)
+        Me.Controls.Add(Me.lblMap)
+        Me.Controls.Add(Me.cmb_MAP)
         Me.Controls.Add(Me.btnOK)
         Me.Controls.Add(Me.btnCancel)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
@@ -203,6 +222,8 @@ Partial Class frmOption
     Friend WithEvents nudGap As System.Windows.Forms.NumericUpDown
     Friend WithEvents lblDistance As System.Windows.Forms.Label
     Friend WithEvents nudDistance As System.Windows.Forms.NumericUpDown
+    Friend WithEvents lblMap As System.Windows.Forms.Label
+    Friend WithEvents cmb_MAP As System.Windows.Forms.ComboBox
     Friend WithEvents btnOK As System.Windows.Forms.Button
     Friend WithEvents btnCancel As System.Windows.Forms.Button
 End Class

@@ -1,7 +1,8 @@
 ''' <summary>
-''' File ▸ Option. Shows the street-view mode, the time zone and the slope calculation; OK writes
-''' them to MainForm.prmStreetView, Globals.myTimeZone and MainForm.prmSlope, where SaveINI keeps
-''' them ([STREETVIEW] mode, [TIMEZONE] id, [SLOPE]). Cancel changes nothing.
+''' File ▸ Option. Shows the street-view mode, the time zone, the slope calculation and the map
+''' source; OK writes them to MainForm.prmStreetView, Globals.myTimeZone, MainForm.prmSlope and the
+''' map's provider, where SaveINI keeps them ([STREETVIEW] mode, [TIMEZONE] id, [SLOPE], [MAP]
+''' source). Cancel changes nothing.
 ''' </summary>
 Public Class frmOption
     Public MainForm As frmMain
@@ -36,6 +37,12 @@ Public Class frmOption
         ' Gap and distance are in m here, as prmSlope holds them (the INI holds km).
         SetNud(nudGap, CDec(MainForm.prmSlope.gap))
         SetNud(nudDistance, CDec(MainForm.prmSlope.distance))
+
+        ' The map's current source; one the combo does not list (/MAP can set it) stays unselected,
+        ' so OK keeps it.
+        MapSourceRegistry.MapInitMapSourceCombo(cmb_MAP)
+        Dim src As String = MainForm.mapForm.GMC.MapProvider?.Name
+        cmb_MAP.SelectedIndex = cmb_MAP.Items.Cast(Of MapSourceRegistry.MapSourceRow)().ToList().FindIndex(Function(r) r.Name = src)
     End Sub
 
     Private Sub SetNud(nud As NumericUpDown, value As Decimal)
@@ -50,6 +57,7 @@ Public Class frmOption
         MainForm.prmSlope.win_siz = CInt(nudWinSize.Value)
         MainForm.prmSlope.gap = CSng(nudGap.Value)
         MainForm.prmSlope.distance = CSng(nudDistance.Value)
+        MapSourceRegistry.ApplyMapFromCombo(MainForm.mapForm.GMC, cmb_MAP)
         Me.DialogResult = DialogResult.OK
     End Sub
 End Class

@@ -39,11 +39,17 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub Ini_ClosingSaves_NextStartReadsLayoutSlopeAndTimeZone()
+    Public Sub Ini_ClosingSaves_NextStartReadsLayoutSlopeTimeZoneAndMapSource()
         InFreshSettings(
             Sub()
                 Try
                     Dim f = ShowMain()
+                    WithModal(Sub() f.mnuFileOption.PerformClick(),   ' File ▸ Option ▸ map source
+                              Sub(box)
+                                  DirectCast(box, frmOption).cmb_MAP.SelectedIndex = 1
+                                  DirectCast(box, frmOption).btnOK.PerformClick()
+                              End Sub)
+                    Assert.Equal("OpenTopoMap", f.mapForm.GMC.MapProvider.Name)
                     f.SetBounds(30, 40, 700, 500)
                     f.prmSlope.idx = 3 : f.prmSlope.win_siz = 7 : f.prmSlope.gap = 250
                     Globals.myTimeZone = TimeZoneInfo.FindSystemTimeZoneById("UTC")
@@ -60,6 +66,7 @@ Public Class StartTests
                         Assert.Equal(250.0, CDbl(g.prmSlope.gap), 3)
                         Assert.Equal("UTC", Globals.myTimeZone.Id)
                         Assert.Equal("Distance Average", g.stpSlope.Text)
+                        Assert.Equal("OpenTopoMap", g.mapForm.GMC.MapProvider.Name)
                     Finally
                         g.Dispose()
                     End Try
