@@ -373,9 +373,9 @@ Public Module PhotoGpxModule
 
                 If xmpDir IsNot Nothing AndAlso xmpDir.XmpMeta IsNot Nothing Then
                     m.Label = xmpDir.XmpMeta.GetPropertyString(
-                        "http://purl.org/dc/elements/1.1/", "title")
+                        "http://purl.org/dc/elements/1.1/", "title[1]")
                     m.Description = xmpDir.XmpMeta.GetPropertyString(
-                        "http://purl.org/dc/elements/1.1/", "description")
+                        "http://purl.org/dc/elements/1.1/", "description[1]")
                 End If
             Catch
             End Try

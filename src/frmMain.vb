@@ -245,6 +245,15 @@ Partial Public Class frmMain
         MapCacheManager.InitMapCache()
         ColorPaletteManager.InitializeColorManager("")
 
+        ' 写真: 対象拡張子 (JPEG 固定, RAW は既定の一覧) とプレビュー/リンクの既定値 (slot 1-3 = リンク種別)
+        PhotoExtJudge.SetTargerExt(True, True)
+        Dim linkUnit = Function(prm As Integer) New T_PREVIEWPARAMS_UNIT With {.flg = DEFAULT_LINK_MODE, .prm = prm}
+        Globals.PreViewParam = New T_PREVIEWPARAMS With {
+            .BorderSize = DEFAULT_PREVIEW_BORDERSIZE, .BorderColor = DEFAULT_PREVIEW_BORDERCOLOR, .MaxWidth = DEFAULT_PREVIEW_MAXWIDTH,
+            .OffsetX = DEFAULT_PREVIEW_OFFSETX, .OffsetY = DEFAULT_PREVIEW_OFFSETY,
+            .link_unit = {Nothing, linkUnit(DEFAULT_PREVIEW_TIME), linkUnit(DEFAULT_PREVIEW_TIME), linkUnit(DEFAULT_PREVIEW_DIST)},
+            .LINK_MARKS = {"", DEFAULT_PHOTOLINK_MARK_GPS, DEFAULT_HOTOLINK_MARK_SHOOT, DEFAULT_HOTOLINK_MARK_POS}}
+
         ' 子フォーム: 非表示のまま終了まで保持する
         mapForm = New frmMap(Me)
         walkForm = New frmWalk(Me, lvwGpx, prmStreetView.mode)
