@@ -541,13 +541,17 @@ Public Class frmMap
                 dgvMapEdit.Rows(dgvMapEdit.Rows.Add()).HeaderCell.Value = key
             Next
         End If
-        Dim sel = If(lvw.SelectedIndices.Count > 0, lvw.SelectedIndices(0), -1)
-        Dim g = RowData(lvw, sel)
+        FillEditOneRow(lvw, If(lvw.SelectedIndices.Count > 0, lvw.SelectedIndices(0), -1))
+        MapEditOneMarker.ApplyFromGrid(dgvMapEdit)
+    End Sub
+
+    ''' <summary>Puts row idx's No, latitude and longitude into the one-point grid (empty for no row).</summary>
+    Private Sub FillEditOneRow(lvw As ListView, idx As Integer)
+        Dim g = RowData(lvw, idx)
         Dim ci = Globalization.CultureInfo.InvariantCulture
-        SetEditOneValue("No", If(g Is Nothing, "", lvw.Items(sel).SubItems(LVW_NO).Text), True)
+        SetEditOneValue("No", If(g Is Nothing, "", lvw.Items(idx).SubItems(LVW_NO).Text), True)
         SetEditOneValue("Latitude", If(g Is Nothing, "", g.Latitude.ToString("F10", ci)), True)
         SetEditOneValue("Longitude", If(g Is Nothing, "", g.Longitude.ToString("F10", ci)), True)
-        MapEditOneMarker.ApplyFromGrid(dgvMapEdit)
     End Sub
 
     Private Sub SetEditOneValue(key As String, value As String, quiet As Boolean)
@@ -568,8 +572,7 @@ Public Class frmMap
         Dim g = If(MapEditOneMarker.TryGetRowNo(dgvMapEdit, no), RowData(lvw, no - 1), Nothing)
         If g Is Nothing Then Return
         If sender Is btnMapEditReset Then
-            SetEditOneValue("Latitude", g.Latitude.ToString("F10", Globalization.CultureInfo.InvariantCulture), True)
-            SetEditOneValue("Longitude", g.Longitude.ToString("F10", Globalization.CultureInfo.InvariantCulture), True)
+            FillEditOneRow(lvw, no - 1)
         ElseIf MapEditOneMarker.TryGetLatLng(dgvMapEdit, lat, lng) Then
             g.Latitude = lat
             g.Longitude = lng

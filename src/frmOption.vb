@@ -41,8 +41,7 @@ Public Class frmOption
         ' The map's current source; one the combo does not list (/MAP can set it) stays unselected,
         ' so OK keeps it.
         MapSourceRegistry.MapInitMapSourceCombo(cmb_MAP)
-        Dim src As String = MainForm.mapForm.GMC.MapProvider?.Name
-        cmb_MAP.SelectedIndex = cmb_MAP.Items.Cast(Of MapSourceRegistry.MapSourceRow)().ToList().FindIndex(Function(r) r.Name = src)
+        cmb_MAP.SelectedIndex = cmb_MAP.FindStringExact(MainForm.mapForm.GMC.MapProvider?.Name)
     End Sub
 
     Private Sub SetNud(nud As NumericUpDown, value As Decimal)
