@@ -828,10 +828,10 @@ Module CM
                 Dim key As String = argList(i).Substring(1) ' sepa除去
                 Dim value As String = ""
 
-                ' A following argument becomes the value unless it starts with "/". Otherwise the
+                ' A following argument becomes the value unless it starts with sepa. Otherwise the
                 ' key maps to "". Example with sepa "/": {"/in", "a.gpx", "/v"} gives in=a.gpx and
                 ' v="". Keys ignore case, and a repeated key keeps its last value.
-                If i + 1 < argList.Count AndAlso Not argList(i + 1).StartsWith("/") Then
+                If i + 1 < argList.Count AndAlso Not argList(i + 1).StartsWith(sepa) Then
                     value = argList(i + 1)
                     ' Changing i inside the For loop skips the argument that was used as the
                     ' value.
