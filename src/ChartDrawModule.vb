@@ -243,6 +243,7 @@ Public Module ChartDrawModule
 		End If
 
 		PrepareChartBase(chart)
+		ApplyChartDpi(chart, GetDeviceDpi(chart))
 
 		' The ghost chart shows no legend, so the one PrepareChartBase just added is removed.
 		chart.Legends.Clear()
