@@ -21,7 +21,7 @@ Public Module DpiScaleModule
     ''' Renderers already given the image-margin handler; a renderer shared by several menus gets it
     ''' only once.
     ''' </summary>
-    Private ReadOnly contextMenuRendererDpiAttached As New HashSet(Of ToolStripRenderer)
+    Private ReadOnly contextMenuRendererDpiAttached As New System.Runtime.CompilerServices.ConditionalWeakTable(Of ToolStripRenderer, Object)
 
     ''' <summary>
     ''' The control's DeviceDpi. A WinForms without that property (Mono) gives the screen DPI.
@@ -374,7 +374,7 @@ Public Module DpiScaleModule
         If deviceDpi <= 0 Then deviceDpi = designDpi
 
         Dim devicePadding As Padding = target.Padding
-        Dim designPadding As Padding = devicePadding
+        Dim designPadding As Padding = ScalePaddingByDpi(devicePadding, designDpi, deviceDpi)
         Dim defaultPadding As Padding
 
         If TryGetMenuStripDefaultPadding(target, defaultPadding) Then
@@ -387,7 +387,7 @@ Public Module DpiScaleModule
         info = New T_MENU_STRIP_PADDING
         ' The stored baseline is in design-DPI units: padding × design / device. Example: 6 px at
         ' device 144 with design 192 is stored as 8, and re-applied at 144 gives 6 again.
-        info.DesignPadding = ScalePaddingByDpi(designPadding, designDpi, deviceDpi)
+        info.DesignPadding = designPadding
         menuStripPadding.Add(target, info)
     End Sub
 
@@ -762,10 +762,11 @@ Public Module DpiScaleModule
         If target Is Nothing Then Return
 
         Dim renderer As ToolStripRenderer = target.Renderer
-        If renderer Is Nothing OrElse contextMenuRendererDpiAttached.Contains(renderer) Then Return
+        Dim attached As Object = Nothing
+        If renderer Is Nothing OrElse contextMenuRendererDpiAttached.TryGetValue(renderer, attached) Then Return
 
         AddHandler renderer.RenderImageMargin, AddressOf ToolStripRenderer_RenderImageMargin_Dpi
-        contextMenuRendererDpiAttached.Add(renderer)
+        contextMenuRendererDpiAttached.Add(renderer, New Object())
     End Sub
 
     Private Sub ToolStripRenderer_RenderImageMargin_Dpi(sender As Object,
