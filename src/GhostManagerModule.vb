@@ -2028,10 +2028,14 @@ Public Module GhostManagerModule
 
         pointList.Add(firstPt)
 
-        ' The shared cursor never begins before the range start.
+        ' The shared cursor never begins before the range start, except in RawStart mode,
+        ' which scans from source row 0.
         beforeGoalSrcIdx = eps.StartAIndex
         If beforeGoalSrcIdx < range.GhostStartIndex Then
             beforeGoalSrcIdx = range.GhostStartIndex
+        End If
+        If startMode = E_GHOST_START_MODE.RawStart Then
+            beforeGoalSrcIdx = 0
         End If
 
         stageName = "Building Ghost Sequence"
@@ -4067,7 +4071,7 @@ startMode)
 
     ''' <summary>
     ''' DistanceM and ElapsedSec are measured from the start row and clamped at 0. DDIF is the
-    ''' base row distance minus the ghost point distance.
+    ''' base distance from its start minus the ghost distance from its start.
     ''' </summary>
     Private Function BuildGhostDiffChartRowCore(ByVal baseLvw As ListView,
                                         ByVal tr As T_GHOST_TRACK,
@@ -4098,7 +4102,7 @@ startMode)
             row.ElapsedSec = 0
         End If
 
-        row.DDIF = baseRow.Distance - pt.Distance
+        row.DDIF = row.DistanceM - Math.Max(0, pt.Distance - tr.GhostStartDistance)
         row.TDIF = pt.TimeDiffSeconds
         ' When the distance-matched difference is unusable, the gap in elapsed times is used
         ' instead.
