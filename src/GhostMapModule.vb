@@ -433,7 +433,9 @@ Public Module GhostMapModule
             If ovl.Markers(i) Is Nothing Then Continue For
             ' Markers whose Tag is not a string never match here.
             If String.Equals(TryCast(ovl.Markers(i).Tag, String), markerId, StringComparison.Ordinal) Then
+                Dim oldMarker As GMapMarker = ovl.Markers(i)
                 ovl.Markers.RemoveAt(i)
+                oldMarker.Dispose()
             End If
         Next
 
@@ -451,7 +453,9 @@ Public Module GhostMapModule
 
         '--- 画像ファイルから作成するパターン
         If pinPath <> "" AndAlso File.Exists(pinPath) Then
-            bmp = DirectCast(Image.FromFile(pinPath), Bitmap)
+            Using img As Image = Image.FromFile(pinPath)
+                bmp = New Bitmap(img)
+            End Using
         End If
 
         '--- ファイルが存在しない場合のパターン

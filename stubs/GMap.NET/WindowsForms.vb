@@ -319,6 +319,7 @@ Namespace GMap.NET.WindowsForms
     ''' paints or hit-tests; LocalArea is LocalPosition with Size. Subclasses draw in OnRender.
     ''' </summary>
     Public MustInherit Class GMapMarker
+        Implements IDisposable
         Friend _overlay As GMapOverlay
 
         Protected Sub New(pos As PointLatLng)
@@ -348,6 +349,9 @@ Namespace GMap.NET.WindowsForms
         End Property
 
         Public Overridable Sub OnRender(g As Graphics)
+        End Sub
+
+        Public Overridable Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
@@ -425,6 +429,11 @@ Namespace GMap.NET.WindowsForms.Markers
             _bmp = bmp
             If bmp IsNot Nothing Then Size = bmp.Size
             Offset = New Point(-Size.Width \ 2, -Size.Height)
+        End Sub
+
+        ''' <summary>Releases the marker's bitmap.</summary>
+        Public Overrides Sub Dispose()
+            If _bmp IsNot Nothing Then _bmp.Dispose()
         End Sub
 
         Public Overrides Sub OnRender(g As Graphics)
