@@ -1168,7 +1168,9 @@ Public Module GpxFileIO
                             End If
                             ' ToUniversalTime leaves Kind Utc values unchanged, but treats Local
                             ' and Unspecified values as local time and shifts them.
-                            writer.WriteElementString("time", r.TimeUtc.ToUniversalTime().ToString("yyyy-MM-dd'T'HH:mm:ss.fff'Z'", Globalization.CultureInfo.InvariantCulture))
+                            If r.TimeUtc <> DateTime.MinValue Then
+                                writer.WriteElementString("time", r.TimeUtc.ToUniversalTime().ToString("yyyy-MM-dd'T'HH:mm:ss.fff'Z'", Globalization.CultureInfo.InvariantCulture))
+                            End If
                             'Label
                             If Not String.IsNullOrEmpty(r.Label) Then
                                 writer.WriteElementString("name", r.Label)
@@ -1508,6 +1510,7 @@ Public Module GpxFileIO
         updateRowItem.Distance = derivedItem.Distance
         updateRowItem.Speed = derivedItem.Speed
         updateRowItem.Heading = derivedItem.Heading
+        updateRowItem.HeadingDeg = derivedItem.HeadingDeg
 
         'Slope専用パス
         Dim isHead As Boolean = False
@@ -1651,9 +1654,11 @@ Public Module GpxFileIO
     Public Function LoadTrackRowsForGhost(filePath As String, Optional limit As Integer = -1) As List(Of frmMain.T_GPX_LISTITEM)
         Dim rows As New List(Of frmMain.T_GPX_LISTITEM)()
         If filePath = "" OrElse Not IO.File.Exists(filePath) Then Return rows
-        ' Unlike LoadGpxToListView, this path does not back up GpxMeta.Load, which LoadGpxToDto
-        ' replaces on success.
+        ' Like LoadGpxToListView, this path backs up GpxMeta.Load, which LoadGpxToDto
+        ' replaces on success, and restores it afterwards.
+        Dim metaBackup As GpxMeta.T_GPX_META = GpxMeta.Load
         Dim dto As GpxFileDto = LoadGpxToDto(filePath, limit, "MAP")
+        GpxMeta.Load = metaBackup
         If dto Is Nothing Then Return rows
         rows = GpxDtoToDomainRows(dto, "MAP")
         If rows Is Nothing Then Return New List(Of frmMain.T_GPX_LISTITEM)
