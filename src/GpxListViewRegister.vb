@@ -86,7 +86,7 @@ Module GpxListViewRegister
             ' Rows are created without a No, so the caller renumbers afterwards.
             Dim lvi = CreateItem(items(i), NO_NUMBER, Globals.myTimeZone)
             lv.Items.Insert(insertAt + i, lvi)
-            ProgressHub.PROGRESS_UPDATEEX(i, items.Count, prgText)
+            ProgressHub.PROGRESS_UPDATEEX(i + 1, items.Count, prgText)
         Next
     End Sub
 
