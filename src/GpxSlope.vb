@@ -395,7 +395,7 @@ Module GpxSlope
             ' refIdx never falls below idx. When the very first gap is a rest, dist stays 0, that
             ' run's slope is 0 and the walk moves on by one row.
             Dim refIdx As Integer = Math.Max(j - 1, idx)
-            Dim endElev = rows(refIdx).Elevation
+            Dim endElev = rows(If(dist >= segmentMeters, j, refIdx)).Elevation
             Dim slope As Double = 0
             If dist > 0 Then
                 slope = (endElev - startElev) / dist * 100.0
