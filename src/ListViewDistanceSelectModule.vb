@@ -337,11 +337,13 @@ Public Module ListViewDistanceSelectModule
 
         If src Is Nothing Then Return False
 
-        ' Current culture is tried first and invariant culture only if that fails. AllowExponent
-        ' lets "1e3" parse as 1000.
-        Dim strTmp As String = Convert.ToString(src, CultureInfo.CurrentCulture)
+        ' Invariant culture without group separators is tried first, then current culture, then
+        ' invariant culture with group separators. AllowExponent lets "1e3" parse as 1000.
+        Dim strTmp As String = Convert.ToString(src, CultureInfo.InvariantCulture)
         ' An empty or whitespace value is not treated as a distance.
         If String.IsNullOrWhiteSpace(strTmp) Then Return False
+
+        If Decimal.TryParse(strTmp, NumberStyles.Float, CultureInfo.InvariantCulture, value) Then Return True
 
         If Decimal.TryParse(
             strTmp,
