@@ -317,8 +317,8 @@ Module ListViewUtils
             RemoveHandler lv.DragLeave, AddressOf __OnDragLeave
             RemoveHandler lv.DragDrop, AddressOf __OnDragDrop
         Finally
-            If __dndMap.ContainsKey(lv) Then __dndMap.Remove(lv)
             __HideInsertionLine(lv)
+            If __dndMap.ContainsKey(lv) Then __dndMap.Remove(lv)
         End Try
     End Sub
 
@@ -332,7 +332,10 @@ Module ListViewUtils
         st.DragIndices.Clear()
 
         ' multi-select drag
-        If lv.SelectedIndices Is Nothing OrElse lv.SelectedIndices.Count = 0 Then Exit Sub
+        If lv.SelectedIndices Is Nothing OrElse lv.SelectedIndices.Count = 0 Then
+            st.DragSource = Nothing
+            Exit Sub
+        End If
         For Each i As Integer In lv.SelectedIndices
             st.DragIndices.Add(i)
         Next
@@ -344,6 +347,7 @@ Module ListViewUtils
         dobj.SetData(__DND_FMT, st.DragIndices.ToArray())
         ' DoDragDrop returns only after the drag ends. The payload is the sorted index array.
         lv.DoDragDrop(dobj, DragDropEffects.Move)
+        st.DragSource = Nothing
     End Sub
 
     Private Sub __OnDragEnter(sender As Object, e As DragEventArgs)
@@ -433,9 +437,10 @@ Module ListViewUtils
         st.LastInsertionY = Integer.MinValue
         st.LastInsertionIndex = -1
 
-        ' The drop is ignored unless the payload carries this module's row-index format and
-        ' reordering is enabled.
+        ' The drop is ignored unless the payload carries this module's row-index format, the drag
+        ' started in this list, and reordering is enabled.
         If e.Data Is Nothing OrElse Not e.Data.GetDataPresent(__DND_FMT) OrElse Not st.EnableReorder Then Exit Sub
+        If st.DragSource IsNot lv Then Exit Sub
 
         ' retrieve index array and validate
         Dim srcArr = DirectCast(e.Data.GetData(__DND_FMT), Integer())
