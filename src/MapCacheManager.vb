@@ -52,6 +52,8 @@ Public Module MapCacheManager
                             ' A failed delete, such as on a locked file, is ignored and the
                             ' cache file stays as it is.
                             IO.File.Delete(dbPath)
+                            ' 削除後に空のキャッシュを作り直して再登録する
+                            InitMapCache(dir)
                         Catch
                         End Try
                     End If
