@@ -817,6 +817,9 @@ Public Module MapEditJsonIO
         If tok Is Nothing Then
             Return ""
         End If
+        If tok.Type = JTokenType.Float OrElse tok.Type = JTokenType.Integer Then
+            Return DirectCast(tok, JValue).ToString(CultureInfo.InvariantCulture)
+        End If
         Return tok.ToString
     End Function
     ''' <summary>
@@ -1018,6 +1021,9 @@ Public Module MapEditJsonIO
     Private Function ReadStrByCol(o As JObject, idx As Integer) As String
         Dim key As String = ColName(idx)
         Dim tok = o(key)
+        If tok IsNot Nothing AndAlso (tok.Type = JTokenType.Float OrElse tok.Type = JTokenType.Integer) Then
+            Return DirectCast(tok, JValue).ToString(CultureInfo.InvariantCulture)
+        End If
         Return If(tok IsNot Nothing, tok.ToString, "")
     End Function
 
