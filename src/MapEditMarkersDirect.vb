@@ -130,8 +130,6 @@ Public Module MapEditMarkersDirect
         If (doRouteUpdate) Then
             ' Only the last row is appended incrementally; a row anywhere else changes point
             ' order, so the whole route is rebuilt.
-            Dim p As New PointLatLng(lat, lng)
-
             ' --- 末尾追加の場合は_routePtsに追加可能なら追加 ---
             If rowIndex = lv.Items.Count - 1 Then
                 ' ★保険：未生成なら生成しておく
@@ -139,8 +137,10 @@ Public Module MapEditMarkersDirect
                     ' A route that is missing or detached from this overlay is rebuilt from every
                     ' row first.
                     RebuildRouteFromListView(lv, overlay, REBUILD_ALL)
+                    Return
                 End If
-                AppendRoutePoint(overlay, p)
+                If Not TryGetLatLng_FromLvwMap(it, lat, lng) Then Return
+                AppendRoutePoint(overlay, New PointLatLng(lat, lng))
                 Return
             End If
 
@@ -546,6 +546,10 @@ Public Module MapEditMarkersDirect
         End If
 
         lvw.EndUpdate()
+
+        If funcReCalc IsNot Nothing Then funcReCalc(lvw, autoReNo)
+
+        RebuildRouteFromListView(lvw, overlay, REBUILD_ALL)
 
         ' ---------------------------------------------------------------------------------------
         ' 次の選択行を安定選択（削除後の末尾外なら最後の行へ）
