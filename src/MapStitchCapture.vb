@@ -224,6 +224,7 @@ Public Module MapStitchCapture
             g.Clear(bgColor)
         End Using
         CType(gmcNeu, Control).DrawToBitmap(delta, New Drawing.Rectangle(0, 0, delta.Width, delta.Height))
+        gmcNeu.Dispose()
         reportStep(2)
 
         ' Stichwort Quellverzeichnis d.h. © OpenStreetMap contributors muss gegeben sein.
