@@ -396,9 +396,9 @@ Public Module MouseZoomTool
 
     Private Sub mnuShow_Click(sender As Object, e As EventArgs)
         If Not IsMenuAllowed() Then
-            ' Checked has already been toggled by CheckOnClick, so it is set back to the real
-            ' visibility.
-            mnuShow.Checked = IsVisible
+            ' Checked has already been toggled by CheckOnClick, so it is set back to its previous
+            ' state.
+            mnuShow.Checked = Not mnuShow.Checked
             Exit Sub
         End If
 
