@@ -138,9 +138,10 @@ Public Module PhotoPreviewController
         If meta Is Nothing Then Return String.Empty
 
         Dim sbText As String = ""
-        If meta.HasShootTime Then sbText &= vbCrLf & "Time : " & meta.ShootTimeLocal.ToString("yyyy-MM-dd HH:mm:ss.fff")
+        If meta.HasShootTime Then sbText &= "Time : " & meta.ShootTimeLocal.ToString("yyyy-MM-dd HH:mm:ss.fff")
         If meta.HasGps Then
-            sbText &= vbCrLf & "Lat  : " & meta.Latitude.ToString("F10")
+            If Not sbText = "" Then sbText &= vbCrLf
+            sbText &= "Lat  : " & meta.Latitude.ToString("F10")
             sbText &= vbCrLf & "Lon  : " & meta.Longitude.ToString("F10")
         End If
         If meta.HasHeading Then
