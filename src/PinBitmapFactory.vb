@@ -83,6 +83,7 @@ Public Module PinBitmapFactory
                     Dim emSize As Single = 100.0F
                     Dim sf As StringFormat = StringFormat.GenericTypographic()
                     gp.AddString("➜", fam, System.Drawing.FontStyle.Regular, emSize, New Point(0, 0), sf)
+                    sf.Dispose()
 
                     ' バウンディング
                     Dim gb As RectangleF = gp.GetBounds()
@@ -116,6 +117,7 @@ Public Module PinBitmapFactory
 
                     ' 変換を適用してから描画
                     gp.Transform(tM)
+                    tM.Dispose()
 
                     ' The stroke is drawn before the white fill, so the fill covers the inner half
                     ' of the outline. The pen is at least 1 px wide.
