@@ -31,6 +31,8 @@ Public Module QrPopupModule
         qrForm.Controls.Add(picBox)
         ' This blocks until Escape or a click closes the form.
         qrForm.ShowDialog()
+        qrForm.Dispose()
+        qrImage.Dispose()
     End Sub
 
     Private Function MakeQrCustom(text As String, size As Integer, iconMode As Integer, centerText As String) As Image
@@ -60,10 +62,12 @@ Public Module QrPopupModule
                 ' 白背景を描いてからテキスト
                 g.FillRectangle(Brushes.White, CSng(x - 4), CSng(y - 4), textSize.Width + 8.0F, textSize.Height + 8.0F)
                 g.DrawString(centerText, font, Brushes.Black, CSng(x), CSng(y))
+                font.Dispose()
                 Return barcodeBitmap
             ElseIf iconMode = 1 Then
                 ' アプリアイコンを中央に描画
-                Dim appIcon As Image = Icon.ExtractAssociatedIcon(Application.ExecutablePath).ToBitmap()
+                Dim assocIcon As Icon = Icon.ExtractAssociatedIcon(Application.ExecutablePath)
+                Dim appIcon As Image = assocIcon.ToBitmap()
                 ' The icon takes a quarter of the side. For size 300 it is 75 px at x = y = 112,
                 ' on an 83 px white patch starting at 108.
                 Dim iconSize As Integer = CInt(size * 0.25)
@@ -71,6 +75,8 @@ Public Module QrPopupModule
                 Dim y As Integer = (size - iconSize) \ 2
                 g.FillRectangle(Brushes.White, x - 4, y - 4, iconSize + 8, iconSize + 8)
                 g.DrawImage(appIcon, x, y, iconSize, iconSize)
+                appIcon.Dispose()
+                assocIcon.Dispose()
             End If
         End Using
         Return barcodeBitmap
