@@ -176,9 +176,9 @@ Friend Class StatsExtListView : Inherits ListView
 
         group.mask = LVGF_GROUPID
 
-        ' The setter takes a group id, not an index, so the id is read first. A result of -1
+        ' The setter takes a group id, not an index, so the id is read first. A result of zero
         ' means the group could not be read.
-        If SendMessageGroup(Handle, LVM_GETGROUPINFOBYINDEX, New IntPtr(groupIndex), group) = New IntPtr(-1) Then
+        If SendMessageGroup(Handle, LVM_GETGROUPINFOBYINDEX, New IntPtr(groupIndex), group) = IntPtr.Zero Then
             Return
         End If
 
