@@ -120,6 +120,14 @@ Partial Public Class frmFindGPX
 
     ' 検索
     Private Sub btnFind_Click(sender As Object, e As EventArgs) Handles btnFind.Click
+        If TargetListView IsNot Nothing AndAlso TargetListView.Items.Count > 0 AndAlso currentUnit IsNot Nothing Then
+            Dim msg As String = ""
+            If Not currentUnit.ValidateInputs(msg) Then
+                If String.IsNullOrEmpty(msg) Then msg = "Invalid parameters."
+                CM.InfoMsg(msg, "")
+                Return
+            End If
+        End If
         If highlightEnabled Then
             ' This rescans and recolors all rows on every click. It clears colors but not the
             ' selection, so GoFind still continues after the selected row.
