@@ -110,9 +110,9 @@ Public Class frmInput
     ''' Get the integer value selected by the user.
     ''' </summary>
     Private Function GetIntegerValue() As Integer
-        ' Min and max came from Integer, so the value fits Int32. ToInt32 drops any fraction
-        ' toward zero.
-        Return Decimal.ToInt32(nudInput.Value)
+        ' Min and max came from Integer, so the value fits Int32. Any fraction is rounded the
+        ' same way the box displays it.
+        Return Decimal.ToInt32(Decimal.Round(nudInput.Value, 0, MidpointRounding.AwayFromZero))
     End Function
 
     ''' <summary>
@@ -215,7 +215,8 @@ Public Class frmInput
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
         ' Enter and Escape are caught here so they act even while the number box has focus.
-        If keyData = Keys.Enter Then
+        ' Enter on a focused button is left to that button.
+        If keyData = Keys.Enter AndAlso Not TypeOf ActiveControl Is IButtonControl Then
             DialogResult = Windows.Forms.DialogResult.OK
             Me.Close()
             Return True
