@@ -57,9 +57,9 @@ Partial Public Class frmMain
 
     End Sub
     Public Sub UpdateTotalTime(time As TimeSpan)
-        ' The "hh" format shows only the hours part and drops days. Example: 25 hours shows as
-        ' "01:00:00".
-        stpSlope.Text = "Time: " & time.ToString("hh\:mm\:ss")
+        ' Hours are the total hours, so days are included. Example: 25 hours shows as
+        ' "25:00:00".
+        stpSlope.Text = "Time: " & String.Format("{0:00}:{1:mm\:ss}", Math.Floor(time.TotalHours), time)
     End Sub
     Public Sub ProgressBarUpdate(ByVal value As Integer)
         If stpBar IsNot Nothing Then
