@@ -776,10 +776,8 @@ Partial Public Class frmMain
                     End If
                 End If
             End Using
-            CM.ErrMsg("Invalid GPX file." & vbCrLf & path, "")
 
         Catch ex As Exception
-            CM.ErrMsg("Invalid GPX file." & vbCrLf & path, "")
         End Try
 
         Return False
@@ -1052,6 +1050,10 @@ Partial Public Class frmMain
                     walkForm.RequestPhotoDelay()
                 End If
                 LapStopwatch.SW_LAP("PHOTO")
+            End If
+
+            If source = SyncSource.PINONLY Then
+                Exit Try
             End If
 
             '--------------------------------------------------
