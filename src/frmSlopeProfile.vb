@@ -111,6 +111,9 @@ Public Class frmSlopeProfile
     'Holds grade-band color thresholds.
     Private Shared ReadOnly GRADE_BAND_RULES As T_GRADE_BAND_RULE() = CreateGradeBandRules()
 
+    'Holds the fonts created for the chart by this form.
+    Private _chartFonts As New List(Of Font)
+
     Private Sub frmSegmentProfile_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         'フォームの初期化。
         InitSegmentProfileChart()
@@ -170,6 +173,7 @@ Public Class frmSlopeProfile
         ChtSegmentProfile.Series.Clear()
         ChtSegmentProfile.Legends.Clear()
         ChtSegmentProfile.Titles.Clear()
+        DisposeChartFonts(_chartFonts)
 
         '--------------------------------------------------------------------------------
         'Segment Profile (First)
@@ -321,14 +325,18 @@ Public Class frmSlopeProfile
         Dim axisFontSize As Single = DpiScaleModule.ScaleFontSizeByDpi(SEGMENT_PROFILE_AXIS_FONT_SIZE, dpi, 192)
         Dim messageFontSize As Single = DpiScaleModule.ScaleFontSizeByDpi(SEGMENT_PROFILE_MESSAGE_FONT_SIZE, dpi, 192)
 
+        'Keep the fonts being replaced.
+        Dim oldFonts As List(Of Font) = _chartFonts
+        _chartFonts = New List(Of Font)
+
         'Apply font size to chart axes.
         For Each area As ChartArea In ChtSegmentProfile.ChartAreas
-            area.AxisX.TitleFont = New Font("MS UI Gothic", axisFontSize, FontStyle.Regular)
-            area.AxisX.LabelStyle.Font = New Font("MS UI Gothic", axisFontSize, FontStyle.Regular)
-            area.AxisY.TitleFont = New Font("MS UI Gothic", axisFontSize, FontStyle.Regular)
-            area.AxisY.LabelStyle.Font = New Font("MS UI Gothic", axisFontSize, FontStyle.Regular)
-            area.AxisY2.TitleFont = New Font("MS UI Gothic", axisFontSize, FontStyle.Regular)
-            area.AxisY2.LabelStyle.Font = New Font("MS UI Gothic", axisFontSize, FontStyle.Regular)
+            area.AxisX.TitleFont = CreateChartFont(axisFontSize)
+            area.AxisX.LabelStyle.Font = CreateChartFont(axisFontSize)
+            area.AxisY.TitleFont = CreateChartFont(axisFontSize)
+            area.AxisY.LabelStyle.Font = CreateChartFont(axisFontSize)
+            area.AxisY2.TitleFont = CreateChartFont(axisFontSize)
+            area.AxisY2.LabelStyle.Font = CreateChartFont(axisFontSize)
         Next area
 
         'Apply font size to grade detail labels.
@@ -336,19 +344,37 @@ Public Class frmSlopeProfile
             ' Only the first series named SERIES_GRADE_LABEL is updated, and at most one is ever
             ' added per draw.
             If (series.Name = SERIES_GRADE_LABEL) Then
-                series.Font = New Font("MS UI Gothic", axisFontSize, FontStyle.Regular)
+                series.Font = CreateChartFont(axisFontSize)
                 Exit For
             End If
         Next series
 
         'Apply font size to message titles.
         For Each title As Title In ChtSegmentProfile.Titles
-            title.Font = New Font("MS UI Gothic", messageFontSize, FontStyle.Regular)
+            title.Font = CreateChartFont(messageFontSize)
         Next title
+
+        'Release the replaced fonts.
+        DisposeChartFonts(oldFonts)
 
         'Trigger repaint.
         ChtSegmentProfile.Invalidate()
 
+    End Sub
+
+    'Create a chart font owned by this form.
+    Private Function CreateChartFont(ByVal size As Single) As Font
+        Dim chartFont As New Font("MS UI Gothic", size, FontStyle.Regular)
+        _chartFonts.Add(chartFont)
+        Return chartFont
+    End Function
+
+    'Release the given chart fonts.
+    Private Sub DisposeChartFonts(ByVal chartFonts As List(Of Font))
+        For Each chartFont As Font In chartFonts
+            chartFont.Dispose()
+        Next chartFont
+        chartFonts.Clear()
     End Sub
 
     '図全体の配置を設定する。
@@ -432,14 +458,18 @@ Public Class frmSlopeProfile
             innerPlotHeightPx = SEGMENT_PROFILE_OUTER_BOTTOM_PX
         End If
 
+        'Keep the inner margins and plot within the chart area.
+        Dim innerAreaWidthPx As Double = Math.Max(segmentAreaWidthPx, innerLeftPx + innerPlotWidthPx + innerRightPx)
+        Dim innerAreaHeightPx As Double = Math.Max(segmentAreaHeightPx, innerTopPx + innerPlotHeightPx + innerBottomPx)
+
         'Convert pixel sizes into inner-plot ratios.
-        Dim innerPlotLeftRate As Single = CType(innerLeftPx / segmentAreaWidthPx * 100, Single)
+        Dim innerPlotLeftRate As Single = CType(innerLeftPx / innerAreaWidthPx * 100, Single)
         ' InnerPlotPosition is in percent of its own chart area, not of the control, so the
         ' divisor is the area size. Example: 800 px at scale 0.5 gives an area width of 782 px and
         ' an inner left of 60 / 782, which is 7.67 %.
-        Dim innerPlotWidthRate As Single = CType(innerPlotWidthPx / segmentAreaWidthPx * 100, Single)
-        Dim innerPlotTopRate As Single = CType(innerTopPx / segmentAreaHeightPx * 100, Single)
-        Dim innerPlotHeightRate As Single = CType(innerPlotHeightPx / segmentAreaHeightPx * 100, Single)
+        Dim innerPlotWidthRate As Single = CType(innerPlotWidthPx / innerAreaWidthPx * 100, Single)
+        Dim innerPlotTopRate As Single = CType(innerTopPx / innerAreaHeightPx * 100, Single)
+        Dim innerPlotHeightRate As Single = CType(innerPlotHeightPx / innerAreaHeightPx * 100, Single)
 
         '--------------------------------------------------------------------------------
         'Apply the Segment Profile frame.
@@ -650,7 +680,7 @@ Public Class frmSlopeProfile
             dpi = 192
         End If
         Dim messageFontSize As Single = DpiScaleModule.ScaleFontSizeByDpi(SEGMENT_PROFILE_MESSAGE_FONT_SIZE, dpi, 192)
-        title.Font = New Font("MS UI Gothic", messageFontSize, FontStyle.Regular)
+        title.Font = CreateChartFont(messageFontSize)
 
         ChtSegmentProfile.Titles.Add(title)
 
@@ -1251,6 +1281,7 @@ Public Class frmSlopeProfile
         gradeBand.Font = New Font(gradeArea.AxisX.LabelStyle.Font.FontFamily,
                               gradeArea.AxisX.LabelStyle.Font.Size,
                               FontStyle.Regular)
+        _chartFonts.Add(gradeBand.Font)
         ' Smart labels are off so labels are not moved away from their band centres.
         gradeBand.SmartLabelStyle.Enabled = False
 
