@@ -148,7 +148,7 @@ Public Class frmWalk
 
         chkStreetView.Checked = Me.UseStreetView
 
-        PanelViewChange(False)
+        PanelViewChange(chkStreetView.Checked)
 
     End Sub
 
@@ -279,7 +279,7 @@ Public Class frmWalk
             isPlaying = True
             SetPlayingUI(True)
 
-            PlaybackTickCore()
+            If UseStreetView Then PlaybackTickCore()
 
             If Not UseStreetView Then
                 CM.DebOut("[WLK][STV]][MAP]ONLY", &H40000000UI)
@@ -417,7 +417,9 @@ Public Class frmWalk
         Me.chkStreetView.Checked = flgSV
         If Me.isPlaying = False Then
             Me.SetPlayModeCtrl(PLAY_MANUAL)
-            Me.InzPlay(False)
+            Me.InzPlay(Me.chkPlayMan.Checked)
+        Else
+            Me.ManualTick()
         End If
 
     End Sub
