@@ -625,6 +625,7 @@ Public Module MapMarkerManager
                         'パスとして文字列を追加
                         Dim sf As New StringFormat(StringFormat.GenericTypographic)
                         gp.AddString("➜", fam, 0, fontEm, New Point(0, 0), sf)
+                        sf.Dispose()
 
                         '文字コマンド全体のBounds取得
                         Dim b As RectangleF = gp.GetBounds()
@@ -653,6 +654,7 @@ Public Module MapMarkerManager
 
                         '行列をパスに適用
                         gp.Transform(m)
+                        m.Dispose()
 
                         '枠
                         Using pen As New Pen(Color.Black, Math.Max(1.0F, lineWidth + 1.0F))
