@@ -92,6 +92,11 @@ Public Class GpxFileTests
             f.OpenFileGpx(sel, 3, 1, 1)
             Assert.Equal(2, f.lvwGpx.Items.Count)
             Assert.Equal(120, Rows(f)(0).HR)   ' extended keeps HR
+
+            ' A point read without a time is saved without one.
+            f.OpenFileGpx(WriteTemp(TrackGpx().Replace("<time>2024-01-01T00:01:00Z</time>", ""), ".gpx"), 3, 1, 1)
+            f.SaveFileAs(all, 0, Globals.FILE_SAVE_GPX)
+            Assert.DoesNotContain("<time>0001-", IO.File.ReadAllText(all))
         Finally
             f.Dispose()
         End Try

@@ -158,8 +158,9 @@ Public Class HandlerTests
             Dim w As frmWalk = f.walkForm
             w.ChangeStreetView(True)
             w.chkWalkSTVReverse.Checked = True   ' Reverse View
-            w.InzPlay(frmWalk.PLAY_MANUAL)   ' shows row 0
-            w.ManualTick()                   ' steps to row 1
+            w.chkPlayMan.Checked = True
+            w.btnPlay.PerformClick()   ' shows row 0
+            w.btnPlay.PerformClick()   ' steps to row 1
             Application.DoEvents()
 
             Dim pt = DirectCast(f.lvwGpx.Items(1).Tag, frmMain.T_GPX_LISTITEM)
@@ -169,6 +170,14 @@ Public Class HandlerTests
             Dim first, last As Integer
             Assert.True(w.GetStatsWalkRange(first, last))
             Assert.Equal({0, 1}, {first, last})
+            w.StopPlayback()
+
+            ' Map only, timed: Play shows the start row, the selected one, and waits before the next.
+            w.ChangeStreetView(False)
+            w.chkPlayMan.Checked = False
+            w.btnPlay.PerformClick()
+            Application.DoEvents()
+            Assert.Equal(1, f.lvwGpx.SelectedIndices(0))
             w.StopPlayback()
         Finally
             f.Dispose()

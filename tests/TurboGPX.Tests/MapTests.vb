@@ -140,12 +140,14 @@ Public Class MapTests
                                                                  End Sub)
             Assert.EndsWith("Error", boxes.Single())
 
-            m.txtGhostFile.Text = WriteTemp(TrackGpx({50, 60, 70, 80}), ".gpx")   ' the same way at half the pace
+            Dim mainName As String = GpxMeta.Load.Meta_Name
+            m.txtGhostFile.Text = WriteTemp(TrackGpx({50, 60, 70, 80}, name:="Ghost"), ".gpx")   ' the same way at half the pace
             m.chkGhostTrack.Checked = True
             m.chkGhostMarker.Checked = True
             m.btnGhostGenerate.PerformClick()
             Dim ghost = m.ghostOverlay
             Assert.Equal(35.00135, ghost.Routes.Single(Function(r) r.IsVisible).Points.Max(Function(p) p.Lat), 6)
+            Assert.Equal(mainName, GpxMeta.Load.Meta_Name)   ' the ghost's metadata does not replace the track's
             f.lvwGpx.Items(2).Selected = True   ' 15 min in: the ghost is halfway between its points 2 and 3
             Pump(Function() Math.Abs(ghost.Markers.Single(Function(k) k.IsVisible).Position.Lat - 35.000675) < 0.000001)
             Assert.Equal(35.000675, ghost.Markers.Single(Function(k) k.IsVisible).Position.Lat, 6)

@@ -56,6 +56,16 @@ Public Class StatsOptionTests
             Assert.Equal("2024-01-01 00:01:00.000", f.lvwGpx.Items(1).SubItems(LVW_TIME).Text)
             Assert.Equal(1, f.prmSlope.idx)
             Assert.InRange(CType(f.lvwGpx.Items(1).Tag, frmMain.T_GPX_LISTITEM).Slope, 9.0, 11.0)   ' 5 m over ~50 m
+
+            ' Distance average over 100 m: 10 m up over the first two gaps.
+            WithModal(Sub() f.mnuFileOption.PerformClick(),
+                      Sub(box)
+                          Dim dlg = DirectCast(box, frmOption)
+                          dlg.cmbSlope.SelectedIndex = 3
+                          dlg.nudDistance.Value = 100
+                          dlg.btnOK.PerformClick()
+                      End Sub)
+            Assert.InRange(CType(f.lvwGpx.Items(0).Tag, frmMain.T_GPX_LISTITEM).Slope, 9.0, 11.0)
         Finally
             Globals.myTimeZone = oldTz
             f.Dispose()
