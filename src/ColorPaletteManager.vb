@@ -58,7 +58,7 @@ Public Module ColorPaletteManager
         Else
             colorCounter += 1
         End If
-        DebOut($"[COL][GET][{c}][{ColorTranslator.ToHtml(c)}][{c.Name}]", &H40000000UI)
+        DebOut($"[COL][GET][{c}][{ColorTranslator.ToHtml(c)}][{c.Name}]", CM.LVL_DEBUG)
 
         Return c
     End Function
@@ -104,7 +104,7 @@ Public Module ColorPaletteManager
         If warnText <> "" Then ErrMsg(warnText, "")
         ' The counter carries on and is taken modulo the new length.
         RouteMarkerPalette = palette
-        DebOut($"[COL][PLT][LOD][OK][FILE:{logPath}][CNT:{RouteMarkerPalette.Length}]", &H40000000UI)
+        DebOut($"[COL][PLT][LOD][OK][FILE:{logPath}][CNT:{RouteMarkerPalette.Length}]", CM.LVL_DEBUG)
 
         Return True
     End Function
@@ -180,7 +180,7 @@ Public Module ColorPaletteManager
             errText = "Failed to deserialize palette JSON" & vbCrLf &
                       "File: " & fullPath & vbCrLf &
                       ex.Message
-            DebOut($"[COL][PLT][LOD][ERR][FILE:{fullPath}][MSG:{ex.Message}]", &H40000000UI)
+            DebOut($"[COL][PLT][LOD][ERR][FILE:{fullPath}][MSG:{ex.Message}]", CM.LVL_DEBUG)
             Return False
         End Try
     End Function

@@ -116,12 +116,12 @@ Public Module ColorRuleJsonIO
             If rule.Bins IsNot Nothing Then
                 binsCount = rule.Bins.Count
             End If
-            DebOut($"[COL][JSN][LOD][FILE:{filePath}][NAME:{rule.Name}][COL:{rule.TargetColumn}][BINS:{binsCount}][FB:{rule.FallbackIndex}]", 1073741824UI)
+            DebOut($"[COL][JSN][LOD][FILE:{filePath}][NAME:{rule.Name}][COL:{rule.TargetColumn}][BINS:{binsCount}][FB:{rule.FallbackIndex}]", CM.LVL_DEBUG)
 
             rules.Add(rule)
         Next
 
-        DebOut($"[COL][JSN][LOA][DON][CNT:{rules.Count}]", 1073741824UI)
+        DebOut($"[COL][JSN][LOA][DON][CNT:{rules.Count}]", CM.LVL_DEBUG)
 
         Return rules
     End Function
@@ -203,7 +203,7 @@ Public Module ColorRuleJsonIO
             errText = "Failed to deserialize color rule JSON" & vbCrLf &
                       "File: " & jsonPath & vbCrLf &
                       ex.Message
-            DebOut($"[COL][JSN][LOD][ERR][FILE:{jsonPath}][MSG:{ex.Message}]", 1073741824UI)
+            DebOut($"[COL][JSN][LOD][ERR][FILE:{jsonPath}][MSG:{ex.Message}]", CM.LVL_DEBUG)
             Return False
         End Try
     End Function
@@ -798,7 +798,7 @@ Public Module ColorRuleJsonIO
         If rule IsNot Nothing AndAlso rule.Bins IsNot Nothing Then
             binsCount = rule.Bins.Count
         End If
-        DebOut($"[COL][JSN][LOD][FILE:{selectedPath}][NAME:{rule.Name}][COL:{rule.TargetColumn}][BINS:{binsCount}][FB:{rule.FallbackIndex}]", 1073741824UI)
+        DebOut($"[COL][JSN][LOD][FILE:{selectedPath}][NAME:{rule.Name}][COL:{rule.TargetColumn}][BINS:{binsCount}][FB:{rule.FallbackIndex}]", CM.LVL_DEBUG)
 
         Return rule
     End Function

@@ -82,18 +82,18 @@ Public Module ColorRuleManager
                 If rule.Bins IsNot Nothing Then binsAfter = rule.Bins.Count
 
                 '事前表示(補正の詳細は出していない)
-                DebOut($"[COL][JSN][LOD][FILE:{filePath}][NAME:{rule.Name}][COL:{rule.TargetColumn}][BINS:{binsAfter}][FB:{rule.FallbackIndex}]", &H40000000UI)
+                DebOut($"[COL][JSN][LOD][FILE:{filePath}][NAME:{rule.Name}][COL:{rule.TargetColumn}][BINS:{binsAfter}][FB:{rule.FallbackIndex}]", CM.LVL_DEBUG)
 
                 ' This only logs when there were more than COLOR_RULE_MAX bins. For example, 13
                 ' bins log NEW:10 SKIP:3.
-                If binsBefore > binsAfter Then DebOut($"[COL][JSN][BIN][TRN][RAW]:{binsBefore}][NEW:{binsAfter}][SKIP:{binsBefore - binsAfter}]", &H40000000UI) 'BINS補正報告
-                If fbBefore <> rule.FallbackIndex Then DebOut($"[COL][JSN][FB][CLA][RAW:{fbBefore}][NEW:{rule.FallbackIndex}]", &H40000000UI)                'FB補正報告
+                If binsBefore > binsAfter Then DebOut($"[COL][JSN][BIN][TRN][RAW]:{binsBefore}][NEW:{binsAfter}][SKIP:{binsBefore - binsAfter}]", CM.LVL_DEBUG) 'BINS補正報告
+                If fbBefore <> rule.FallbackIndex Then DebOut($"[COL][JSN][FB][CLA][RAW:{fbBefore}][NEW:{rule.FallbackIndex}]", CM.LVL_DEBUG)                'FB補正報告
 
                 result.Add(rule)
             End If
         Next
 
-        DebOut($"[COL][JSN][LOA][DON][CNT:{result.Count}]", &H40000000UI)
+        DebOut($"[COL][JSN][LOA][DON][CNT:{result.Count}]", CM.LVL_DEBUG)
 
         Return result
     End Function

@@ -596,7 +596,7 @@ Public Module DpiScaleModule
                 ' A fixed label that was never captured is logged and left at its current width
                 ' rather than scaled from an unknown base.
                 If Not fixedStatusSize.TryGetValue(label, info) Then
-                    CM.DebOut($"[DPI][STS][SCL][ERR][Name:{label.Name}][Base:NotCaptured]", 128UI)
+                    CM.DebOut($"[DPI][STS][SCL][ERR][Name:{label.Name}][Base:NotCaptured]", CM.LVL_ERR)
                     Continue For
                 End If
 
@@ -686,7 +686,7 @@ Public Module DpiScaleModule
             Return
         End If
 
-        CM.DebOut($"[DPI][CMS][APL][IN ][Name:{target.Name}][Dev:{GetDeviceDpi(target)}][Design:{designDpi}][Startup:{state.StartupDpi}][Applied:{state.AppliedDpi}][Img:{target.ImageScalingSize.Width}x{target.ImageScalingSize.Height}]", 1073741824UI)
+        CM.DebOut($"[DPI][CMS][APL][IN ][Name:{target.Name}][Dev:{GetDeviceDpi(target)}][Design:{designDpi}][Startup:{state.StartupDpi}][Applied:{state.AppliedDpi}][Img:{target.ImageScalingSize.Width}x{target.ImageScalingSize.Height}]", CM.LVL_DEBUG)
 
         ScaleToolStripImage(target, newDpi, designDpi)
         EnsureToolStripMenuItemCheckImageDpi(newDpi)
@@ -728,7 +728,7 @@ Public Module DpiScaleModule
         AttachToolStripDropDownDpiSync(target)
         target.PerformLayout()
 
-        CM.DebOut($"[DPI][CMS][APL][OUT][Name:{target.Name}][Dev:{GetDeviceDpi(target)}][Applied:{state.AppliedDpi}][Img:{target.ImageScalingSize.Width}x{target.ImageScalingSize.Height}][Client:{target.ClientSize.Width}x{target.ClientSize.Height}]", 1073741824UI)
+        CM.DebOut($"[DPI][CMS][APL][OUT][Name:{target.Name}][Dev:{GetDeviceDpi(target)}][Applied:{state.AppliedDpi}][Img:{target.ImageScalingSize.Width}x{target.ImageScalingSize.Height}][Client:{target.ClientSize.Width}x{target.ClientSize.Height}]", CM.LVL_DEBUG)
     End Sub
 
     Private Sub ContextMenuStrip_Opening_DpiSync(sender As Object,
@@ -893,17 +893,17 @@ Public Module DpiScaleModule
             {GetType(Integer), GetType(Integer)},
             Nothing)
         If rescaleMethod Is Nothing Then
-            CM.DebOut($"[DPI][TS][RSC][ERR][Name:{target.Name}][Method:NotFound]", 128UI)
+            CM.DebOut($"[DPI][TS][RSC][ERR][Name:{target.Name}][Method:NotFound]", CM.LVL_ERR)
             Return False
         End If
 
         Try
             rescaleMethod.Invoke(target, New Object() {oldDpi, newDpi})
             target.PerformLayout()
-            CM.DebOut($"[DPI][TS][RSC][Name:{target.Name}][Old:{oldDpi}][New:{newDpi}]", 1073741824UI)
+            CM.DebOut($"[DPI][TS][RSC][Name:{target.Name}][Old:{oldDpi}][New:{newDpi}]", CM.LVL_DEBUG)
             Return True
         Catch ex As Exception
-            CM.DebOut($"[DPI][TS][RSC][ERR][Name:{target.Name}][{ex.GetType().Name}:{ex.Message}]", 128UI)
+            CM.DebOut($"[DPI][TS][RSC][ERR][Name:{target.Name}][{ex.GetType().Name}:{ex.Message}]", CM.LVL_ERR)
             Return False
         End Try
     End Function
@@ -1012,7 +1012,7 @@ Public Module DpiScaleModule
     Public Function GetDPI(frm As Form) As Integer
         Dim dpi As Integer = GetDeviceDpi(frm)
 
-        CM.DebOut($"[DPI][Name:{frm.Name}][DPI:{dpi}]", 1073741824UI)
+        CM.DebOut($"[DPI][Name:{frm.Name}][DPI:{dpi}]", CM.LVL_DEBUG)
         Return dpi
     End Function
 

@@ -134,7 +134,7 @@ Public Module ElevationService
             Dim requestUrl As String = $"https://api.open-elevation.com/api/v1/lookup?locations={lat.ToString("G17", CultureInfo.InvariantCulture)},{lng.ToString("G17", CultureInfo.InvariantCulture)}"
             Using resp As HttpResponseMessage = Await http.GetAsync(requestUrl, HttpCompletionOption.ResponseHeadersRead, ct).ConfigureAwait(False)
                 If Not resp.IsSuccessStatusCode Then
-                    CM.DebOut("Open-Elevation HTTP error: " & CInt(resp.StatusCode).ToString() & " " & resp.ReasonPhrase, 128UI)
+                    CM.DebOut("Open-Elevation HTTP error: " & CInt(resp.StatusCode).ToString() & " " & resp.ReasonPhrase, CM.LVL_ERR)
                     Return Double.NaN
                 End If
                 Dim body As String = Await ReadJsonResponseLimitedAsync(resp, ct).ConfigureAwait(False)
@@ -159,7 +159,7 @@ Public Module ElevationService
         Catch ex As OperationCanceledException
             ' ignore
         Catch ex As Exception
-            CM.DebOut("Open-Elevation error: " & ex.Message, 128UI)
+            CM.DebOut("Open-Elevation error: " & ex.Message, CM.LVL_ERR)
         End Try
         Return Double.NaN
     End Function

@@ -119,7 +119,7 @@ Friend Module ElevationUpdater
             Dim res =
             Await UpdateElevationCoreAsync(lvw, ndx, provider, ct)
 
-            CM.DebOut(String.Format("[ELV][GET][MODE:{0}][IDX:{1}][OK:{2}]", provider, ndx, res), 1UI)
+            CM.DebOut(String.Format("[ELV][GET][MODE:{0}][IDX:{1}][OK:{2}]", provider, ndx, res), CM.LVL_INFO)
 
             ' Counts attempted rows, failed ones included, so progress reaches totStep unless
             ' cancelled.

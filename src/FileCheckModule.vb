@@ -126,12 +126,12 @@ Public Module FileCheckModule
         Dim archiveName As String = ""
 
         If String.IsNullOrWhiteSpace(filePath) Then
-            CM.DebOut($"[FCK][PAT][EMP][K:{CInt(fileKind)}]", &H40000000)
+            CM.DebOut($"[FCK][PAT][EMP][K:{CInt(fileKind)}]", CM.LVL_DEBUG)
             Return FailCheck(E_FILE_CHECK_ERROR.PATH_EMPTY)
         End If
 
         If Not File.Exists(filePath) Then
-            CM.DebOut($"[FCK][PAT][NFD][K:{CInt(fileKind)}][PATH:{filePath}]", &H40000000)
+            CM.DebOut($"[FCK][PAT][NFD][K:{CInt(fileKind)}][PATH:{filePath}]", CM.LVL_DEBUG)
             Return FailCheck(E_FILE_CHECK_ERROR.FILE_NOT_FOUND)
         End If
 
@@ -147,7 +147,7 @@ Public Module FileCheckModule
         ' The extension is checked before the file is opened, so a wrong type is rejected without
         ' any read.
         If Not IsAllowedExtension(ext, fileKind) Then
-            CM.DebOut($"[FCK][EXT][NG][K:{CInt(fileKind)}][EXT:{ext}][PATH:{filePath}]", &H40000000)
+            CM.DebOut($"[FCK][EXT][NG][K:{CInt(fileKind)}][EXT:{ext}][PATH:{filePath}]", CM.LVL_DEBUG)
             Return FailCheck(E_FILE_CHECK_ERROR.UNSUPPORTED_EXTENSION)
         End If
 
@@ -157,7 +157,7 @@ Public Module FileCheckModule
             ' The size is checked before any content is read, so the JSON parsers, which load the
             ' whole text, never see more than 4096 KB.
             If fi.Length <= 0 Then
-                CM.DebOut($"[FCK][LEN][ZER][K:{CInt(fileKind)}][PATH:{filePath}]", &H40000000)
+                CM.DebOut($"[FCK][LEN][ZER][K:{CInt(fileKind)}][PATH:{filePath}]", CM.LVL_DEBUG)
                 Return FailCheck(E_FILE_CHECK_ERROR.EMPTY_FILE)
             End If
 
@@ -165,7 +165,7 @@ Public Module FileCheckModule
             ' 1024 = 41,943,040 bytes; one byte more fails.
             Dim maxSizeKb As Long = GetMaxFileSizeKb(fileKind)
             If maxSizeKb > 0 AndAlso fi.Length > maxSizeKb * 1024 Then
-                CM.DebOut($"[FCK][LEN][MAX][K:{CInt(fileKind)}][LEN:{fi.Length}][MAXKB:{maxSizeKb}]", &H40000000)
+                CM.DebOut($"[FCK][LEN][MAX][K:{CInt(fileKind)}][LEN:{fi.Length}][MAXKB:{maxSizeKb}]", CM.LVL_DEBUG)
                 Return FailCheck(E_FILE_CHECK_ERROR.FILE_TOO_LARGE)
             End If
 
@@ -175,7 +175,7 @@ Public Module FileCheckModule
         Catch ex As Exception
             ' FileInfo.Length also throws if the file vanished after File.Exists, which is
             ' reported here as READ_FAILED.
-            CM.DebOut($"[FCK][RED][ERR][K:{CInt(fileKind)}][PATH:{filePath}][MSG:{ex.Message}]", &H40000000)
+            CM.DebOut($"[FCK][RED][ERR][K:{CInt(fileKind)}][PATH:{filePath}][MSG:{ex.Message}]", CM.LVL_DEBUG)
             Return FailCheck(E_FILE_CHECK_ERROR.READ_FAILED)
         End Try
 
@@ -183,14 +183,14 @@ Public Module FileCheckModule
         ' the specific "extract the file" message and not BINARY_FILE.
         archiveName = DetectArchiveName(head)
         If archiveName <> "" Then
-            CM.DebOut($"[FCK][ARC][{archiveName}][K:{CInt(fileKind)}][PATH:{filePath}]", &H40000000)
+            CM.DebOut($"[FCK][ARC][{archiveName}][K:{CInt(fileKind)}][PATH:{filePath}]", CM.LVL_DEBUG)
             Return FailCheck(E_FILE_CHECK_ERROR.COMPRESSED_FILE)
         End If
 
         ' Only text kinds are scanned, because image formats legitimately contain zero and control
         ' bytes.
         If IsTextFileKind(fileKind) AndAlso IsProbablyBinary(head) Then
-            CM.DebOut($"[FCK][BIN][TXT][K:{CInt(fileKind)}][PATH:{filePath}]", &H40000000)
+            CM.DebOut($"[FCK][BIN][TXT][K:{CInt(fileKind)}][PATH:{filePath}]", CM.LVL_DEBUG)
             Return FailCheck(E_FILE_CHECK_ERROR.BINARY_FILE)
         End If
 
@@ -211,7 +211,7 @@ Public Module FileCheckModule
                 Return CheckBitmapFile(filePath)
         End Select
 
-        CM.DebOut($"[FCK][KND][NG][K:{CInt(fileKind)}][PATH:{filePath}]", &H40000000)
+        CM.DebOut($"[FCK][KND][NG][K:{CInt(fileKind)}][PATH:{filePath}]", CM.LVL_DEBUG)
         Return FailCheck(E_FILE_CHECK_ERROR.UNSUPPORTED_EXTENSION)
     End Function
 
@@ -230,7 +230,7 @@ Public Module FileCheckModule
                         ' Only the first element, the root, is checked; nothing after it is read.
                         ' A missing version attribute matches neither version and fails.
                         If Not ValidateGpxHeader(xr.LocalName, xr.GetAttribute("version"), xr.NamespaceURI) Then
-                            CM.DebOut($"[FCK][GPX][HDR][NG][PATH:{filePath}]", &H40000000)
+                            CM.DebOut($"[FCK][GPX][HDR][NG][PATH:{filePath}]", CM.LVL_DEBUG)
                             Return FailCheck(E_FILE_CHECK_ERROR.INVALID_GPX)
                         End If
 
@@ -245,7 +245,7 @@ Public Module FileCheckModule
         Catch ex As Exception
             ' Any exception in a format check, including I/O errors, is reported as that kind's
             ' INVALID code, not READ_FAILED.
-            CM.DebOut($"[FCK][GPX][ERR][PATH:{filePath}][MSG:{ex.Message}]", &H40000000)
+            CM.DebOut($"[FCK][GPX][ERR][PATH:{filePath}][MSG:{ex.Message}]", CM.LVL_DEBUG)
             Return FailCheck(E_FILE_CHECK_ERROR.INVALID_GPX)
         End Try
     End Function
@@ -259,7 +259,7 @@ Public Module FileCheckModule
 
             Return OkCheck()
         Catch ex As Exception
-            CM.DebOut($"[FCK][JSON][ERR][PATH:{filePath}][MSG:{ex.Message}]", &H40000000)
+            CM.DebOut($"[FCK][JSON][ERR][PATH:{filePath}][MSG:{ex.Message}]", CM.LVL_DEBUG)
             Return FailCheck(E_FILE_CHECK_ERROR.INVALID_JSON)
         End Try
     End Function
@@ -276,17 +276,17 @@ Public Module FileCheckModule
                 root = doc.RootElement
 
                 If root.ValueKind <> JsonValueKind.Object Then
-                    CM.DebOut($"[FCK][GEO][ROOT][NG][PATH:{filePath}][KIND:{root.ValueKind.ToString()}]", &H40000000)
+                    CM.DebOut($"[FCK][GEO][ROOT][NG][PATH:{filePath}][KIND:{root.ValueKind.ToString()}]", CM.LVL_DEBUG)
                     Return FailCheck(E_FILE_CHECK_ERROR.INVALID_GEOJSON)
                 End If
 
                 If Not root.TryGetProperty("type", typeElement) Then
-                    CM.DebOut($"[FCK][GEO][TYP][MIS][PATH:{filePath}]", &H40000000)
+                    CM.DebOut($"[FCK][GEO][TYP][MIS][PATH:{filePath}]", CM.LVL_DEBUG)
                     Return FailCheck(E_FILE_CHECK_ERROR.INVALID_GEOJSON)
                 End If
 
                 If typeElement.ValueKind <> JsonValueKind.String Then
-                    CM.DebOut($"[FCK][GEO][TYP][KND][PATH:{filePath}][KIND:{typeElement.ValueKind.ToString()}]", &H40000000)
+                    CM.DebOut($"[FCK][GEO][TYP][KND][PATH:{filePath}][KIND:{typeElement.ValueKind.ToString()}]", CM.LVL_DEBUG)
                     Return FailCheck(E_FILE_CHECK_ERROR.INVALID_GEOJSON)
                 End If
 
@@ -294,13 +294,13 @@ Public Module FileCheckModule
             End Using
 
             If Not IsGeoJsonType(geoType) Then
-                CM.DebOut($"[FCK][GEO][TYP][NG][PATH:{filePath}][TYPE:{geoType}]", &H40000000)
+                CM.DebOut($"[FCK][GEO][TYP][NG][PATH:{filePath}][TYPE:{geoType}]", CM.LVL_DEBUG)
                 Return FailCheck(E_FILE_CHECK_ERROR.INVALID_GEOJSON)
             End If
 
             Return OkCheck()
         Catch ex As Exception
-            CM.DebOut($"[FCK][GEO][ERR][PATH:{filePath}][MSG:{ex.Message}]", &H40000000)
+            CM.DebOut($"[FCK][GEO][ERR][PATH:{filePath}][MSG:{ex.Message}]", CM.LVL_DEBUG)
             Return FailCheck(E_FILE_CHECK_ERROR.INVALID_GEOJSON)
         End Try
     End Function
@@ -310,13 +310,13 @@ Public Module FileCheckModule
             Dim head() As Byte = ReadHeadBytes(filePath, 8)
 
             If Not HasPngSignature(head) Then
-                CM.DebOut($"[FCK][PNG][SIG][NG][PATH:{filePath}]", &H40000000)
+                CM.DebOut($"[FCK][PNG][SIG][NG][PATH:{filePath}]", CM.LVL_DEBUG)
                 Return FailCheck(E_FILE_CHECK_ERROR.INVALID_PNG)
             End If
 
             Return OkCheck()
         Catch ex As Exception
-            CM.DebOut($"[FCK][PNG][ERR][PATH:{filePath}][MSG:{ex.Message}]", &H40000000)
+            CM.DebOut($"[FCK][PNG][ERR][PATH:{filePath}][MSG:{ex.Message}]", CM.LVL_DEBUG)
             Return FailCheck(E_FILE_CHECK_ERROR.INVALID_PNG)
         End Try
     End Function
@@ -346,7 +346,7 @@ Public Module FileCheckModule
                 fs.Dispose()
             End If
 
-            CM.DebOut($"[FCK][BMP][ERR][PATH:{filePath}][MSG:{ex.Message}]", &H40000000)
+            CM.DebOut($"[FCK][BMP][ERR][PATH:{filePath}][MSG:{ex.Message}]", CM.LVL_DEBUG)
             Return FailCheck(E_FILE_CHECK_ERROR.INVALID_BITMAP)
         End Try
     End Function

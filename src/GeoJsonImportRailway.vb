@@ -99,7 +99,7 @@ Public Module GeoJsonImportRailway
             result.FooterLabel = AppendText(result.FooterLabel, JoinStationNames(stationMap(trimmed.Count - 1)))
         End If
 
-        CM.DebOut($"[IMP][GEO][RAIL][TRIM:{trimMode}][DIST:{SnapDistanceM}][WRITE:{WriteMode}][START:{result.HeaderLabel}][END:{result.FooterLabel}]", 1073741824) '2^30
+        CM.DebOut($"[IMP][GEO][RAIL][TRIM:{trimMode}][DIST:{SnapDistanceM}][WRITE:{WriteMode}][START:{result.HeaderLabel}][END:{result.FooterLabel}]", CM.LVL_DEBUG) '2^30
 
         Return result
 

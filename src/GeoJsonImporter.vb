@@ -174,7 +174,7 @@ Public Module GeoJsonImporter
             result.Success = False
             result.AppJson = Nothing
             result.ErrorMessage = "Failed to import GeoJSON."
-            CM.DebOut($"[IMP][GEO][ERR][{ex.GetType().Name}][{ex.Message}]", &H40000000UI)
+            CM.DebOut($"[IMP][GEO][ERR][{ex.GetType().Name}][{ex.Message}]", CM.LVL_DEBUG)
             Return result
         Finally
             If progressStarted Then
@@ -232,15 +232,15 @@ Public Module GeoJsonImporter
             End If
         Catch ex As System.IO.IOException
             errorMessage = "Failed to read GeoJSON file."
-            CM.DebOut($"[IMP][GEO][IO][{ex.Message}]", &H40000000UI)
+            CM.DebOut($"[IMP][GEO][IO][{ex.Message}]", CM.LVL_DEBUG)
             Return False
         Catch ex As System.UnauthorizedAccessException
             errorMessage = "Failed to read GeoJSON file."
-            CM.DebOut($"[IMP][GEO][AUTH][{ex.Message}]", &H40000000UI)
+            CM.DebOut($"[IMP][GEO][AUTH][{ex.Message}]", CM.LVL_DEBUG)
             Return False
         Catch ex As Newtonsoft.Json.JsonException
             errorMessage = "Invalid GeoJSON format."
-            CM.DebOut($"[IMP][GEO][JSON][{ex.Message}]", &H40000000UI)
+            CM.DebOut($"[IMP][GEO][JSON][{ex.Message}]", CM.LVL_DEBUG)
             Return False
         End Try
 

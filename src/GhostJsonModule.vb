@@ -77,20 +77,20 @@ Public Module GhostJsonModule
         ' and message holds the reason.
         Dim data As T_GHOST_JSON_FILE = Nothing
 
-        DebOut("[GJS][FRM][STA][File:" & filePath & "]", &H40000000UI)
+        DebOut("[GJS][FRM][STA][File:" & filePath & "]", CM.LVL_DEBUG)
 
         If Not LoadGhostJsonFile(filePath, data, message) Then
-            DebOut("[GJS][FRM][NG ][Load][Msg:" & message & "]", &H40000000UI)
+            DebOut("[GJS][FRM][NG ][Load][Msg:" & message & "]", CM.LVL_DEBUG)
             Return False
         End If
 
         If Not ApplyGhostJsonToForm(frm, data, message) Then
-            DebOut("[GJS][FRM][NG ][Apply][Msg:" & message & "]", &H40000000UI)
+            DebOut("[GJS][FRM][NG ][Apply][Msg:" & message & "]", CM.LVL_DEBUG)
             Return False
         End If
 
         DebOut("[GJS][FRM][END][Ghosts:" _
-            & data.Ghosts.Count.ToString & "]", &H40000000UI)
+            & data.Ghosts.Count.ToString & "]", CM.LVL_DEBUG)
 
         Return True
 
@@ -105,19 +105,19 @@ Public Module GhostJsonModule
         ' Cleared up front so early failures return with data set to Nothing.
         data = Nothing
         message = ""
-        DebOut("[GJS][LOD][STA][File:" & filePath & "]", &H40000000UI)
+        DebOut("[GJS][LOD][STA][File:" & filePath & "]", CM.LVL_DEBUG)
 
         ' In VB, Nothing compares equal to "", so a Nothing path is caught here too.
         If filePath = "" Then
             message = "Ghost JSON file is not selected."
-            DebOut("[GJS][LOD][NG ][Reason=NoFile]", &H40000000UI)
+            DebOut("[GJS][LOD][NG ][Reason=NoFile]", CM.LVL_DEBUG)
             Return False
         End If
 
         ' File.Exists is also False for a directory path.
         If Not System.IO.File.Exists(filePath) Then
             message = "Ghost JSON file was not found. Check the file path."
-            DebOut("[GJS][LOD][NG ][Reason=NotFound][File:" & filePath & "]", &H40000000UI)
+            DebOut("[GJS][LOD][NG ][Reason=NotFound][File:" & filePath & "]", CM.LVL_DEBUG)
             Return False
         End If
 
@@ -133,14 +133,14 @@ Public Module GhostJsonModule
         Dim root As JObject
         Try
             jsonText = System.IO.File.ReadAllText(filePath, System.Text.Encoding.UTF8)
-            DebOut("[GJS][LOD][TXT][Len:" & jsonText.Length & "]", &H40000000UI)
+            DebOut("[GJS][LOD][TXT][Len:" & jsonText.Length & "]", CM.LVL_DEBUG)
             ' Throws when the text is not valid JSON or its root is not an object, such as an
             ' array; both cases give the same message.
             root = JObject.Parse(jsonText)
-            DebOut("[GJS][LOD][PAR][OK]", &H40000000UI)
+            DebOut("[GJS][LOD][PAR][OK]", CM.LVL_DEBUG)
         Catch ex As Exception
             message = "Could not load the ghost JSON file. Check the file format."
-            DebOut("[GJS][LOD][NG ][Reason=Parse][Msg:" & ex.Message & "]", &H40000000UI)
+            DebOut("[GJS][LOD][NG ][Reason=Parse][Msg:" & ex.Message & "]", CM.LVL_DEBUG)
             Return False
         End Try
 
@@ -151,13 +151,13 @@ Public Module GhostJsonModule
         data.FileType = ReadJsonString(root, "FileType", "")
         data.Version = ReadJsonInteger(root, "Version", 0)
         DebOut("[GJS][LOD][HDR][FileType:" & data.FileType & "]" _
-            & "[Version:" & data.Version.ToString & "]", &H40000000UI)
+            & "[Version:" & data.Version.ToString & "]", CM.LVL_DEBUG)
 
         ' Exact, case-sensitive match on the value.
         If data.FileType <> GHOST_JSON_FILETYPE Then
             message = "Invalid ghost JSON file type."
             DebOut("[GJS][LOD][NG ][Reason=FileType][Value:" & _
-                data.FileType & "]", &H40000000UI)
+                data.FileType & "]", CM.LVL_DEBUG)
             Return False
         End If
 
@@ -166,26 +166,26 @@ Public Module GhostJsonModule
         If data.Version <> GHOST_JSON_VERSION Then
             message = "Unsupported ghost JSON version."
             DebOut("[GJS][LOD][NG ][Reason=Version][Value:" & _
-                data.Version.ToString & "]", &H40000000UI)
+                data.Version.ToString & "]", CM.LVL_DEBUG)
             Return False
         End If
 
         If Not ReadGhostJsonSettings(root, data.Settings, message) Then
-            DebOut("[GJS][LOD][NG ][Reason=Settings][Msg:" & message & "]", &H40000000UI)
+            DebOut("[GJS][LOD][NG ][Reason=Settings][Msg:" & message & "]", CM.LVL_DEBUG)
             Return False
         End If
         If Not ReadGhostJsonGhosts(root, data.Ghosts, message) Then
-            DebOut("[GJS][LOD][NG ][Reason=Ghosts][Msg:" & message & "]", &H40000000UI)
+            DebOut("[GJS][LOD][NG ][Reason=Ghosts][Msg:" & message & "]", CM.LVL_DEBUG)
             Return False
         End If
 
         If Not ValidateGhostJson(data, message) Then
-            DebOut("[GJS][LOD][NG ][Reason=Validate][Msg:" & message & "]", &H40000000UI)
+            DebOut("[GJS][LOD][NG ][Reason=Validate][Msg:" & message & "]", CM.LVL_DEBUG)
             Return False
         End If
 
         DebOut("[GJS][LOD][END][Ghosts:" & data.Ghosts.Count.ToString & "]" _
-            & "[HudMask:" & data.Settings.HudMask.ToString & "]", &H40000000UI)
+            & "[HudMask:" & data.Settings.HudMask.ToString & "]", CM.LVL_DEBUG)
         Return True
     End Function
     ''' <summary>
@@ -196,23 +196,23 @@ Public Module GhostJsonModule
         data As T_GHOST_JSON_FILE, ByRef message As String) As Boolean
 
         message = ""
-        DebOut("[GJS][APP][STA]", &H40000000UI)
+        DebOut("[GJS][APP][STA]", CM.LVL_DEBUG)
 
         If frm Is Nothing Then
             message = "Map form is not ready."
-            DebOut("[GJS][APP][NG ][Reason=NoForm]", &H40000000UI)
+            DebOut("[GJS][APP][NG ][Reason=NoForm]", CM.LVL_DEBUG)
             Return False
         End If
 
         If data Is Nothing Then
             message = "Ghost JSON data is empty."
-            DebOut("[GJS][APP][NG ][Reason=NoData]", &H40000000UI)
+            DebOut("[GJS][APP][NG ][Reason=NoData]", CM.LVL_DEBUG)
             Return False
         End If
 
         If data.Ghosts Is Nothing OrElse data.Ghosts.Count <= 0 Then
             message = "Ghost JSON has no ghosts."
-            DebOut("[GJS][APP][NG ][Reason=NoGhost]", &H40000000UI)
+            DebOut("[GJS][APP][NG ][Reason=NoGhost]", CM.LVL_DEBUG)
             Return False
         End If
 
@@ -222,7 +222,7 @@ Public Module GhostJsonModule
         ghost = data.Ghosts(0)
         DebOut("[GJS][APP][GHT][Enabled:" & ghost.Enabled.ToString & "]" _
             & "[File:" & ghost.GpxFileName & "]" _
-            & "[Cursor:" & ghost.CursorFolder & "]", &H40000000UI)
+            & "[Cursor:" & ghost.CursorFolder & "]", CM.LVL_DEBUG)
         ' A disabled first ghost is still shown here, and ValidateGhostJson never checked its GPX
         ' path.
         frm.GhostJsonEnabled = ghost.Enabled
@@ -247,7 +247,7 @@ Public Module GhostJsonModule
         DebOut("[GJS][APP][PIN][Json:" & ghost.CursorOpacity.ToString & "]" _
             & "[UI:" & pinOpacity.ToString & "]" _
             & "[Min:" & frm.tbrGhostPin.Minimum.ToString & "]" _
-            & "[Max:" & frm.tbrGhostPin.Maximum.ToString & "]", &H40000000UI)
+            & "[Max:" & frm.tbrGhostPin.Maximum.ToString & "]", CM.LVL_DEBUG)
 
         frm.chkGhostMarker.Checked = ghost.ShowCursor
         frm.chkGhostTrack.Checked = ghost.ShowTrack
@@ -259,15 +259,15 @@ Public Module GhostJsonModule
             If data.Settings.HudPosition < frm.cmbGhostHUDPos.Items.Count Then
                 frm.cmbGhostHUDPos.SelectedIndex = data.Settings.HudPosition
                 DebOut("[GJS][APP][HUD][Pos:" & data.Settings.HudPosition.ToString & "]" _
-                    & "[Mask:" & data.Settings.HudMask.ToString & "]", &H40000000UI)
+                    & "[Mask:" & data.Settings.HudMask.ToString & "]", CM.LVL_DEBUG)
             Else
                 DebOut("[GJS][APP][HUD][Pos:" & data.Settings.HudPosition.ToString & "]" _
                     & "[Reason=OutOfRange]" _
-                    & "[Count:" & frm.cmbGhostHUDPos.Items.Count.ToString & "]", &H40000000UI)
+                    & "[Count:" & frm.cmbGhostHUDPos.Items.Count.ToString & "]", CM.LVL_DEBUG)
             End If
         Else
             DebOut("[GJS][APP][HUD][Pos:Skip]" _
-                & "[Mask:" & data.Settings.HudMask.ToString & "]", &H40000000UI)
+                & "[Mask:" & data.Settings.HudMask.ToString & "]", CM.LVL_DEBUG)
         End If
         ' The mask is applied even when the file has no Hud section or no known items, in which
         ' case 0 is passed.
@@ -284,7 +284,7 @@ Public Module GhostJsonModule
             & "[Cross:" & frm.chkGhostCross.Checked.ToString & "]" _
             & "[Track:" & frm.chkGhostTrack.Checked.ToString & "]" _
             & "[Marker:" & frm.chkGhostMarker.Checked.ToString & "]", _
-            &H40000000UI)
+            CM.LVL_DEBUG)
 
         Return True
     End Function
@@ -297,14 +297,14 @@ Public Module GhostJsonModule
         ' Settings is optional; its absence leaves all defaults, including disabled start and end
         ' lines.
         If settingsObj Is Nothing Then
-            DebOut("[GJS][SET][SKP][Reason=NoSettings]", &H40000000UI)
+            DebOut("[GJS][SET][SKP][Reason=NoSettings]", CM.LVL_DEBUG)
             Return True
         End If
 
         settings.UseRawStart = ReadJsonBoolean(settingsObj, "UseRawStart", False)
         settings.InterpolateCrossing = ReadJsonBoolean(settingsObj, "InterpolateCrossing", False)
         DebOut("[GJS][SET][VAL][Raw:" & settings.UseRawStart.ToString & "]" _
-            & "[Cross:" & settings.InterpolateCrossing.ToString & "]", &H40000000UI)
+            & "[Cross:" & settings.InterpolateCrossing.ToString & "]", CM.LVL_DEBUG)
 
         Dim hudObj As JObject
         hudObj = ReadJsonObject(settingsObj, "Hud")
@@ -314,9 +314,9 @@ Public Module GhostJsonModule
             settings.HudPosition = ReadHudPosition(hudObj, "Position", -1)
             settings.HudMask = ReadHudItems(hudObj)
             DebOut("[GJS][SET][HUD][Pos:" & settings.HudPosition.ToString & "]" _
-                & "[Mask:" & settings.HudMask.ToString & "]", &H40000000UI)
+                & "[Mask:" & settings.HudMask.ToString & "]", CM.LVL_DEBUG)
         Else
-            DebOut("[GJS][SET][HUD][SKP][Reason=NoHud]", &H40000000UI)
+            DebOut("[GJS][SET][HUD][SKP][Reason=NoHud]", CM.LVL_DEBUG)
         End If
 
         If Not ReadGhostJsonLine(settingsObj, "StartLine", settings.StartLine, message) Then
@@ -327,7 +327,7 @@ Public Module GhostJsonModule
         End If
         DebOut("[GJS][SET][END]" _
             & "[Start:" & settings.StartLine.Enabled.ToString & "]" _
-            & "[End:" & settings.EndLine.Enabled.ToString & "]", &H40000000UI)
+            & "[End:" & settings.EndLine.Enabled.ToString & "]", CM.LVL_DEBUG)
 
         Return True
     End Function
@@ -342,12 +342,12 @@ Public Module GhostJsonModule
         ghostArray = TryCast(ReadJsonToken(root, "Ghosts"), JArray)
         If ghostArray Is Nothing Then
             message = "Ghost JSON has no ghosts."
-            DebOut("[GJS][GHT][NG ][Reason=NoArray]", &H40000000UI)
+            DebOut("[GJS][GHT][NG ][Reason=NoArray]", CM.LVL_DEBUG)
             Return False
         End If
 
         DebOut("[GJS][GHT][STA][JsonCount:" & ghostArray.Count.ToString & "]" _
-            & "[Max:" & GHOST_JSON_MAX_COUNT_DEFAULT.ToString & "]", &H40000000UI)
+            & "[Max:" & GHOST_JSON_MAX_COUNT_DEFAULT.ToString & "]", CM.LVL_DEBUG)
 
         Dim si As Integer
         Dim go As JObject
@@ -360,14 +360,14 @@ Public Module GhostJsonModule
             ' objects, indices 2 to 10 are kept and the log reports 1 ignored.
             If ghosts.Count >= GHOST_JSON_MAX_COUNT_DEFAULT Then
                 DebOut("[GJS][GHT][LIM][Index:" & si.ToString & "]" _
-                    & "[Ignored:" & (ghostArray.Count - si).ToString & "]", &H40000000UI)
+                    & "[Ignored:" & (ghostArray.Count - si).ToString & "]", CM.LVL_DEBUG)
                 Exit For
             End If
 
             go = TryCast(ghostArray(si), JObject)
             If go Is Nothing Then
                 DebOut("[GJS][GHT][SKP][Index:" & si.ToString & "]" _
-                    & "[Reason=NotObject]", &H40000000UI)
+                    & "[Reason=NotObject]", CM.LVL_DEBUG)
                 Continue For
             End If
 
@@ -386,10 +386,10 @@ Public Module GhostJsonModule
                 & "[File:" & tg.GpxFileName & "]" _
                 & "[Opacity:" & tg.CursorOpacity.ToString & "]" _
                 & "[Cursor:" & tg.ShowCursor.ToString & "]" _
-                & "[Track:" & tg.ShowTrack.ToString & "]", &H40000000UI)
+                & "[Track:" & tg.ShowTrack.ToString & "]", CM.LVL_DEBUG)
         Next
 
-        DebOut("[GJS][GHT][END][Count:" & ghosts.Count.ToString & "]", &H40000000UI)
+        DebOut("[GJS][GHT][END][Count:" & ghosts.Count.ToString & "]", CM.LVL_DEBUG)
         ' An array with no object entries returns True with an empty list; ValidateGhostJson
         ' rejects it afterwards.
         Return True
@@ -408,14 +408,14 @@ Public Module GhostJsonModule
         Dim lineObj As JObject
         lineObj = ReadJsonObject(settingsObj, key)
         If lineObj Is Nothing Then
-            DebOut("[GJS][LIN][" & key & "][SKP][Reason=NoLine]", &H40000000UI)
+            DebOut("[GJS][LIN][" & key & "][SKP][Reason=NoLine]", CM.LVL_DEBUG)
             Return True
         End If
 
         line.Enabled = ReadJsonBoolean(lineObj, "Enabled", False)
         ' A disabled line is accepted without looking at P1 or P2, even if they are malformed.
         If line.Enabled = False Then
-            DebOut("[GJS][LIN][" & key & "][OFF]", &H40000000UI)
+            DebOut("[GJS][LIN][" & key & "][OFF]", CM.LVL_DEBUG)
             Return True
         End If
 
@@ -425,20 +425,20 @@ Public Module GhostJsonModule
         p2 = ReadJsonObject(lineObj, "P2")
         If p1 Is Nothing OrElse p2 Is Nothing Then
             message = key & " is invalid."
-            DebOut("[GJS][LIN][" & key & "][NG ][Reason=NoPoint]", &H40000000UI)
+            DebOut("[GJS][LIN][" & key & "][NG ][Reason=NoPoint]", CM.LVL_DEBUG)
             Return False
         End If
 
         ' Only presence is checked; a present Lat or Lon that is not a number reads as 0 below.
         If HasJsonToken(p1, "Lat") = False OrElse HasJsonToken(p1, "Lon") = False Then
             message = key & " is invalid."
-            DebOut("[GJS][LIN][" & key & "][NG ][Reason=P1]", &H40000000UI)
+            DebOut("[GJS][LIN][" & key & "][NG ][Reason=P1]", CM.LVL_DEBUG)
             Return False
         End If
 
         If HasJsonToken(p2, "Lat") = False OrElse HasJsonToken(p2, "Lon") = False Then
             message = key & " is invalid."
-            DebOut("[GJS][LIN][" & key & "][NG ][Reason=P2]", &H40000000UI)
+            DebOut("[GJS][LIN][" & key & "][NG ][Reason=P2]", CM.LVL_DEBUG)
             Return False
         End If
 
@@ -451,7 +451,7 @@ Public Module GhostJsonModule
         DebOut("[GJS][LIN][" & key & "][OK]" _
             & "[P1:" & line.Lat1.ToString("F10") & "," & line.Lon1.ToString("F10") & "]" _
             & "[P2:" & line.Lat2.ToString("F10") & "," & line.Lon2.ToString("F10") & "]", _
-            &H40000000UI)
+            CM.LVL_DEBUG)
         Return True
 
     End Function
@@ -460,11 +460,11 @@ Public Module GhostJsonModule
 
         Dim enabledCount As Integer = 0
         message = ""
-        DebOut("[GJS][VAL][STA]", &H40000000UI)
+        DebOut("[GJS][VAL][STA]", CM.LVL_DEBUG)
 
         If data.Ghosts Is Nothing OrElse data.Ghosts.Count <= 0 Then
             message = "Ghost JSON has no ghosts."
-            DebOut("[GJS][VAL][NG ][Reason=NoGhost]", &H40000000UI)
+            DebOut("[GJS][VAL][NG ][Reason=NoGhost]", CM.LVL_DEBUG)
             Return False
         End If
 
@@ -480,7 +480,7 @@ Public Module GhostJsonModule
             gpxPath = ghost.GpxFileName.Trim
             DebOut("[GJS][VAL][GHT][Index:" & gi.ToString & "]" _
                 & "[Enabled:" & ghost.Enabled.ToString & "]" _
-                & "[File:" & gpxPath & "]", &H40000000UI)
+                & "[File:" & gpxPath & "]", CM.LVL_DEBUG)
 
             ' Disabled ghosts skip every path check, and a file where all ghosts are disabled
             ' still passes.
@@ -490,7 +490,7 @@ Public Module GhostJsonModule
             If gpxPath = "" Then
                 message = "Ghost GPX file is not set."
                 DebOut("[GJS][VAL][NG ][Index:" & gi.ToString & "]" _
-                    & "[Reason=NoGpx]", &H40000000UI)
+                    & "[Reason=NoGpx]", CM.LVL_DEBUG)
                 Return False
             End If
 
@@ -499,38 +499,38 @@ Public Module GhostJsonModule
             If System.IO.Path.IsPathRooted(gpxPath) = False Then
                 message = "Ghost GPX file path must be absolute."
                 DebOut("[GJS][VAL][NG ][Index:" & gi.ToString & "]" _
-                    & "[Reason=NotAbsolute][File:" & gpxPath & "]", &H40000000UI)
+                    & "[Reason=NotAbsolute][File:" & gpxPath & "]", CM.LVL_DEBUG)
                 Return False
             End If
 
             If System.IO.File.Exists(gpxPath) = False Then
                 message = "Ghost GPX file was not found. Check the file path."
                 DebOut("[GJS][VAL][NG ][Index:" & gi.ToString & "]" _
-                    & "[Reason=GpxNotFound][File:" & gpxPath & "]", &H40000000UI)
+                    & "[Reason=GpxNotFound][File:" & gpxPath & "]", CM.LVL_DEBUG)
                 Return False
             End If
         Next
 
-        DebOut("[GJS][VAL][END][OK][Enabled:" & enabledCount.ToString & "]", &H40000000UI)
+        DebOut("[GJS][VAL][END][OK][Enabled:" & enabledCount.ToString & "]", CM.LVL_DEBUG)
         Return True
     End Function
     Private Sub ApplyGhostJsonLineToForm(frm As frmMap, _
         line As T_GHOST_JSON_LINE, isStart As Boolean)
 
         If frm Is Nothing Then
-            DebOut("[GJS][APP][LIN][NG ][Reason=NoForm]", &H40000000UI)
+            DebOut("[GJS][APP][LIN][NG ][Reason=NoForm]", CM.LVL_DEBUG)
             Exit Sub
         End If
         If line Is Nothing Then
-            DebOut("[GJS][APP][LIN][NG ][Reason=NoLine]", &H40000000UI)
+            DebOut("[GJS][APP][LIN][NG ][Reason=NoLine]", CM.LVL_DEBUG)
             Exit Sub
         End If
         If line.Enabled = False Then
             If isStart Then
-                DebOut("[GJS][APP][LIN][Start][Clear]", &H40000000UI)
+                DebOut("[GJS][APP][LIN][Start][Clear]", CM.LVL_DEBUG)
                 frm.ClearGhostStartLine()
             Else
-                DebOut("[GJS][APP][LIN][End][Clear]", &H40000000UI)
+                DebOut("[GJS][APP][LIN][End][Clear]", CM.LVL_DEBUG)
                 frm.ClearGhostGoalLine()
             End If
             Exit Sub
@@ -548,13 +548,13 @@ Public Module GhostJsonModule
             DebOut("[GJS][APP][LIN][Start][Apply]" _
                 & "[P1:" & ghLine.Lat1.ToString("F10") & "," & ghLine.Lon1.ToString("F10") & "]" _
                 & "[P2:" & ghLine.Lat2.ToString("F10") & "," & ghLine.Lon2.ToString("F10") & "]", _
-                &H40000000UI)
+                CM.LVL_DEBUG)
             frm.ApplyGhostStartLine(ghLine)
         Else
             DebOut("[GJS][APP][LIN][End][Apply]" _
                 & "[P1:" & ghLine.Lat1.ToString("F10") & "," & ghLine.Lon1.ToString("F10") & "]" _
                 & "[P2:" & ghLine.Lat2.ToString("F10") & "," & ghLine.Lon2.ToString("F10") & "]", _
-                &H40000000UI)
+                CM.LVL_DEBUG)
             frm.ApplyGhostGoalLine(ghLine)
         End If
     End Sub
@@ -562,7 +562,7 @@ Public Module GhostJsonModule
         Dim mask As UInteger = 0
         Dim items As JArray = TryCast(ReadJsonToken(hudObj, "Items"), JArray)
         If items Is Nothing Then
-            DebOut("[GJS][HUD][ITM][SKP][Reason=NoItems]", &H40000000UI)
+            DebOut("[GJS][HUD][ITM][SKP][Reason=NoItems]", CM.LVL_DEBUG)
             Return mask
         End If
 
@@ -579,17 +579,17 @@ Public Module GhostJsonModule
             If itemMask = 0 Then
                 DebOut("[GJS][HUD][ITM][SKP][Index:" & ii.ToString & "]" _
                     & "[Name:" & itemName & "]" _
-                    & "[Reason=Unknown]", &H40000000UI)
+                    & "[Reason=Unknown]", CM.LVL_DEBUG)
                 Continue For
             End If
             DebOut("[GJS][HUD][ITM][ADD][Index:" & ii.ToString & "]" _
                 & "[Name:" & itemName & "]" _
-                & "[Mask:" & itemMask.ToString & "]", &H40000000UI)
+                & "[Mask:" & itemMask.ToString & "]", CM.LVL_DEBUG)
             mask = mask Or itemMask
 
         Next
 
-        DebOut("[GJS][HUD][ITM][END][Mask:" & mask.ToString & "]", &H40000000UI)
+        DebOut("[GJS][HUD][ITM][END][Mask:" & mask.ToString & "]", CM.LVL_DEBUG)
         Return mask
     End Function
     Private Function GetHudMaskFromName(itemName As String) As UInteger

@@ -246,28 +246,28 @@ Public Module GhostManagerModule
     Public Function GetGhostLineMode(ByVal frm As frmMap) As Integer
 
         If frm Is Nothing Then
-            CM.DebOut("[GLM][END][Mode=NONE]", &H40000000UI)
+            CM.DebOut("[GLM][END][Mode=NONE]", CM.LVL_DEBUG)
             Return GHOST_LINE_MODE_NONE
         End If
 
         If frm.GhostStartLine.IsValid AndAlso frm.GhostGoalLine.IsValid Then
 
             If IsSameGhostLine(frm.GhostStartLine, frm.GhostGoalLine) Then
-                CM.DebOut("[GLM][END][Mode=ONE]", &H40000000UI)
+                CM.DebOut("[GLM][END][Mode=ONE]", CM.LVL_DEBUG)
                 Return GHOST_LINE_MODE_ONE
             Else
-                CM.DebOut("[GLM][END][Mode=TWO]", &H40000000UI)
+                CM.DebOut("[GLM][END][Mode=TWO]", CM.LVL_DEBUG)
                 Return GHOST_LINE_MODE_TWO
             End If
 
         End If
 
         If frm.GhostStartLine.IsValid OrElse frm.GhostGoalLine.IsValid Then
-            CM.DebOut("[GLM][END][Mode=ONE]", &H40000000UI)
+            CM.DebOut("[GLM][END][Mode=ONE]", CM.LVL_DEBUG)
             Return GHOST_LINE_MODE_ONE
         End If
 
-        CM.DebOut("[GLM][END][Mode=NONE]", &H40000000UI)
+        CM.DebOut("[GLM][END][Mode=NONE]", CM.LVL_DEBUG)
         Return GHOST_LINE_MODE_NONE
 
     End Function
@@ -280,21 +280,21 @@ Public Module GhostManagerModule
         ret.IsValid = False
 
         If frm Is Nothing Then
-            CM.DebOut("[GAL][END][Line=None]", &H40000000UI)
+            CM.DebOut("[GAL][END][Line=None]", CM.LVL_DEBUG)
             Return ret
         End If
 
         If frm.GhostStartLine.IsValid Then
-            CM.DebOut("[GAL][END][Line=Start]", &H40000000UI)
+            CM.DebOut("[GAL][END][Line=Start]", CM.LVL_DEBUG)
             Return frm.GhostStartLine
         End If
 
         If frm.GhostGoalLine.IsValid Then
-            CM.DebOut("[GAL][END][Line=Goal]", &H40000000UI)
+            CM.DebOut("[GAL][END][Line=Goal]", CM.LVL_DEBUG)
             Return frm.GhostGoalLine
         End If
 
-        CM.DebOut("[GAL][END][Line=None]", &H40000000UI)
+        CM.DebOut("[GAL][END][Line=None]", CM.LVL_DEBUG)
         Return ret
 
     End Function
@@ -344,18 +344,18 @@ Public Module GhostManagerModule
 
         Dim hit As GhostManagerModule.T_GHOST_LINE_HIT
 
-        CM.DebOut("[CR1][STA][Rows=" & If(rows Is Nothing, -1, rows.Count) & "]", &H40000000UI)
+        CM.DebOut("[CR1][STA][Rows=" & If(rows Is Nothing, -1, rows.Count) & "]", CM.LVL_DEBUG)
 
         If rows Is Nothing Then
-            CM.DebOut("[CR1][END][Index=-1][Reason=NotFound]", &H40000000UI)
+            CM.DebOut("[CR1][END][Index=-1][Reason=NotFound]", CM.LVL_DEBUG)
             Return -1
         End If
         If rows.Count < 2 Then
-            CM.DebOut("[CR1][END][Index=-1][Reason=NotFound]", &H40000000UI)
+            CM.DebOut("[CR1][END][Index=-1][Reason=NotFound]", CM.LVL_DEBUG)
             Return -1
         End If
         If Not line.IsValid Then
-            CM.DebOut("[CR1][END][Index=-1][Reason=NotFound]", &H40000000UI)
+            CM.DebOut("[CR1][END][Index=-1][Reason=NotFound]", CM.LVL_DEBUG)
             Return -1
         End If
 
@@ -367,11 +367,11 @@ Public Module GhostManagerModule
         "CR1")
 
         If Not hit.IsHit Then
-            CM.DebOut("[CR1][END][Index=-1][Reason=NotFound]", &H40000000UI)
+            CM.DebOut("[CR1][END][Index=-1][Reason=NotFound]", CM.LVL_DEBUG)
             Return -1
         End If
 
-        CM.DebOut("[CR1][HIT][Index=" & hit.IndexB & "]", &H40000000UI)
+        CM.DebOut("[CR1][HIT][Index=" & hit.IndexB & "]", CM.LVL_DEBUG)
         ' IndexB rather than IndexA, so the range begins on the far side of the line.
         Return hit.IndexB
 
@@ -390,18 +390,18 @@ Public Module GhostManagerModule
         Dim fromIdx As Integer
 
         CM.DebOut("[CR2][STA][After=" & afterIndex & "]" &
-              "[Rows=" & If(rows Is Nothing, -1, rows.Count) & "]", &H40000000UI)
+              "[Rows=" & If(rows Is Nothing, -1, rows.Count) & "]", CM.LVL_DEBUG)
 
         If rows Is Nothing Then
-            CM.DebOut("[CR2][END][Index=-1][Reason=NotFound]", &H40000000UI)
+            CM.DebOut("[CR2][END][Index=-1][Reason=NotFound]", CM.LVL_DEBUG)
             Return -1
         End If
         If rows.Count < 2 Then
-            CM.DebOut("[CR2][END][Index=-1][Reason=NotFound]", &H40000000UI)
+            CM.DebOut("[CR2][END][Index=-1][Reason=NotFound]", CM.LVL_DEBUG)
             Return -1
         End If
         If Not line.IsValid Then
-            CM.DebOut("[CR2][END][Index=-1][Reason=NotFound]", &H40000000UI)
+            CM.DebOut("[CR2][END][Index=-1][Reason=NotFound]", CM.LVL_DEBUG)
             Return -1
         End If
 
@@ -409,7 +409,7 @@ Public Module GhostManagerModule
         If fromIdx < 0 Then fromIdx = 0
         ' No full segment is left to test past this point.
         If fromIdx > rows.Count - 2 Then
-            CM.DebOut("[CR2][END][Index=-1][Reason=NotFound]", &H40000000UI)
+            CM.DebOut("[CR2][END][Index=-1][Reason=NotFound]", CM.LVL_DEBUG)
             Return -1
         End If
 
@@ -421,11 +421,11 @@ Public Module GhostManagerModule
         "CR2")
 
         If Not hit.IsHit Then
-            CM.DebOut("[CR2][END][Index=-1][Reason=NotFound]", &H40000000UI)
+            CM.DebOut("[CR2][END][Index=-1][Reason=NotFound]", CM.LVL_DEBUG)
             Return -1
         End If
 
-        CM.DebOut("[CR2][HIT][Index=" & hit.IndexB & "]", &H40000000UI)
+        CM.DebOut("[CR2][HIT][Index=" & hit.IndexB & "]", CM.LVL_DEBUG)
         Return hit.IndexB
 
     End Function
@@ -439,27 +439,27 @@ Public Module GhostManagerModule
         Dim ret As New T_GHOST_RANGE
 
         CM.DebOut("[RG0][STA][BaseRows=" & If(baseRows Is Nothing, -1, baseRows.Count) & "]" &
-              "[GhostRows=" & If(sourceRows Is Nothing, -1, sourceRows.Count) & "]", &H40000000UI)
+              "[GhostRows=" & If(sourceRows Is Nothing, -1, sourceRows.Count) & "]", CM.LVL_DEBUG)
 
         ret = CreateInvalidGhostRange()
 
         If baseRows Is Nothing Then
-            CM.DebOut("[RG0][NG ][Reason=BaseRows]", &H40000000UI)
+            CM.DebOut("[RG0][NG ][Reason=BaseRows]", CM.LVL_DEBUG)
             Return ret
         End If
 
         If sourceRows Is Nothing Then
-            CM.DebOut("[RG0][NG ][Reason=GhostRows]", &H40000000UI)
+            CM.DebOut("[RG0][NG ][Reason=GhostRows]", CM.LVL_DEBUG)
             Return ret
         End If
 
         If baseRows.Count < 2 Then
-            CM.DebOut("[RG0][NG ][Reason=BaseRows]", &H40000000UI)
+            CM.DebOut("[RG0][NG ][Reason=BaseRows]", CM.LVL_DEBUG)
             Return ret
         End If
 
         If sourceRows.Count < 2 Then
-            CM.DebOut("[RG0][NG ][Reason=GhostRows]", &H40000000UI)
+            CM.DebOut("[RG0][NG ][Reason=GhostRows]", CM.LVL_DEBUG)
             Return ret
         End If
 
@@ -477,7 +477,7 @@ Public Module GhostManagerModule
         CM.DebOut("[RG0][END]" &
             "[Base=" & ret.BaseStartIndex & "-" & ret.BaseEndIndex & "]" &
             "[Ghost=" & ret.GhostStartIndex & "-" & ret.GhostEndIndex & "]" &
-            "[Valid=True]", &H40000000UI)
+            "[Valid=True]", CM.LVL_DEBUG)
 
         Return ret
 
@@ -500,56 +500,56 @@ Public Module GhostManagerModule
         Dim ghostEndIdx As Integer
 
         CM.DebOut("[RG1][STA][BaseRows=" & If(baseRows Is Nothing, -1, baseRows.Count) & "]" &
-              "[GhostRows=" & If(sourceRows Is Nothing, -1, sourceRows.Count) & "]", &H40000000UI)
+              "[GhostRows=" & If(sourceRows Is Nothing, -1, sourceRows.Count) & "]", CM.LVL_DEBUG)
 
         ret = CreateInvalidGhostRange()
 
         If baseRows Is Nothing OrElse baseRows.Count < 2 Then
-            CM.DebOut("[RG1][NG ][Reason=BaseStart]", &H40000000UI)
+            CM.DebOut("[RG1][NG ][Reason=BaseStart]", CM.LVL_DEBUG)
             Return ret
         End If
 
         If sourceRows Is Nothing OrElse sourceRows.Count < 2 Then
-            CM.DebOut("[RG1][NG ][Reason=GhostStart]", &H40000000UI)
+            CM.DebOut("[RG1][NG ][Reason=GhostStart]", CM.LVL_DEBUG)
             Return ret
         End If
 
         If Not line.IsValid Then
-            CM.DebOut("[RG1][NG ][Reason=BaseStart]", &H40000000UI)
+            CM.DebOut("[RG1][NG ][Reason=BaseStart]", CM.LVL_DEBUG)
             Return ret
         End If
 
         baseStartIdx = GhostManagerModule.FindFirstCrossIndex(baseRows, line)
         If baseStartIdx < 0 Then
-            CM.DebOut("[RG1][NG ][Reason=BaseStart]", &H40000000UI)
+            CM.DebOut("[RG1][NG ][Reason=BaseStart]", CM.LVL_DEBUG)
             Return ret
         End If
 
         baseEndIdx = GhostManagerModule.FindNextCrossIndex(baseRows, line, baseStartIdx)
         If baseEndIdx < 0 Then
-            CM.DebOut("[RG1][NG ][Reason=BaseEnd]", &H40000000UI)
+            CM.DebOut("[RG1][NG ][Reason=BaseEnd]", CM.LVL_DEBUG)
             Return ret
         End If
 
         ghostStartIdx = GhostManagerModule.FindFirstCrossIndex(sourceRows, line)
         If ghostStartIdx < 0 Then
-            CM.DebOut("[RG1][NG ][Reason=GhostStart]", &H40000000UI)
+            CM.DebOut("[RG1][NG ][Reason=GhostStart]", CM.LVL_DEBUG)
             Return ret
         End If
 
         ghostEndIdx = GhostManagerModule.FindNextCrossIndex(sourceRows, line, ghostStartIdx)
         If ghostEndIdx < 0 Then
-            CM.DebOut("[RG1][NG ][Reason=GhostEnd]", &H40000000UI)
+            CM.DebOut("[RG1][NG ][Reason=GhostEnd]", CM.LVL_DEBUG)
             Return ret
         End If
 
-        CM.DebOut("[RG1][BAS][Start=" & baseStartIdx & "][End=" & baseEndIdx & "]", &H40000000UI)
-        CM.DebOut("[RG1][GHT][Start=" & ghostStartIdx & "][End=" & ghostEndIdx & "]", &H40000000UI)
+        CM.DebOut("[RG1][BAS][Start=" & baseStartIdx & "][End=" & baseEndIdx & "]", CM.LVL_DEBUG)
+        CM.DebOut("[RG1][GHT][Start=" & ghostStartIdx & "][End=" & ghostEndIdx & "]", CM.LVL_DEBUG)
 
         ' Start must come strictly before the finish on both tracks. Later steps index forward
         ' from start to end.
         If Not (baseStartIdx < baseEndIdx AndAlso ghostStartIdx < ghostEndIdx) Then
-            CM.DebOut("[RG1][NG ][Reason=Reverse]", &H40000000UI)
+            CM.DebOut("[RG1][NG ][Reason=Reverse]", CM.LVL_DEBUG)
             Return ret
         End If
 
@@ -562,7 +562,7 @@ Public Module GhostManagerModule
         CM.DebOut("[RG1][END]" &
             "[Base=" & ret.BaseStartIndex & "-" & ret.BaseEndIndex & "]" &
             "[Ghost=" & ret.GhostStartIndex & "-" & ret.GhostEndIndex & "]" &
-            "[Valid=True]", &H40000000UI)
+            "[Valid=True]", CM.LVL_DEBUG)
 
         Return ret
 
@@ -585,59 +585,59 @@ Public Module GhostManagerModule
         Dim ghostEndIdx As Integer
 
         CM.DebOut("[RG2][STA][BaseRows=" & If(baseRows Is Nothing, -1, baseRows.Count) & "]" &
-              "[GhostRows=" & If(sourceRows Is Nothing, -1, sourceRows.Count) & "]", &H40000000UI)
+              "[GhostRows=" & If(sourceRows Is Nothing, -1, sourceRows.Count) & "]", CM.LVL_DEBUG)
 
         ret = CreateInvalidGhostRange()
 
         If baseRows Is Nothing OrElse baseRows.Count < 2 Then
-            CM.DebOut("[RG2][NG ][Reason=BaseStart]", &H40000000UI)
+            CM.DebOut("[RG2][NG ][Reason=BaseStart]", CM.LVL_DEBUG)
             Return ret
         End If
 
         If sourceRows Is Nothing OrElse sourceRows.Count < 2 Then
-            CM.DebOut("[RG2][NG ][Reason=GhostStart]", &H40000000UI)
+            CM.DebOut("[RG2][NG ][Reason=GhostStart]", CM.LVL_DEBUG)
             Return ret
         End If
 
         If Not startLine.IsValid Then
-            CM.DebOut("[RG2][NG ][Reason=BaseStart]", &H40000000UI)
+            CM.DebOut("[RG2][NG ][Reason=BaseStart]", CM.LVL_DEBUG)
             Return ret
         End If
 
         If Not goalLine.IsValid Then
-            CM.DebOut("[RG2][NG ][Reason=BaseGoal]", &H40000000UI)
+            CM.DebOut("[RG2][NG ][Reason=BaseGoal]", CM.LVL_DEBUG)
             Return ret
         End If
 
         baseStartIdx = GhostManagerModule.FindFirstCrossIndex(baseRows, startLine)
         If baseStartIdx < 0 Then
-            CM.DebOut("[RG2][NG ][Reason=BaseStart]", &H40000000UI)
+            CM.DebOut("[RG2][NG ][Reason=BaseStart]", CM.LVL_DEBUG)
             Return ret
         End If
 
         baseEndIdx = GhostManagerModule.FindNextCrossIndex(baseRows, goalLine, baseStartIdx)
         If baseEndIdx < 0 Then
-            CM.DebOut("[RG2][NG ][Reason=BaseGoal]", &H40000000UI)
+            CM.DebOut("[RG2][NG ][Reason=BaseGoal]", CM.LVL_DEBUG)
             Return ret
         End If
 
         ghostStartIdx = GhostManagerModule.FindFirstCrossIndex(sourceRows, startLine)
         If ghostStartIdx < 0 Then
-            CM.DebOut("[RG2][NG ][Reason=GhostStart]", &H40000000UI)
+            CM.DebOut("[RG2][NG ][Reason=GhostStart]", CM.LVL_DEBUG)
             Return ret
         End If
 
         ghostEndIdx = GhostManagerModule.FindNextCrossIndex(sourceRows, goalLine, ghostStartIdx)
         If ghostEndIdx < 0 Then
-            CM.DebOut("[RG2][NG ][Reason=GhostGoal]", &H40000000UI)
+            CM.DebOut("[RG2][NG ][Reason=GhostGoal]", CM.LVL_DEBUG)
             Return ret
         End If
 
-        CM.DebOut("[RG2][BAS][Start=" & baseStartIdx & "][Goal=" & baseEndIdx & "]", &H40000000UI)
-        CM.DebOut("[RG2][GHT][Start=" & ghostStartIdx & "][Goal=" & ghostEndIdx & "]", &H40000000UI)
+        CM.DebOut("[RG2][BAS][Start=" & baseStartIdx & "][Goal=" & baseEndIdx & "]", CM.LVL_DEBUG)
+        CM.DebOut("[RG2][GHT][Start=" & ghostStartIdx & "][Goal=" & ghostEndIdx & "]", CM.LVL_DEBUG)
 
         If Not (baseStartIdx < baseEndIdx AndAlso ghostStartIdx < ghostEndIdx) Then
-            CM.DebOut("[RG2][NG ][Reason=Reverse]", &H40000000UI)
+            CM.DebOut("[RG2][NG ][Reason=Reverse]", CM.LVL_DEBUG)
             Return ret
         End If
 
@@ -650,7 +650,7 @@ Public Module GhostManagerModule
         CM.DebOut("[RG2][END]" &
             "[Base=" & ret.BaseStartIndex & "-" & ret.BaseEndIndex & "]" &
             "[Ghost=" & ret.GhostStartIndex & "-" & ret.GhostEndIndex & "]" &
-            "[Valid=True]", &H40000000UI)
+            "[Valid=True]", CM.LVL_DEBUG)
 
         Return ret
 
@@ -693,7 +693,7 @@ Public Module GhostManagerModule
         ret.IsValid = True
 
         CM.DebOut("[GST][RNG][BASE:" & ret.BaseStartIndex & "-" & ret.BaseEndIndex & "]" &
-      "[SRC:" & ret.GhostStartIndex & "-" & ret.GhostEndIndex & "][OK]", &H40000000UI)
+      "[SRC:" & ret.GhostStartIndex & "-" & ret.GhostEndIndex & "][OK]", CM.LVL_DEBUG)
 
         Return ret
 
@@ -771,7 +771,7 @@ Public Module GhostManagerModule
         "[SourceRows:" & sourceRows.Count & "]" &
         "[BaseRange:" & range.BaseStartIndex & "-" & range.BaseEndIndex & "]" &
         "[GhostRange:" & range.GhostStartIndex & "-" & range.GhostEndIndex & "]" &
-        "[StartR:" & ratio.ToString("F6") & "]", &H40000000UI)
+        "[StartR:" & ratio.ToString("F6") & "]", CM.LVL_DEBUG)
         itm = New T_GHOST_TRACK
         itm.Name = If(name, "")
         itm.Visible = True
@@ -816,7 +816,7 @@ Public Module GhostManagerModule
             "[Index:" & ghostIndex & "]" &
             "[Name:" & name & "]" &
             "[Sequence:" & itm.Sequence.ErrorCode.ToString & "]" &
-            "[Msg:" & itm.Sequence.ErrorMessageUi & "]", &H40000000UI)
+            "[Msg:" & itm.Sequence.ErrorMessageUi & "]", CM.LVL_DEBUG)
             Return False
         End If
 
@@ -831,7 +831,7 @@ Public Module GhostManagerModule
             CM.DebOut("[ERR][GST][ADD]" &
             "[Index:" & ghostIndex & "]" &
             "[Name:" & name & "]" &
-            "[Frames:Nothing]", &H40000000UI)
+            "[Frames:Nothing]", CM.LVL_DEBUG)
             Return False
         End If
 
@@ -839,7 +839,7 @@ Public Module GhostManagerModule
             CM.DebOut("[ERR][GST][ADD]" &
             "[Index:" & ghostIndex & "]" &
             "[Name:" & name & "]" &
-            "[Points:Nothing]", &H40000000UI)
+            "[Points:Nothing]", CM.LVL_DEBUG)
             Return False
         End If
 
@@ -850,7 +850,7 @@ Public Module GhostManagerModule
             "[Index:" & ghostIndex & "]" &
             "[Name:" & name & "]" &
             "[PointCount:" & itm.Points.Count & "]" &
-            "[BaseCount:" & baseRows.Count & "]", &H40000000UI)
+            "[BaseCount:" & baseRows.Count & "]", CM.LVL_DEBUG)
             Return False
         End If
 
@@ -883,7 +883,7 @@ Public Module GhostManagerModule
         "[Total:" & itm.Points.Count & "]" &
         "[Track:" & itm.ShowTrack & "]" &
         "[Cursor:" & itm.ShowCursor & "]" &
-        "[Opacity:" & itm.CursorOpacity & "]", &H40000000UI)
+        "[Opacity:" & itm.CursorOpacity & "]", CM.LVL_DEBUG)
 
         Return True
 
@@ -922,12 +922,12 @@ Public Module GhostManagerModule
             CM.DebOut("[GST][DST][STA]" &
             "[Mode=NEA]" &
             "[Base:" & baseStartDistance.ToString("F2") & "]" &
-            "[Ghost:" & ghostStartDistance.ToString("F2") & "]", &H40000000UI)
+            "[Ghost:" & ghostStartDistance.ToString("F2") & "]", CM.LVL_DEBUG)
         Else
             CM.DebOut("[GST][DST][STA]" &
             "[Mode=IDX]" &
             "[Base:" & baseStartDistance.ToString("F2") & "]" &
-            "[Ghost:" & ghostStartDistance.ToString("F2") & "]", &H40000000UI)
+            "[Ghost:" & ghostStartDistance.ToString("F2") & "]", CM.LVL_DEBUG)
         End If
 
         Return True
@@ -971,14 +971,14 @@ Public Module GhostManagerModule
             CM.DebOut("[GST][FRM][ERR][OOM]" &
                       "[Points:" & tr.Points.Count & "]" &
                       "[Built:" & frames.Count & "]",
-                      128UI)
+                      CM.LVL_ERR)
 
             CM.ErrMsg("Ghost generation was canceled because there was not enough memory to build frames.", "")
             Return Nothing
 
         Catch ex As Exception
             CM.DebOut("[GST][FRM][ERR][" & ex.Message & "]",
-                      128UI)
+                      CM.LVL_ERR)
 
             CM.ErrMsg("Ghost generation failed while building frames.", "")
             Return Nothing
@@ -1104,7 +1104,7 @@ Public Module GhostManagerModule
 
                 CM.DebOut("[GST][DEL]" &
               "[MarkerId:" & markerId & "]" &
-              "[Name:" & tr.Name & "]", &H40000000UI)
+              "[Name:" & tr.Name & "]", CM.LVL_DEBUG)
                 If Not overlay Is Nothing Then
                     MapMarkerManager.RemoveMarkerById(overlay, tr.MarkerId)
                     RemoveGhostRouteById(overlay, tr.TrackId)
@@ -1133,7 +1133,7 @@ Public Module GhostManagerModule
         Dim stageName As String
 
         CM.DebOut("[GST][CLR]" &
-      "[Count:" & _ghostTracks.Count & "]", &H40000000UI)
+      "[Count:" & _ghostTracks.Count & "]", CM.LVL_DEBUG)
 
         stageName = "Clearing Ghost"
         ProgressHub.PROGRESS_BEGIN(stageName, False, "MAP", False)
@@ -1189,7 +1189,7 @@ Public Module GhostManagerModule
 
                 CM.DebOut("[GST][VIS]" &
               "[MarkerId:" & markerId & "]" &
-              "[Visible:" & visible & "]", &H40000000UI)
+              "[Visible:" & visible & "]", CM.LVL_DEBUG)
                 If visible = True OrElse overlay Is Nothing Then Exit For
                 MapMarkerManager.RemoveMarkerById(overlay, tr.MarkerId)
                 RemoveGhostRouteById(overlay, tr.TrackId)
@@ -1527,7 +1527,7 @@ Public Module GhostManagerModule
         Next
 
         CM.DebOut("[GST][BLD][END]" &
-                "[Count:" & ret.Count & "]", &H40000000UI)
+                "[Count:" & ret.Count & "]", CM.LVL_DEBUG)
 
         Return ret
 
@@ -1618,7 +1618,7 @@ Public Module GhostManagerModule
                 CM.DebOut("[GST][PT ][STA][HLD]" &
             "[Time:" & baseRow.TimeUtc.ToString("yyyy-MM-dd HH:mm:ss.fffffff") & "]" &
             "[Src:" & baseGhostStartIdx & "]" &
-            "[R:" & range.GhostStartRatio.ToString("F6") & "]", &H40000000UI)
+            "[R:" & range.GhostStartRatio.ToString("F6") & "]", CM.LVL_DEBUG)
             End If
             Return pt
         End If
@@ -1642,7 +1642,7 @@ Public Module GhostManagerModule
             CM.DebOut("[GST][PT ][END][HLD]" &
         "[Time:" & baseRow.TimeUtc.ToString("yyyy-MM-dd HH:mm:ss.fffffff") & "]" &
         "[Src:" & range.GhostEndIndex & "]" &
-        "[R:" & range.GhostEndRatio.ToString("F6") & "]", &H40000000UI)
+        "[R:" & range.GhostEndRatio.ToString("F6") & "]", CM.LVL_DEBUG)
             resolved = True
         End If
 
@@ -1794,7 +1794,7 @@ Public Module GhostManagerModule
                         CM.DebOut("[GHOST][WARN][SAME-TIME]" &
                           "[A:" & srcIndex & "]" &
                           "[B:" & (srcIndex + 1) & "]" &
-                          "[T:" & p1.TimeUtc.ToString("yyyy-MM-dd HH:mm:ss.fffffff") & "]", &H40000000UI)
+                          "[T:" & p1.TimeUtc.ToString("yyyy-MM-dd HH:mm:ss.fffffff") & "]", CM.LVL_DEBUG)
                         Return pt
                     End If
 
@@ -2543,7 +2543,7 @@ startMode)
                       "[A:" & ret.IndexA & "]" &
                       "[B:" & ret.IndexB & "]" &
                       "[R:" & ret.Ratio.ToString("F6") & "]" &
-                      "[D:" & ret.DistanceM.ToString("F2") & "]", &H40000000UI)
+                      "[D:" & ret.DistanceM.ToString("F2") & "]", CM.LVL_DEBUG)
 
             Return ret
         End If
@@ -2595,7 +2595,7 @@ startMode)
                       "[A:" & ret.IndexA & "]" &
                       "[B:" & ret.IndexB & "]" &
                       "[R:" & ret.Ratio.ToString("F6") & "]" &
-                      "[D:" & ret.DistanceM.ToString("F2") & "]", &H40000000UI)
+                      "[D:" & ret.DistanceM.ToString("F2") & "]", CM.LVL_DEBUG)
         End If
 
         Return ret
@@ -2639,14 +2639,14 @@ startMode)
         ret.IsValid = True
 
         CM.DebOut("[GST][RNG][BAS][STA]" &
-      "[IDX:" & ret.BaseStartIndex & "]", &H40000000UI)
+      "[IDX:" & ret.BaseStartIndex & "]", CM.LVL_DEBUG)
 
         CM.DebOut("[GST][RNG][BAS][GOL]" &
-      "[IDX:" & ret.BaseEndIndex & "]", &H40000000UI)
+      "[IDX:" & ret.BaseEndIndex & "]", CM.LVL_DEBUG)
 
         CM.DebOut("[GST][RNG][SUM]" &
       "[BAS:" & ret.BaseStartIndex & "-" & ret.BaseEndIndex & "]" &
-      "[OK ]", &H40000000UI)
+      "[OK ]", CM.LVL_DEBUG)
 
         Return ret
 
@@ -2689,13 +2689,13 @@ startMode)
 
         CM.DebOut("[GST][RNG][LIN][STA]" &
       "[" & startLine.Lat1.ToString("F7") & "," & startLine.Lon1.ToString("F7") & "]-" &
-      "[" & startLine.Lat2.ToString("F7") & "," & startLine.Lon2.ToString("F7") & "]", &H40000000UI)
+      "[" & startLine.Lat2.ToString("F7") & "," & startLine.Lon2.ToString("F7") & "]", CM.LVL_DEBUG)
 
         CM.DebOut("[GST][RNG][LIN][GOL]" &
       "[" & goalLine.Lat1.ToString("F7") & "," & goalLine.Lon1.ToString("F7") & "]-" &
-      "[" & goalLine.Lat2.ToString("F7") & "," & goalLine.Lon2.ToString("F7") & "]", &H40000000UI)
+      "[" & goalLine.Lat2.ToString("F7") & "," & goalLine.Lon2.ToString("F7") & "]", CM.LVL_DEBUG)
 
-        CM.DebOut("[GST][RNG][TOL][M:" & toleranceM.ToString("F2") & "]", &H40000000UI)
+        CM.DebOut("[GST][RNG][TOL][M:" & toleranceM.ToString("F2") & "]", CM.LVL_DEBUG)
 
         ret.BaseStartIndex = 0
         ret.BaseEndIndex = baseRows.Count - 1
@@ -2712,7 +2712,7 @@ startMode)
             End If
 
             If Not startHit.IsHit Then
-                CM.DebOut("[GST][RNG][BAS][STA][NG ]", &H40000000UI)
+                CM.DebOut("[GST][RNG][BAS][STA][NG ]", CM.LVL_DEBUG)
                 Return ret
             End If
 
@@ -2732,7 +2732,7 @@ startMode)
             End If
 
             If Not goalHit.IsHit Then
-                CM.DebOut("[GST][RNG][BAS][GOL][NG ]", &H40000000UI)
+                CM.DebOut("[GST][RNG][BAS][GOL][NG ]", CM.LVL_DEBUG)
                 Return ret
             End If
 
@@ -2755,23 +2755,23 @@ startMode)
             CM.DebOut("[GST][RNG][BAS][STA]" &
           "[A:" & startHit.IndexA & "]" &
           "[B:" & startHit.IndexB & "]" &
-          "[IDX:" & ret.BaseStartIndex & "]", &H40000000UI)
+          "[IDX:" & ret.BaseStartIndex & "]", CM.LVL_DEBUG)
         Else
-            CM.DebOut("[GST][RNG][BAS][STA][IDX:" & ret.BaseStartIndex & "]", &H40000000UI)
+            CM.DebOut("[GST][RNG][BAS][STA][IDX:" & ret.BaseStartIndex & "]", CM.LVL_DEBUG)
         End If
 
         If hasGoal Then
             CM.DebOut("[GST][RNG][BAS][GOL]" &
           "[A:" & goalHit.IndexA & "]" &
           "[B:" & goalHit.IndexB & "]" &
-          "[IDX:" & ret.BaseEndIndex & "]", &H40000000UI)
+          "[IDX:" & ret.BaseEndIndex & "]", CM.LVL_DEBUG)
         Else
-            CM.DebOut("[GST][RNG][BAS][GOL][IDX:" & ret.BaseEndIndex & "]", &H40000000UI)
+            CM.DebOut("[GST][RNG][BAS][GOL][IDX:" & ret.BaseEndIndex & "]", CM.LVL_DEBUG)
         End If
 
         CM.DebOut("[GST][RNG][SUM]" &
       "[BAS:" & ret.BaseStartIndex & "-" & ret.BaseEndIndex & "]" &
-      "[OK ]", &H40000000UI)
+      "[OK ]", CM.LVL_DEBUG)
 
         Return ret
 
@@ -2820,13 +2820,13 @@ startMode)
 
         CM.DebOut("[GST][RNG][LIN][STA]" &
       "[" & startLine.Lat1.ToString("F7") & "," & startLine.Lon1.ToString("F7") & "]-" &
-      "[" & startLine.Lat2.ToString("F7") & "," & startLine.Lon2.ToString("F7") & "]", &H40000000UI)
+      "[" & startLine.Lat2.ToString("F7") & "," & startLine.Lon2.ToString("F7") & "]", CM.LVL_DEBUG)
 
         CM.DebOut("[GST][RNG][LIN][GOL]" &
       "[" & goalLine.Lat1.ToString("F7") & "," & goalLine.Lon1.ToString("F7") & "]-" &
-      "[" & goalLine.Lat2.ToString("F7") & "," & goalLine.Lon2.ToString("F7") & "]", &H40000000UI)
+      "[" & goalLine.Lat2.ToString("F7") & "," & goalLine.Lon2.ToString("F7") & "]", CM.LVL_DEBUG)
 
-        CM.DebOut("[GST][RNG][TOL][M:" & toleranceM.ToString("F2") & "]", &H40000000UI)
+        CM.DebOut("[GST][RNG][TOL][M:" & toleranceM.ToString("F2") & "]", CM.LVL_DEBUG)
 
         ret.BaseStartIndex = 0
         ret.BaseEndIndex = baseRows.Count - 1
@@ -2845,7 +2845,7 @@ startMode)
             End If
 
             If Not baseStartHit.IsHit Then
-                CM.DebOut("[GST][RNG][BAS][STA][NG ]", &H40000000UI)
+                CM.DebOut("[GST][RNG][BAS][STA][NG ]", CM.LVL_DEBUG)
                 Return ret
             End If
 
@@ -2863,7 +2863,7 @@ startMode)
             End If
 
             If Not baseGoalHit.IsHit Then
-                CM.DebOut("[GST][RNG][BAS][GOL][NG ]", &H40000000UI)
+                CM.DebOut("[GST][RNG][BAS][GOL][NG ]", CM.LVL_DEBUG)
                 Return ret
             End If
 
@@ -2886,7 +2886,7 @@ startMode)
             If ghostGoalHit.IsHit Then
                 ghostGoalScanLastIdx = ghostGoalHit.IndexB
             Else
-                CM.DebOut("[GST][HIT][GOL][NEA][USE:FULLRANGE]", &H40000000UI)
+                CM.DebOut("[GST][HIT][GOL][NEA][USE:FULLRANGE]", CM.LVL_DEBUG)
             End If
         End If
 
@@ -2901,7 +2901,7 @@ startMode)
             "HDG")
 
             If Not ghostStartHit.IsHit Then
-                CM.DebOut("[GST][RNG][SRC][STA][NG ]", &H40000000UI)
+                CM.DebOut("[GST][RNG][SRC][STA][NG ]", CM.LVL_DEBUG)
                 Return ret
             End If
 
@@ -2923,7 +2923,7 @@ startMode)
             "HDG")
 
             If Not ghostGoalHit.IsHit Then
-                CM.DebOut("[GST][RNG][SRC][GOL][NG ]", &H40000000UI)
+                CM.DebOut("[GST][RNG][SRC][GOL][NG ]", CM.LVL_DEBUG)
                 Return ret
             End If
 
@@ -2960,36 +2960,36 @@ startMode)
             CM.DebOut("[GST][RNG][BAS][STA]" &
               "[A:" & baseStartHit.IndexA & "]" &
               "[B:" & baseStartHit.IndexB & "]" &
-              "[IDX:" & ret.BaseStartIndex & "]", &H40000000UI)
+              "[IDX:" & ret.BaseStartIndex & "]", CM.LVL_DEBUG)
             CM.DebOut("[GST][RNG][SRC][STA]" &
               "[A:" & ghostStartHit.IndexA & "]" &
               "[B:" & ghostStartHit.IndexB & "]" &
               "[IDX:" & ret.GhostStartIndex & "]" &
-              "[R:" & ret.GhostStartRatio.ToString("F6") & "]", &H40000000UI)
+              "[R:" & ret.GhostStartRatio.ToString("F6") & "]", CM.LVL_DEBUG)
         Else
-            CM.DebOut("[GST][RNG][BAS][STA][IDX:" & ret.BaseStartIndex & "]", &H40000000UI)
-            CM.DebOut("[GST][RNG][SRC][STA][IDX:" & ret.GhostStartIndex & "]", &H40000000UI)
+            CM.DebOut("[GST][RNG][BAS][STA][IDX:" & ret.BaseStartIndex & "]", CM.LVL_DEBUG)
+            CM.DebOut("[GST][RNG][SRC][STA][IDX:" & ret.GhostStartIndex & "]", CM.LVL_DEBUG)
         End If
 
         If hasGoal Then
             CM.DebOut("[GST][RNG][BAS][GOL]" &
               "[A:" & baseGoalHit.IndexA & "]" &
               "[B:" & baseGoalHit.IndexB & "]" &
-              "[IDX:" & ret.BaseEndIndex & "]", &H40000000UI)
+              "[IDX:" & ret.BaseEndIndex & "]", CM.LVL_DEBUG)
             CM.DebOut("[GST][RNG][SRC][GOL]" &
               "[A:" & ghostGoalHit.IndexA & "]" &
               "[B:" & ghostGoalHit.IndexB & "]" &
               "[IDX:" & ret.GhostEndIndex & "]" &
-              "[R:" & ret.GhostEndRatio.ToString("F6") & "]", &H40000000UI)
+              "[R:" & ret.GhostEndRatio.ToString("F6") & "]", CM.LVL_DEBUG)
         Else
-            CM.DebOut("[GST][RNG][BAS][GOL][IDX:" & ret.BaseEndIndex & "]", &H40000000UI)
-            CM.DebOut("[GST][RNG][SRC][GOL][IDX:" & ret.GhostEndIndex & "]", &H40000000UI)
+            CM.DebOut("[GST][RNG][BAS][GOL][IDX:" & ret.BaseEndIndex & "]", CM.LVL_DEBUG)
+            CM.DebOut("[GST][RNG][SRC][GOL][IDX:" & ret.GhostEndIndex & "]", CM.LVL_DEBUG)
         End If
 
         CM.DebOut("[GST][RNG][SUM]" &
       "[BAS:" & ret.BaseStartIndex & "-" & ret.BaseEndIndex & "]" &
       "[SRC:" & ret.GhostStartIndex & "-" & ret.GhostEndIndex & "]" &
-      "[OK ]", &H40000000UI)
+      "[OK ]", CM.LVL_DEBUG)
 
         Return ret
 
@@ -3051,7 +3051,7 @@ startMode)
                 CM.DebOut("[GST][HIT][" & tag & "][XOK]" &
                       "[A:" & ret.IndexA & "]" &
                       "[B:" & ret.IndexB & "]" &
-                      "[R:" & ret.Ratio.ToString("F6") & "]", &H40000000UI)
+                      "[R:" & ret.Ratio.ToString("F6") & "]", CM.LVL_DEBUG)
                 Return ret
             End If
 
@@ -3080,7 +3080,7 @@ startMode)
                           "[A:" & ret.IndexA & "]" &
                           "[B:" & ret.IndexB & "]" &
                           "[R:" & ret.Ratio.ToString("F6") & "]" &
-                          "[D:" & ret.DistanceM.ToString("F2") & "]", &H40000000UI)
+                          "[D:" & ret.DistanceM.ToString("F2") & "]", CM.LVL_DEBUG)
                 Return ret
             End If
         Next
@@ -3090,7 +3090,7 @@ startMode)
       "[MIN:" & minDist.ToString("F2") & "]" &
       "[A:" & minIndexA & "]" &
       "[B:" & minIndexB & "]" &
-      "[R:" & minRatio.ToString("F6") & "]", &H40000000UI)
+      "[R:" & minRatio.ToString("F6") & "]", CM.LVL_DEBUG)
 
         Return ret
 
@@ -3480,7 +3480,7 @@ startMode)
         CM.DebOut("[GST][ROU][ADD]" &
       "[TrackId:" & tr.TrackId & "]" &
       "[Name:" & tr.Name & "]" &
-      "[Count:" & pts.Count & "]", &H40000000UI)
+      "[Count:" & pts.Count & "]", CM.LVL_DEBUG)
 
     End Sub
 
@@ -3498,7 +3498,7 @@ startMode)
         overlay.Routes.Remove(rt)
 
         CM.DebOut("[GST][ROU][DEL]" &
-      "[TrackId:" & trackId & "]", &H40000000UI)
+      "[TrackId:" & trackId & "]", CM.LVL_DEBUG)
 
     End Sub
 
@@ -3578,20 +3578,20 @@ startMode)
 
         ret = 0
         CM.DebOut("[GAF][MAX][IN ]" &
-              "[BaseIdx:" & baseIndex & "]", &H40000000UI)
+              "[BaseIdx:" & baseIndex & "]", CM.LVL_DEBUG)
 
         If baseIndex < 0 Then
-            CM.DebOut("[GAF][MAX][NG ][Reason=BaseIndex]", &H40000000UI)
+            CM.DebOut("[GAF][MAX][NG ][Reason=BaseIndex]", CM.LVL_DEBUG)
             Return 0
         End If
 
         If _ghostTracks Is Nothing Then
-            CM.DebOut("[GAF][MAX][NG ][Reason=NoTracks]", &H40000000UI)
+            CM.DebOut("[GAF][MAX][NG ][Reason=NoTracks]", CM.LVL_DEBUG)
             Return 0
         End If
 
         If _ghostTracks.Count <= 0 Then
-            CM.DebOut("[GAF][MAX][NG ][Reason=TrackCount]", &H40000000UI)
+            CM.DebOut("[GAF][MAX][NG ][Reason=TrackCount]", CM.LVL_DEBUG)
             Return 0
         End If
 
@@ -3600,43 +3600,43 @@ startMode)
             tr = _ghostTracks(i)
 
             If tr Is Nothing Then
-                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=Track]", &H40000000UI)
+                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=Track]", CM.LVL_DEBUG)
                 Continue For
             End If
 
             If tr.SourceRows Is Nothing Then
-                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=SourceRows]", &H40000000UI)
+                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=SourceRows]", CM.LVL_DEBUG)
                 Continue For
             End If
 
             If tr.SourceRows.Count <= 0 Then
-                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=SourceCount]", &H40000000UI)
+                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=SourceCount]", CM.LVL_DEBUG)
                 Continue For
             End If
 
             If tr.Points Is Nothing Then
-                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=Points]", &H40000000UI)
+                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=Points]", CM.LVL_DEBUG)
                 Continue For
             End If
 
             If tr.Points.Count <= 0 Then
-                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=PointCount]", &H40000000UI)
+                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=PointCount]", CM.LVL_DEBUG)
                 Continue For
             End If
 
             If tr.Range.IsValid = False Then
-                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=Range]", &H40000000UI)
+                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=Range]", CM.LVL_DEBUG)
                 Continue For
             End If
 
             If tr.Sequence.IsValid = False Then
-                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=Sequence]", &H40000000UI)
+                CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=Sequence]", CM.LVL_DEBUG)
                 Continue For
             End If
 
             If baseIndex < tr.Range.BaseEndIndex Then
                 CM.DebOut("[GAF][MAX][SKP][Index:" & i & "][Reason=BeforeEnd]" &
-                "[BaseEnd:" & tr.Range.BaseEndIndex & "]", &H40000000UI)
+                "[BaseEnd:" & tr.Range.BaseEndIndex & "]", CM.LVL_DEBUG)
                 Continue For
             End If
 
@@ -3645,7 +3645,7 @@ startMode)
             CM.DebOut("[GAF][MAX][TRK]" &
                       "[Index:" & i & "]" &
                       "[BaseEnd:" & tr.Range.BaseEndIndex & "]" &
-                      "[Extra:" & extra & "]", &H40000000UI)
+                      "[Extra:" & extra & "]", CM.LVL_DEBUG)
 
             If extra > ret Then
                 ret = extra
@@ -3654,7 +3654,7 @@ startMode)
         Next
 
         CM.DebOut("[GAF][MAX][OUT]" &
-      "[Extra:" & ret & "]", &H40000000UI)
+      "[Extra:" & ret & "]", CM.LVL_DEBUG)
 
         Return ret
 
@@ -3676,7 +3676,7 @@ startMode)
 
         CM.DebOut("[GST][AFT][IN ]" &
               "[BaseIdx:" & baseIndex & "]" &
-              "[Extra:" & extraStep & "]", &H40000000UI)
+              "[Extra:" & extraStep & "]", CM.LVL_DEBUG)
 
         If tr Is Nothing Then
             Return pt
@@ -3733,7 +3733,7 @@ startMode)
       "[SrcA:" & pt.SourceIndexA & "]" &
       "[SrcB:" & pt.SourceIndexB & "]" &
       "[Lat:" & pt.Latitude.ToString("F7") & "]" &
-      "[Lon:" & pt.Longitude.ToString("F7") & "]", &H40000000UI)
+      "[Lon:" & pt.Longitude.ToString("F7") & "]", CM.LVL_DEBUG)
 
         Return pt
 

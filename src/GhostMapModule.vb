@@ -643,18 +643,18 @@ Public Module GhostMapModule
             GoTo ExitProc
         End If
 
-        CM.DebOut($"[GST][STA][Index:{ghostIndex}][File={Path.GetFileName(gFile)}]", &H40000000UI)
+        CM.DebOut($"[GST][STA][Index:{ghostIndex}][File={Path.GetFileName(gFile)}]", CM.LVL_DEBUG)
 
         '--- ゴーストファイルチェック
         If gFile = "" Then
             detailResult = E_GENERATE_GHOST_DETAIL_RESULT.EmptyFilePath
-            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=File]", &H40000000UI)
+            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=File]", CM.LVL_DEBUG)
             GoTo ExitProc
         End If
 
         If File.Exists(gFile) = False Then
             detailResult = E_GENERATE_GHOST_DETAIL_RESULT.GhostFileNotFound
-            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=FileNotFound][File:{gFile}]", &H40000000UI)
+            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=FileNotFound][File:{gFile}]", CM.LVL_DEBUG)
             GoTo ExitProc
         End If
 
@@ -662,12 +662,12 @@ Public Module GhostMapModule
         Dim baseRows As List(Of frmMain.T_GPX_LISTITEM) = BuildBaseRows(lvw)
         If baseRows Is Nothing Then
             detailResult = E_GENERATE_GHOST_DETAIL_RESULT.BaseRowsBuildFailed
-            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=BaseRows]", &H40000000UI)
+            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=BaseRows]", CM.LVL_DEBUG)
             GoTo ExitProc
         End If
         If baseRows.Count < 2 Then
             detailResult = E_GENERATE_GHOST_DETAIL_RESULT.BaseRowsTooShort
-            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=BaseRows]", &H40000000UI)
+            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=BaseRows]", CM.LVL_DEBUG)
             GoTo ExitProc
         End If
 
@@ -677,12 +677,12 @@ Public Module GhostMapModule
 
         If ghostRows Is Nothing Then
             detailResult = E_GENERATE_GHOST_DETAIL_RESULT.GhostRowsLoadFailed
-            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=GhostRows]", &H40000000UI)
+            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=GhostRows]", CM.LVL_DEBUG)
             GoTo ExitProc
         End If
         If ghostRows.Count < 2 Then
             detailResult = E_GENERATE_GHOST_DETAIL_RESULT.GhostRowsTooShort
-            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=GhostRows]", &H40000000UI)
+            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=GhostRows]", CM.LVL_DEBUG)
             GoTo ExitProc
         End If
 
@@ -695,14 +695,14 @@ Public Module GhostMapModule
 
         Select Case lineMode
             Case 0
-                CM.DebOut($"[GST][MOD][Index:{ghostIndex}][Mode=NONE]", &H40000000UI)
+                CM.DebOut($"[GST][MOD][Index:{ghostIndex}][Mode=NONE]", CM.LVL_DEBUG)
                 rng = GhostManagerModule.ResolveGhostRangeNoLine( _
                     baseRows, _
                     ghostRows _
                 )
 
             Case 1
-                CM.DebOut($"[GST][MOD][Index:{ghostIndex}][Mode=ONE]", &H40000000UI)
+                CM.DebOut($"[GST][MOD][Index:{ghostIndex}][Mode=ONE]", CM.LVL_DEBUG)
                 ' In mode 1 with both lines valid, one active line is chosen. Otherwise the
                 ' two-line resolver runs with the lines as they are.
                 If frm.GhostStartLine.IsValid AndAlso frm.GhostGoalLine.IsValid Then
@@ -724,7 +724,7 @@ Public Module GhostMapModule
 
             Case 2
                 '--- ラインによる解析（基準範囲の設定）
-                CM.DebOut($"[GST][MOD][Index:{ghostIndex}][Mode=TWO]", &H40000000UI)
+                CM.DebOut($"[GST][MOD][Index:{ghostIndex}][Mode=TWO]", CM.LVL_DEBUG)
                 rng = GhostManagerModule.ResolveGhostRangeByLine( _
                     baseRows, _
                     ghostRows, _
@@ -735,30 +735,30 @@ Public Module GhostMapModule
 
             Case Else
                 detailResult = E_GENERATE_GHOST_DETAIL_RESULT.InvalidMode
-                CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=Mode]", &H40000000UI)
+                CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=Mode]", CM.LVL_DEBUG)
                 GoTo ExitProc
         End Select
         ' Logged before validation, so an unresolved range may show default indexes.
-        CM.DebOut($"[GST][RNG][Index:{ghostIndex}][Base={rng.BaseStartIndex}-{rng.BaseEndIndex}][Ghost={rng.GhostStartIndex}-{rng.GhostEndIndex}][Valid={rng.IsValid}]", &H40000000UI)
+        CM.DebOut($"[GST][RNG][Index:{ghostIndex}][Base={rng.BaseStartIndex}-{rng.BaseEndIndex}][Ghost={rng.GhostStartIndex}-{rng.GhostEndIndex}][Valid={rng.IsValid}]", CM.LVL_DEBUG)
 
         '--- 範囲チェック
         '---    ・base Start<end
         '---    ・ghost Start<end
         If Not rng.IsValid Then
             detailResult = E_GENERATE_GHOST_DETAIL_RESULT.RangeResolveFailed
-            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=Range]", &H40000000UI)
+            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=Range]", CM.LVL_DEBUG)
             GoTo ExitProc
         End If
         ' Start must be strictly before end on both tracks, so a range with equal indexes is
         ' rejected even when IsValid is True.
         If rng.BaseStartIndex >= rng.BaseEndIndex Then
             detailResult = E_GENERATE_GHOST_DETAIL_RESULT.RangeResolveFailed
-            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=Range]", &H40000000UI)
+            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=Range]", CM.LVL_DEBUG)
             GoTo ExitProc
         End If
         If rng.GhostStartIndex >= rng.GhostEndIndex Then
             detailResult = E_GENERATE_GHOST_DETAIL_RESULT.RangeResolveFailed
-            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=Range]", &H40000000UI)
+            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=Range]", CM.LVL_DEBUG)
             GoTo ExitProc
         End If
 
@@ -789,7 +789,7 @@ Public Module GhostMapModule
             ghostStartDistance _
         ) Then
             detailResult = E_GENERATE_GHOST_DETAIL_RESULT.HudStartDistanceFailed
-            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=HudDist]", &H40000000UI)
+            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=HudDist]", CM.LVL_DEBUG)
             GoTo ExitProc
         End If
 
@@ -816,7 +816,7 @@ Public Module GhostMapModule
             showGhostPoint _
         ) Then
             detailResult = E_GENERATE_GHOST_DETAIL_RESULT.AddTrackFailed
-            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=AddTrack]", &H40000000UI)
+            CM.DebOut($"[GST][NG ][Index:{ghostIndex}][Reason=AddTrack]", CM.LVL_DEBUG)
             GoTo ExitProc
         End If
 
@@ -825,7 +825,7 @@ Public Module GhostMapModule
             ApplyGhostRangeToUi(frm, rng)
         End If
 
-        CM.DebOut($"[GST][END][Index:{ghostIndex}][Result=OK]", &H40000000UI)
+        CM.DebOut($"[GST][END][Index:{ghostIndex}][Result=OK]", CM.LVL_DEBUG)
         ' Set only after a track was added. A later failed generation leaves it True; only
         ' ClearGhost resets it.
         _hasGhost = True
@@ -835,7 +835,7 @@ ExitProc:
         ' On success detailResult is still Ok, so only failures are converted and logged here.
         If detailResult <> E_GENERATE_GHOST_DETAIL_RESULT.Ok Then
             result = ConvertGenerateGhostUiResult(detailResult)
-            CM.DebOut($"[GST][END][Index:{ghostIndex}][Result={detailResult.ToString}][Ui={result.ToString}]", &H40000000UI)
+            CM.DebOut($"[GST][END][Index:{ghostIndex}][Result={detailResult.ToString}][Ui={result.ToString}]", CM.LVL_DEBUG)
         End If
         Return result
     End Function
@@ -859,7 +859,7 @@ ExitProc:
 
         If frm Is Nothing Then Exit Sub
 
-        CM.DebOut($"[GST][UPD][IDX:{index}]", &H40000000UI)
+        CM.DebOut($"[GST][UPD][IDX:{index}]", CM.LVL_DEBUG)
 
         Dim trs As List(Of GhostManagerModule.T_GHOST_TRACK) = GhostManagerModule.GetGhostTracks()
         If trs Is Nothing OrElse trs.Count = 0 Then Exit Sub
@@ -977,7 +977,7 @@ ExitProc:
             If frm.GhostAfterGoalStep > 0 AndAlso tr.Range.BaseEndIndex >= 0 AndAlso index >= tr.Range.BaseEndIndex Then
                 extra = frm.GhostAfterGoalStep
             End If
-            CM.DebOut($"[GST][UPD][BRN][Idx:{index}][BaseEnd:{tr.Range.BaseEndIndex}][Extra:{extra}]", &H40000000UI)
+            CM.DebOut($"[GST][UPD][BRN][Idx:{index}][BaseEnd:{tr.Range.BaseEndIndex}][Extra:{extra}]", CM.LVL_DEBUG)
             '--- GoAfter
             If extra > 0 Then
                 ' These skips bypass the visibility loop at the end, so the track's marker keeps
@@ -994,7 +994,7 @@ ExitProc:
                     tr.Range.BaseEndIndex, _
                     extra _
                 )
-                CM.DebOut($"[GST][UPD][AFT][Idx:{index}][SrcA:{pt.SourceIndexA}][SrcB:{pt.SourceIndexB}][Lat:{pt.Latitude:F7}][Lon:{pt.Longitude:F7}]", &H40000000UI)
+                CM.DebOut($"[GST][UPD][AFT][Idx:{index}][SrcA:{pt.SourceIndexA}][SrcB:{pt.SourceIndexB}][Lat:{pt.Latitude:F7}][Lon:{pt.Longitude:F7}]", CM.LVL_DEBUG)
             Else
                 '--- ゴーストのデータが範囲オーバーしていたらマーカを消す、続行
                 Dim pointCount As Integer = 0
@@ -1029,10 +1029,10 @@ ExitProc:
                 ' case.
                 If tr.Frames IsNot Nothing AndAlso index <= tr.Frames.Count - 1 Then
                     pt = tr.Frames(index).Point
-                    CM.DebOut($"[GST][UPD][FRM][Idx:{index}][SrcA:{pt.SourceIndexA}][SrcB:{pt.SourceIndexB}][Lat:{pt.Latitude:F7}][Lon:{pt.Longitude:F7}]", &H40000000UI)
+                    CM.DebOut($"[GST][UPD][FRM][Idx:{index}][SrcA:{pt.SourceIndexA}][SrcB:{pt.SourceIndexB}][Lat:{pt.Latitude:F7}][Lon:{pt.Longitude:F7}]", CM.LVL_DEBUG)
                 Else
                     pt = tr.Points(index)
-                    CM.DebOut($"[GST][UPD][PNT][Idx:{index}][SrcA:{pt.SourceIndexA}][SrcB:{pt.SourceIndexB}][Lat:{pt.Latitude:F7}][Lon:{pt.Longitude:F7}]", &H40000000UI)
+                    CM.DebOut($"[GST][UPD][PNT][Idx:{index}][SrcA:{pt.SourceIndexA}][SrcB:{pt.SourceIndexB}][Lat:{pt.Latitude:F7}][Lon:{pt.Longitude:F7}]", CM.LVL_DEBUG)
                 End If
             End If
 
@@ -1157,7 +1157,7 @@ ExitProc:
         ' cover the row count.
         frm.nudGhostStart.Value = range.BaseStartIndex + 1
         frm.nudGhostGoal.Value = range.BaseEndIndex + 1
-        CM.DebOut($"[GUI][END][Start={range.BaseStartIndex + 1}][End={range.BaseEndIndex + 1}]", &H40000000UI)
+        CM.DebOut($"[GUI][END][Start={range.BaseStartIndex + 1}][End={range.BaseEndIndex + 1}]", CM.LVL_DEBUG)
 
     End Sub
 
@@ -1285,7 +1285,7 @@ ExitProc:
 
         If frm Is Nothing Then Exit Sub
 
-        CM.DebOut($"[GST][HUD][IDX:{index}]", &H40000000UI)
+        CM.DebOut($"[GST][HUD][IDX:{index}]", CM.LVL_DEBUG)
 
         If tr Is Nothing Then Exit Sub
         If tr.SourceRows Is Nothing Then Exit Sub
@@ -1560,7 +1560,7 @@ ExitProc:
             If (mask And 8192UI) <> 0 Then
                 lines.Add("TIMG  " + FormatHudValue(hud.IsValid, hud.RemainTimeGhostSeconds, "F2") + " s")
             End If
-            Call CM.DebOut("[GHD][HUD][LIN][" & String.Join("|", lines.ToArray()) & "]", &H40000000UI)
+            Call CM.DebOut("[GHD][HUD][LIN][" & String.Join("|", lines.ToArray()) & "]", CM.LVL_DEBUG)
         End If
 
         Return lines.ToArray()
@@ -1637,7 +1637,7 @@ ExitProc:
             lines.Add(BuildGhostHudMultiLineValue(huds(i), hudMask))
         Next
 
-        CM.DebOut("[GHD][HUD][MLN][" & String.Join("|", lines.ToArray()) & "]", &H40000000UI)
+        CM.DebOut("[GHD][HUD][MLN][" & String.Join("|", lines.ToArray()) & "]", CM.LVL_DEBUG)
 
         Return lines.ToArray()
     End Function

@@ -845,7 +845,7 @@ Public Module GpxFileIO
             ' At or over the cap nothing is added, yet True is returned, so callers treat it the
             ' same as a cut.
             If addTarget <= 0 Then
-                CM.DebOut($"[LVW][LIMIT][SKIP][Max:{maxRows}][Current:{beforeCount}]", 1)
+                CM.DebOut($"[LVW][LIMIT][SKIP][Max:{maxRows}][Current:{beforeCount}]", CM.LVL_INFO)
                 Return True
             Else
                 If addTarget < rows.Count Then
@@ -883,7 +883,7 @@ Public Module GpxFileIO
             AddListViewItemsBatchedLite(lvw, addItems, mainForm, 500)
         End If
         If truncated Then
-            CM.DebOut($"[LVW][LIMIT][CUT][Max:{maxRows}][Current:{beforeCount}][Render:{addTarget}][Total:{rows.Count}]", 1)
+            CM.DebOut($"[LVW][LIMIT][CUT][Max:{maxRows}][Current:{beforeCount}][Render:{addTarget}][Total:{rows.Count}]", CM.LVL_INFO)
         End If
         Return truncated
     End Function

@@ -79,7 +79,7 @@ Module GpxSlope
                                  Optional flgNoProgress As Boolean = False, Optional tgt As String = "MAIN") As Double()
 
         If rows Is Nothing OrElse rows.Count = 0 Then Return Array.Empty(Of Double)()
-        CM.DebOut($"[SLP][CAL][Mode:{mode}][Win:{windowSize}][Gap:{gapMeters}][Seg:{segmentMeters}][NoPrg:{flgNoProgress}]", 1073741824UI)
+        CM.DebOut($"[SLP][CAL][Mode:{mode}][Win:{windowSize}][Gap:{gapMeters}][Seg:{segmentMeters}][NoPrg:{flgNoProgress}]", CM.LVL_DEBUG)
 
         Select Case mode
             Case 0
@@ -153,7 +153,7 @@ Module GpxSlope
         For r = 1 To rows.Count - 1
             Dim g = rows(r).Gap
             If Double.IsNaN(g) OrElse Double.IsInfinity(g) Then
-                CM.DebOut($"[SLP][CAL][SKIP][Gap][I:{r}]", 1073741824UI)
+                CM.DebOut($"[SLP][CAL][SKIP][Gap][I:{r}]", CM.LVL_DEBUG)
                 Return False
             End If
         Next
@@ -173,7 +173,7 @@ Module GpxSlope
             If rows(r) Is Nothing Then Throw New InvalidOperationException("rows contains Nothing")
             Dim d = rows(r).Distance
             If Double.IsNaN(d) OrElse Double.IsInfinity(d) Then
-                CM.DebOut($"[SLP][CAL][SKIP][Distance][I:{r}]", 1073741824UI)
+                CM.DebOut($"[SLP][CAL][SKIP][Distance][I:{r}]", CM.LVL_DEBUG)
                 Return False
             End If
         Next
@@ -605,7 +605,7 @@ Module GpxSlope
         sampleElevations = SmoothSlopeChartElevations(sampleDistances, sampleElevations,
                                                       smoothDistanceM, prgText,
                                                       flgNoProgress, tgt, 30, 85)
-        CM.DebOut($"[SLP][CHT][SMOOTH:ON][Width:{smoothDistanceM}]", 1073741824UI)
+        CM.DebOut($"[SLP][CHT][SMOOTH:ON][Width:{smoothDistanceM}]", CM.LVL_DEBUG)
 
         For i As Integer = 0 To cnt - 1
             slopes(i) = CalcSlopeChartGradeAtDistance(sampleDistances, sampleElevations,

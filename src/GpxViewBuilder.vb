@@ -33,7 +33,7 @@ Public Module GpxViewBuilder
         Dim taskName As String
 
         ' A Rows value of -1 in the log means the input was Nothing.
-        CM.DebOut(String.Format("[ILP][BLD][STA][Rows:{0}][Mul:{1}]", If(rows Is Nothing, -1, rows.Count), multiply), &H40000000UI)
+        CM.DebOut(String.Format("[ILP][BLD][STA][Rows:{0}][Mul:{1}]", If(rows Is Nothing, -1, rows.Count), multiply), CM.LVL_DEBUG)
         If rows Is Nothing OrElse rows.Count = 0 Then Return ret
         ' With one row there is no segment to fill, so it is copied without any progress
         ' reporting.
@@ -85,7 +85,7 @@ Public Module GpxViewBuilder
             ProgressHub.PROGRESS_END(taskName, False, "MAIN", False)
         End Try
 
-        CM.DebOut(String.Format("[ILP][BLD][End][Rows:{0}]", ret.Count), &H40000000UI)
+        CM.DebOut(String.Format("[ILP][BLD][End][Rows:{0}]", ret.Count), CM.LVL_DEBUG)
         Return ret
     End Function
 
@@ -108,7 +108,7 @@ Public Module GpxViewBuilder
         Dim ret As New System.Collections.Generic.List(Of frmMain.T_GPX_LISTITEM)
         Dim i As Integer
 
-        CM.DebOut(String.Format("[ILP][BLD][SEG][STA][SegCount:{0}][A:{1:yyyy-MM-dd HH:mm:ss.fffffff}][B:{2:yyyy-MM-dd HH:mm:ss.fffffff}][ASpd:{3:F6}][BSpd:{4:F6}]", segCount, a.TimeUtc, b.TimeUtc, a.Speed, b.Speed), &H40000000UI)
+        CM.DebOut(String.Format("[ILP][BLD][SEG][STA][SegCount:{0}][A:{1:yyyy-MM-dd HH:mm:ss.fffffff}][B:{2:yyyy-MM-dd HH:mm:ss.fffffff}][ASpd:{3:F6}][BSpd:{4:F6}]", segCount, a.TimeUtc, b.TimeUtc, a.Speed, b.Speed), CM.LVL_DEBUG)
         If segCount <= 1 Then Return ret
 
         If a.TimeUtc = Date.MinValue OrElse b.TimeUtc = Date.MinValue Then Return ret
@@ -156,7 +156,7 @@ Public Module GpxViewBuilder
             ret.Add(one)
         Next
 
-        CM.DebOut(String.Format("[ILP][BLD][SEG][END][Rows:{0}][SpanTicks:{1}]", ret.Count, spanTicks), &H40000000UI)
+        CM.DebOut(String.Format("[ILP][BLD][SEG][END][Rows:{0}][SpanTicks:{1}]", ret.Count, spanTicks), CM.LVL_DEBUG)
         Return ret
     End Function
 

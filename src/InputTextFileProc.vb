@@ -14,7 +14,7 @@ Public Module InputTextFileProc
     ''' </summary>
     Public Sub OpenFileText(frm As frmMain, path As String)
         Const KIND As FileCheckModule.E_IMPORT_FILE_KIND = FileCheckModule.E_IMPORT_FILE_KIND.NMEA
-        CM.DebOut($"[FIL][OPE][TXT][{path}]", &H40000000UI)
+        CM.DebOut($"[FIL][OPE][TXT][{path}]", CM.LVL_DEBUG)
 
         Dim rc As FileCheckModule.T_FILE_CHECK_RESULT = FileCheckModule.CheckImportFile(path, KIND)
         If Not rc.IsOk Then
@@ -75,7 +75,7 @@ Public Module InputTextFileProc
     Public Sub CmdMapSource(mapForm As frmMap, name As String)
         If mapForm Is Nothing Then Exit Sub
         If Not MapSourceRegistry.ApplyMapSource(mapForm.GMC, name) Then
-            CM.DebOut($"[ARG][MAP][NG][{name}]", &H40000000UI)
+            CM.DebOut($"[ARG][MAP][NG][{name}]", CM.LVL_DEBUG)
             CM.ErrMsg("Unknown map source: " & name, "")
         End If
     End Sub

@@ -136,13 +136,13 @@ Public Module LicenseCore
         ' are only logged, never thrown.
         If String.IsNullOrEmpty(path) Then Return ""
         If Not File.Exists(path) Then
-            CM.DebOut($"[ERR][LIC][PEM]Key file not found: {path}", &H40000000UI)
+            CM.DebOut($"[ERR][LIC][PEM]Key file not found: {path}", CM.LVL_DEBUG)
             Return ""
         End If
         Try
             Return File.ReadAllText(path, Encoding.UTF8)
         Catch ex As Exception
-            CM.DebOut($"[ERR][LIC][PEM]{ex.GetType().Name}: {ex.Message}", &H80UI)
+            CM.DebOut($"[ERR][LIC][PEM]{ex.GetType().Name}: {ex.Message}", CM.LVL_ERR)
             Return ""
         End Try
     End Function
@@ -374,9 +374,9 @@ Public Module AppInputBlocker
             filter = New InputFilter()
             Application.AddMessageFilter(filter)
             Application.UseWaitCursor = True
-            CM.DebOut($"[BLK][IN ][{msg}][CNT:{refCount}->1]", &H40000000UI)
+            CM.DebOut($"[BLK][IN ][{msg}][CNT:{refCount}->1]", CM.LVL_DEBUG)
         Else
-            CM.DebOut($"[BLK][IN ][{msg}][CNT:{refCount}->{refCount + 1}]", &H40000000UI)
+            CM.DebOut($"[BLK][IN ][{msg}][CNT:{refCount}->{refCount + 1}]", CM.LVL_DEBUG)
         End If
 
         refCount += 1
@@ -401,10 +401,10 @@ Public Module AppInputBlocker
             ' going negative.
             If refCount <= 0 Then
                 refCount = 0
-                CM.DebOut($"[BLK][OUT][{msg}][CNT:0][WARN:AlreadyReleased]", &H40000000UI)
+                CM.DebOut($"[BLK][OUT][{msg}][CNT:0][WARN:AlreadyReleased]", CM.LVL_DEBUG)
                 Exit Sub
             End If
-            CM.DebOut($"[BLK][OUT][{msg}][CNT:{refCount}->{refCount - 1}]", &H40000000UI)
+            CM.DebOut($"[BLK][OUT][{msg}][CNT:{refCount}->{refCount - 1}]", CM.LVL_DEBUG)
 
             refCount -= 1
 
@@ -424,7 +424,7 @@ Public Module AppInputBlocker
     Public Sub UnblockAll(msg As String)
 
         If filter IsNot Nothing Then
-            CM.DebOut($"[BLK][UNA][{msg}][CNT:{refCount}->0]", &H40000000UI)
+            CM.DebOut($"[BLK][UNA][{msg}][CNT:{refCount}->0]", CM.LVL_DEBUG)
             refCount = 0
             ReleaseCore("ALL:" & msg)
         End If
@@ -448,7 +448,7 @@ Public Module AppInputBlocker
             filter.Dispose()
             filter = Nothing
             Application.UseWaitCursor = False
-            CM.DebOut($"[BLK][REL][{msg}][CUR:OFF]", &H40000000UI)
+            CM.DebOut($"[BLK][REL][{msg}][CUR:OFF]", CM.LVL_DEBUG)
         End If
 
     End Sub
@@ -539,7 +539,7 @@ Public Module AppInputBlocker
 
             '--- Keyboard message ---
             If m.Msg >= WM_KEYFIRST AndAlso m.Msg <= WM_KEYLAST Then
-                CM.DebOut($"[BLK][MSG][0x{m.Msg:X}][{typeName}:{name}][HWND:0x{m.HWnd.ToInt64():X}][FILTER:YES]", &H40000000UI)
+                CM.DebOut($"[BLK][MSG][0x{m.Msg:X}][{typeName}:{name}][HWND:0x{m.HWnd.ToInt64():X}][FILTER:YES]", CM.LVL_DEBUG)
                 Return True
             End If
 
@@ -548,14 +548,14 @@ Public Module AppInputBlocker
                 ' Only button down/up are logged, to keep mouse moves from flooding the log. All
                 ' mouse messages in range are still blocked.
                 If m.Msg = WM_LBUTTONDOWN OrElse m.Msg = WM_LBUTTONUP Then
-                    CM.DebOut($"[BLK][MSG][0x{m.Msg:X}][{typeName}:{name}][HWND:0x{m.HWnd.ToInt64():X}][FILTER:YES]", &H40000000UI)
+                    CM.DebOut($"[BLK][MSG][0x{m.Msg:X}][{typeName}:{name}][HWND:0x{m.HWnd.ToInt64():X}][FILTER:YES]", CM.LVL_DEBUG)
                 End If
                 Return True
             End If
 
             '--- Exceptions (allowed to go through) ---
             If m.Msg = WM_COMMAND OrElse m.Msg = WM_SYSCOMMAND OrElse m.Msg = WM_MENUCOMMAND Then
-                CM.DebOut($"[BLK][MSG][0x{m.Msg:X}][{typeName}:{name}][HWND:0x{m.HWnd.ToInt64():X}][FILTER:NO]", &H40000000UI)
+                CM.DebOut($"[BLK][MSG][0x{m.Msg:X}][{typeName}:{name}][HWND:0x{m.HWnd.ToInt64():X}][FILTER:NO]", CM.LVL_DEBUG)
             End If
 
             Return False

@@ -15,7 +15,7 @@ Public Module MapCacheManager
                             Optional ByVal clearIfExceeded As Boolean = False)
 
         Call CM.DebOut(String.Format("[MAP][INT][CACHE][BASE:{0}][SIZE:{1}][VACUUM:{2}][CLEAR:{3}]",
-                                     baseDir, maxSizeMB, vacuumIfExceeded, clearIfExceeded), 1073741824UI)
+                                     baseDir, maxSizeMB, vacuumIfExceeded, clearIfExceeded), CM.LVL_DEBUG)
 
         ' An empty or Nothing baseDir means DEFAULT_DIR. Every public member uses the same
         ' rule, so pass the same baseDir to each of them.

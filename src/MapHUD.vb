@@ -167,7 +167,7 @@ Public Class MapHUD
 
         End If
 
-        DebOut("[HUD][UPD][Tag:" & ih & "][Name:" & iu & "]", &H40000000UI)
+        DebOut("[HUD][UPD][Tag:" & ih & "][Name:" & iu & "]", CM.LVL_DEBUG)
 
         If Not it Is Nothing Then
 

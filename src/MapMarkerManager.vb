@@ -106,7 +106,7 @@ Public Module MapMarkerManager
         Dim oldMarker As GMapMarker = FindMarkerById(overlay, markerId)
 
 
-        CM.DebOut($"[GST][CHK][ID:{markerId}][OLD:{oldMarker IsNot Nothing}][CNT:{overlay.Markers.Count}]", 1073741824UI)
+        CM.DebOut($"[GST][CHK][ID:{markerId}][OLD:{oldMarker IsNot Nothing}][CNT:{overlay.Markers.Count}]", CM.LVL_DEBUG)
 
         'アンカー設定
         Dim offset As Point = CalcAnchorOffset(bmp, anchorMode, customOffset)

@@ -219,7 +219,7 @@ Friend NotInheritable Class CustomXyzProvider
         Try
             Return GetTileImageUsingHttp(url)
         Catch ex As Exception
-            CM.DebOut($"[MAP][EXC][GET][TMO][{url}]", 1073741824UI)
+            CM.DebOut($"[MAP][EXC][GET][TMO][{url}]", CM.LVL_DEBUG)
             Return Nothing
         End Try
     End Function

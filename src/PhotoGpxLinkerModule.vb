@@ -79,19 +79,19 @@ Public Module PhotoGpxLinkerModule
                 ' --- GPS Time matching (highest priority) ---
                 If enabledTypes.Contains(LINKTYPE_GPS_TIME) AndAlso p.HasGpsTime Then
                     rs = Match_GpsTime(lvw, p, gpsTimeParamSec, usedGpxIdx)
-                    CM.DebOut($"[PHT][GPS][RES][idx={i}][gpx={rs.GpxIndex}]", 1073741824UI)
+                    CM.DebOut($"[PHT][GPS][RES][idx={i}][gpx={rs.GpxIndex}]", CM.LVL_DEBUG)
                 End If
 
                 ' --- Shoot Time matching (second priority) ---
                 If rs.GpxIndex < 0 AndAlso enabledTypes.Contains(LINKTYPE_SHOOT_TIME) AndAlso p.HasShootTime Then
                     rs = Match_ShootTime(lvw, p, tz, shootTimeParamSec, usedGpxIdx)
-                    CM.DebOut($"[PHT][SHT][RES][idx={i}][gpx={rs.GpxIndex}]", 1073741824UI)
+                    CM.DebOut($"[PHT][SHT][RES][idx={i}][gpx={rs.GpxIndex}]", CM.LVL_DEBUG)
                 End If
 
                 ' --- Position matching (last) ---
                 If rs.GpxIndex < 0 AndAlso enabledTypes.Contains(LINKTYPE_POSITION) AndAlso p.HasGps Then
                     rs = Match_Position(lvw, p, distParamM, usedGpxIdx)
-                    CM.DebOut($"[PHT][POS][RES][idx={i}][gpx={rs.GpxIndex}]", 1073741824UI)
+                    CM.DebOut($"[PHT][POS][RES][idx={i}][gpx={rs.GpxIndex}]", CM.LVL_DEBUG)
                 End If
 
                 ' --- Apply matching result into ListView + Dictionaries ---

@@ -200,12 +200,12 @@ Public Module PhotoGpxModule
 
         If Not String.IsNullOrEmpty(exifToolFullPath) Then
             If System.IO.File.Exists(exifToolFullPath) Then
-                CM.DebOut($"[PHT][LOD][EXF] {exifToolFullPath}", 1073741824)
+                CM.DebOut($"[PHT][LOD][EXF] {exifToolFullPath}", CM.LVL_DEBUG)
                 ' When the tool path exists, loading is handed over entirely. If the tool fails,
                 ' its empty list is returned and the built-in reader is not tried.
                 Return LoadPhotoMetaListByExifTool(folder, tz, PROG_OUT, exifToolFullPath, cb, includeSubfolders, targets)
             Else
-                CM.DebOut($"[PHT][LOD][EXF][NG] not found {exifToolFullPath}", 1073741824)
+                CM.DebOut($"[PHT][LOD][EXF][NG] not found {exifToolFullPath}", CM.LVL_DEBUG)
             End If
         End If
 
@@ -228,7 +228,7 @@ Public Module PhotoGpxModule
             If m IsNot Nothing AndAlso (m.HasGps OrElse m.HasGpsTime OrElse m.HasShootTime) Then
                 list.Add(m)
             Else
-                CM.DebOut($"[PHT][SKP][NOMETA:{f}]", 1073741824)
+                CM.DebOut($"[PHT][SKP][NOMETA:{f}]", CM.LVL_DEBUG)
             End If
         Next
 
@@ -354,7 +354,7 @@ Public Module PhotoGpxModule
                 End If
             Next
             If Not m.HasShootTime Then
-                CM.DebOut($"[PHT][SHT][NG] {filePath} DateTimeOriginal not found", 1073741824)
+                CM.DebOut($"[PHT][SHT][NG] {filePath} DateTimeOriginal not found", CM.LVL_DEBUG)
             End If
 
             If m.HasGpsTime Then
@@ -384,7 +384,7 @@ Public Module PhotoGpxModule
 
         Catch ex As Exception
             ' Any failure to read the file returns Nothing. Both loaders then skip the file.
-            CM.DebOut($"[PHT][META][ERR] {filePath} {ex.Message}", 1073741824)
+            CM.DebOut($"[PHT][META][ERR] {filePath} {ex.Message}", CM.LVL_DEBUG)
             Return Nothing
         End Try
 
@@ -788,53 +788,53 @@ Public Module PhotoGpxModule
         Dim meta As T_PHOTO_META = Nothing
 
         If Not TryResolvePhotoByUid(uid, photoIndex, photoPath, meta, requireFileExists:=False) Then
-            CM.DebOut($"[PHT][EXIF] uid={uid} photo not linked", 1073741824)
+            CM.DebOut($"[PHT][EXIF] uid={uid} photo not linked", CM.LVL_DEBUG)
             Exit Sub
         End If
 
-        CM.DebOut($"[PHT][EXIF] uid={uid} idx={photoIndex}", 1073741824)
-        CM.DebOut($"[PHT][EXIF] FilePath={meta.FilePath}", 1073741824)
+        CM.DebOut($"[PHT][EXIF] uid={uid} idx={photoIndex}", CM.LVL_DEBUG)
+        CM.DebOut($"[PHT][EXIF] FilePath={meta.FilePath}", CM.LVL_DEBUG)
 
         CM.DebOut($"[PHT][EXIF] Exif.GPSInfo.GPSLatitude " &
               $"has={meta.HasGps} val={If(meta.HasGps, meta.Latitude.ToString(), "-")}",
-              1073741824)
+              CM.LVL_DEBUG)
 
         CM.DebOut($"[PHT][EXIF] Exif.GPSInfo.GPSLongitude " &
               $"has={meta.HasGps} val={If(meta.HasGps, meta.Longitude.ToString(), "-")}",
-              1073741824)
+              CM.LVL_DEBUG)
 
         ' Elevation is shown whenever HasGps is True, because it has no flag of its own.
         CM.DebOut($"[PHT][EXIF] Exif.GPSInfo.GPSAltitude " &
               $"val={If(meta.HasGps, meta.Elevation.ToString(), "-")}",
-              1073741824)
+              CM.LVL_DEBUG)
 
         CM.DebOut($"[PHT][EXIF] Exif.GPSInfo.GPSImgDirection " &
               $"has={meta.HasHeading} val={If(meta.HasHeading, meta.HeadingDeg.ToString(), "-")}",
-              1073741824)
+              CM.LVL_DEBUG)
 
         CM.DebOut($"[PHT][EXIF] Exif.GPSInfo.GPSDateStamp/GPSTimeStamp " &
               $"has={meta.HasGpsTime} val={If(meta.HasGpsTime, meta.GpsTimeUtc.ToString("yyyy-MM-dd HH:mm:ss 'UTC'"), "-")}",
-              1073741824)
+              CM.LVL_DEBUG)
 
         CM.DebOut($"[PHT][EXIF] Exif.Photo.DateTimeOriginal " &
               $"has={meta.HasShootTime} val={If(meta.HasShootTime, meta.ShootTimeLocal.ToString("yyyy-MM-dd HH:mm:ss"), "-")}",
-              1073741824)
+              CM.LVL_DEBUG)
 
         CM.DebOut($"[PHT][EXIF] TimeUtc(hasGpsOnly) " &
               $"has={meta.HasTime} val={If(meta.HasTime, meta.TimeUtc.ToString("yyyy-MM-dd HH:mm:ss 'UTC'"), "-")}",
-              1073741824)
+              CM.LVL_DEBUG)
 
         CM.DebOut($"[PHT][EXIF] SortTimeUtc=" &
                   $"{If(meta.SortTimeUtc <> Date.MinValue, meta.SortTimeUtc.ToString("yyyy-MM-dd HH:mm:ss 'UTC'"), "-")}",
-                  1073741824)
+                  CM.LVL_DEBUG)
 
         CM.DebOut($"[PHT][EXIF] XMP.dc:title " &
               $"val={If(String.IsNullOrEmpty(meta.Label), "-", meta.Label)}",
-              1073741824)
+              CM.LVL_DEBUG)
 
         CM.DebOut($"[PHT][EXIF] XMP.dc:description " &
               $"val={If(String.IsNullOrEmpty(meta.Description), "-", meta.Description)}",
-              1073741824)
+              CM.LVL_DEBUG)
 
     End Sub
 
@@ -1070,7 +1070,7 @@ Public Module PhotoGpxModule
         End If
 
         If String.IsNullOrEmpty(exifToolPath) OrElse Not System.IO.File.Exists(exifToolPath) Then
-            CM.DebOut($"[PHT][EXF][NG] exiftool not found path={exifToolPath}", 1073741824)
+            CM.DebOut($"[PHT][EXF][NG] exiftool not found path={exifToolPath}", CM.LVL_DEBUG)
             PhotoList = list
             Return list
         End If
@@ -1148,7 +1148,7 @@ Public Module PhotoGpxModule
                     Catch
                     End Try
 
-                    CM.DebOut("[PHT][EXF][ERR] timeout", 1073741824)
+                    CM.DebOut("[PHT][EXF][ERR] timeout", CM.LVL_DEBUG)
 
                     PhotoList = list
                     Return list
@@ -1161,7 +1161,7 @@ Public Module PhotoGpxModule
                 If p.ExitCode <> 0 Then
                     CM.DebOut("[PHT][EXF][ERR] " &
                    $"exit={p.ExitCode} {stderr}",
-                   1073741824)
+                   CM.LVL_DEBUG)
 
                     PhotoList = list
                     Return list
@@ -1177,7 +1177,7 @@ Public Module PhotoGpxModule
                 Dim targetLineCount As Integer = Math.Min(retLines.Length, targets.Count)
                 If retLines.Length <> targets.Count Then
                     CM.DebOut($"[PHT][EXF][WARN] lines={retLines.Length} targets={targets.Count} use={targetLineCount}",
-                          1073741824)
+                          CM.LVL_DEBUG)
                 End If
 
                 For i As Integer = 0 To targetLineCount - 1
@@ -1206,7 +1206,7 @@ Public Module PhotoGpxModule
                     If m.HasGps OrElse m.HasGpsTime OrElse m.HasShootTime Then
                         list.Add(m)
                     Else
-                        CM.DebOut($"[PHT][EXF][SKP][NOMETA:{m.FilePath}]", 1073741824)
+                        CM.DebOut($"[PHT][EXF][SKP][NOMETA:{m.FilePath}]", CM.LVL_DEBUG)
                     End If
 
                 Next
@@ -1214,7 +1214,7 @@ Public Module PhotoGpxModule
             End Using
 
         Catch ex As Exception
-            CM.DebOut($"[ERR][PHT][EXF][META][{ex.Message}]", 1073741824)
+            CM.DebOut($"[ERR][PHT][EXF][META][{ex.Message}]", CM.LVL_DEBUG)
 
         Finally
             Try

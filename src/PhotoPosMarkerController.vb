@@ -21,7 +21,7 @@ Public Module PhotoPosMarkerController
     ''' themselves.
     ''' </summary>
     Public Sub ClearPinPhotoCache()
-        CM.DebOut($"[MAP][PHT][PIN][CACHE][CLR][ready={_pinCacheReady}][path={_pinCachePath}]", &H40000000UI)
+        CM.DebOut($"[MAP][PHT][PIN][CACHE][CLR][ready={_pinCacheReady}][path={_pinCachePath}]", CM.LVL_DEBUG)
         If _pinCacheReady AndAlso _pinCacheBmp IsNot Nothing Then
             _pinCacheBmp.Dispose()
         End If
@@ -36,25 +36,25 @@ Public Module PhotoPosMarkerController
     ''' </summary>
     Private Function GetPinPhotoBitmapCached(path As String) As Bitmap
         If String.IsNullOrEmpty(path) Then
-            CM.DebOut("[MAP][PHT][PIN][PNG][NG][reason=ImgPinPhoto is empty]", &H40000000UI)
+            CM.DebOut("[MAP][PHT][PIN][PNG][NG][reason=ImgPinPhoto is empty]", CM.LVL_DEBUG)
             Return Nothing
         End If
 
         ' Paths are compared without case, as Windows paths are. A hit returns the same shared
         ' instance.
         If _pinCacheReady AndAlso String.Compare(_pinCachePath, path, StringComparison.OrdinalIgnoreCase) = 0 AndAlso _pinCacheBmp IsNot Nothing Then
-            CM.DebOut($"[MAP][PHT][PIN][CACHE][HIT][path={path}]", &H40000000UI)
+            CM.DebOut($"[MAP][PHT][PIN][CACHE][HIT][path={path}]", CM.LVL_DEBUG)
             Return _pinCacheBmp
         End If
 
-        CM.DebOut($"[MAP][PHT][PIN][CACHE][MISS][path={path}]", &H40000000UI)
+        CM.DebOut($"[MAP][PHT][PIN][CACHE][MISS][path={path}]", CM.LVL_DEBUG)
 
         ' The old bitmap is dropped before loading, so a failed load leaves the cache empty rather
         ' than stale.
         ClearPinPhotoCache()
 
         If Not File.Exists(path) Then
-            CM.DebOut($"[MAP][PHT][PIN][PNG][NG][reason=File not found][path={path}]", &H40000000UI)
+            CM.DebOut($"[MAP][PHT][PIN][PNG][NG][reason=File not found][path={path}]", CM.LVL_DEBUG)
             Return Nothing
         End If
 
@@ -63,7 +63,7 @@ Public Module PhotoPosMarkerController
             ' Bitmap lets both streams close and leaves the file unlocked.
             Dim bytes() As Byte = File.ReadAllBytes(path)
             If bytes Is Nothing OrElse bytes.Length = 0 Then
-                CM.DebOut($"[MAP][PHT][PIN][PNG][NG][reason=ReadAllBytes empty][path={path}]", &H40000000UI)
+                CM.DebOut($"[MAP][PHT][PIN][PNG][NG][reason=ReadAllBytes empty][path={path}]", CM.LVL_DEBUG)
                 Return Nothing
             End If
 
@@ -74,18 +74,18 @@ Public Module PhotoPosMarkerController
             End Using
 
             If _pinCacheBmp Is Nothing Then
-                CM.DebOut($"[MAP][PHT][PIN][PNG][NG][reason=Bitmap is Nothing][path={path}]", &H40000000UI)
+                CM.DebOut($"[MAP][PHT][PIN][PNG][NG][reason=Bitmap is Nothing][path={path}]", CM.LVL_DEBUG)
                 ClearPinPhotoCache()
                 Return Nothing
             End If
 
             _pinCachePath = path
             _pinCacheReady = True
-            CM.DebOut($"[MAP][PHT][PIN][PNG][OK][w={_pinCacheBmp.Width}][h={_pinCacheBmp.Height}][path={path}]", &H40000000UI)
+            CM.DebOut($"[MAP][PHT][PIN][PNG][OK][w={_pinCacheBmp.Width}][h={_pinCacheBmp.Height}][path={path}]", CM.LVL_DEBUG)
             Return _pinCacheBmp
 
         Catch ex As Exception
-            CM.DebOut($"[MAP][PHT][PIN][PNG][ERR][path={path}] {ex.Message}", &H40000000UI)
+            CM.DebOut($"[MAP][PHT][PIN][PNG][ERR][path={path}] {ex.Message}", CM.LVL_DEBUG)
             ClearPinPhotoCache()
             Return Nothing
         End Try
@@ -98,7 +98,7 @@ Public Module PhotoPosMarkerController
         If mapForm Is Nothing Then Exit Sub
         If mapForm.photoPosOverlay Is Nothing Then Exit Sub
 
-        CM.DebOut($"[MAP][PHT][POS][CLR][cnt={mapForm.photoPosOverlay.Markers.Count}]", &H40000000UI)
+        CM.DebOut($"[MAP][PHT][POS][CLR][cnt={mapForm.photoPosOverlay.Markers.Count}]", CM.LVL_DEBUG)
         mapForm.photoPosOverlay.Markers.Clear()
         photoPosMarker = Nothing
         mapForm.GMC.Invalidate()
@@ -111,24 +111,24 @@ Public Module PhotoPosMarkerController
         If lv Is Nothing OrElse mainForm Is Nothing OrElse mainForm.mapForm Is Nothing Then Exit Sub
         If mainForm.mapForm.photoPosOverlay Is Nothing Then Exit Sub
 
-        CM.DebOut($"[MAP][PHT][POS][UPD][BEGIN][idx={index}][reqFile={requireFileExists}]", &H40000000UI)
+        CM.DebOut($"[MAP][PHT][POS][UPD][BEGIN][idx={index}][reqFile={requireFileExists}]", CM.LVL_DEBUG)
 
         If index < 0 OrElse index >= lv.Items.Count Then
-            CM.DebOut($"[MAP][PHT][POS][RST][reason=index out of range][idx={index}][cnt={lv.Items.Count}]", &H40000000UI)
+            CM.DebOut($"[MAP][PHT][POS][RST][reason=index out of range][idx={index}][cnt={lv.Items.Count}]", CM.LVL_DEBUG)
             ClearPhotoPosMarker(mainForm.mapForm)
             Exit Sub
         End If
 
         Dim lvi As ListViewItem = lv.Items(index)
         If lvi Is Nothing Then
-            CM.DebOut($"[MAP][PHT][POS][RST][reason=item is Nothing][idx={index}]", &H40000000UI)
+            CM.DebOut($"[MAP][PHT][POS][RST][reason=item is Nothing][idx={index}]", CM.LVL_DEBUG)
             ClearPhotoPosMarker(mainForm.mapForm)
             Exit Sub
         End If
 
         Dim uid As String = lvi.Name
         If String.IsNullOrEmpty(uid) Then
-            CM.DebOut($"[MAP][PHT][POS][RST][reason=uid empty][idx={index}]", &H40000000UI)
+            CM.DebOut($"[MAP][PHT][POS][RST][reason=uid empty][idx={index}]", CM.LVL_DEBUG)
             ClearPhotoPosMarker(mainForm.mapForm)
             Exit Sub
         End If
@@ -137,19 +137,19 @@ Public Module PhotoPosMarkerController
         Dim photoPath As String = ""
         Dim meta As T_PHOTO_META = Nothing
         If Not TryResolvePhotoByUid(uid, photoIndex, photoPath, meta, requireFileExists) Then
-            CM.DebOut($"[MAP][PHT][POS][RST][reason=TryResolvePhotoByUid NG][uid={uid}][reqFile={requireFileExists}]", &H40000000UI)
+            CM.DebOut($"[MAP][PHT][POS][RST][reason=TryResolvePhotoByUid NG][uid={uid}][reqFile={requireFileExists}]", CM.LVL_DEBUG)
             ClearPhotoPosMarker(mainForm.mapForm)
             Exit Sub
         End If
 
         If meta Is Nothing Then
-            CM.DebOut($"[MAP][PHT][POS][RST][reason=meta is Nothing][uid={uid}][pidx={photoIndex}]", &H40000000UI)
+            CM.DebOut($"[MAP][PHT][POS][RST][reason=meta is Nothing][uid={uid}][pidx={photoIndex}]", CM.LVL_DEBUG)
             ClearPhotoPosMarker(mainForm.mapForm)
             Exit Sub
         End If
 
         If Not meta.HasGps Then
-            CM.DebOut($"[MAP][PHT][POS][RST][reason=meta.HasGps False][uid={uid}][pidx={photoIndex}]", &H40000000UI)
+            CM.DebOut($"[MAP][PHT][POS][RST][reason=meta.HasGps False][uid={uid}][pidx={photoIndex}]", CM.LVL_DEBUG)
             ClearPhotoPosMarker(mainForm.mapForm)
             Exit Sub
         End If
@@ -159,7 +159,7 @@ Public Module PhotoPosMarkerController
 
         ' Old markers are removed before adding, so the overlay holds at most one pin.
         If mainForm.mapForm.photoPosOverlay.Markers.Count > 0 Then
-            CM.DebOut($"[MAP][PHT][POS][REP][CLR][cnt={mainForm.mapForm.photoPosOverlay.Markers.Count}]", &H40000000UI)
+            CM.DebOut($"[MAP][PHT][POS][REP][CLR][cnt={mainForm.mapForm.photoPosOverlay.Markers.Count}]", CM.LVL_DEBUG)
             mainForm.mapForm.photoPosOverlay.Markers.Clear()
         End If
         photoPosMarker = Nothing
@@ -174,12 +174,12 @@ Public Module PhotoPosMarkerController
                 .IsVisible = True,
                 .Offset = New Point(-(pinBmp.Width \ 2), -(pinBmp.Height))   '先端を座標に合わせる
                     }
-            CM.DebOut($"[MAP][PHT][POS][SET][PNG][uid={uid}][lat={meta.Latitude}][lon={meta.Longitude}]", &H40000000UI)
+            CM.DebOut($"[MAP][PHT][POS][SET][PNG][uid={uid}][lat={meta.Latitude}][lon={meta.Longitude}]", CM.LVL_DEBUG)
         Else
             newMarker = New GMarkerGoogle(pos, GMarkerGoogleType.blue_small) With {
                 .IsVisible = True
             }
-            CM.DebOut($"[MAP][PHT][POS][SET][DEF][uid={uid}][lat={meta.Latitude}][lon={meta.Longitude}]", &H40000000UI)
+            CM.DebOut($"[MAP][PHT][POS][SET][DEF][uid={uid}][lat={meta.Latitude}][lon={meta.Longitude}]", CM.LVL_DEBUG)
         End If
 
         If Not String.IsNullOrEmpty(meta.FilePath) Then
@@ -191,7 +191,7 @@ Public Module PhotoPosMarkerController
         photoPosMarker = newMarker
 
         mainForm.mapForm.GMC.Invalidate()
-        CM.DebOut($"[MAP][PHT][POS][UPD][END][uid={uid}][pidx={photoIndex}][photo={photoPath}]", &H40000000UI)
+        CM.DebOut($"[MAP][PHT][POS][UPD][END][uid={uid}][pidx={photoIndex}][photo={photoPath}]", CM.LVL_DEBUG)
     End Sub
 
 End Module

@@ -1,12 +1,12 @@
 Public Module TimeZoneSetting
 	Public Function ResolveTimeZoneByOffset(timezoneText As String) As TimeZoneInfo
 		If String.IsNullOrEmpty(timezoneText) Then
-			CM.DebOut("[TIM]empty",&H40000000)
+			CM.DebOut("[TIM]empty",CM.LVL_DEBUG)
 			Return TimeZoneInfo.Local
 		End If
 		Dim ofs As TimeSpan
 		If Not TryParseOffset(timezoneText.Trim, ofs) Then
-			CM.DebOut($"[TIM][{timezoneText}]Invalid TIMEZONE" , &H40000000)
+			CM.DebOut($"[TIM][{timezoneText}]Invalid TIMEZONE" , CM.LVL_DEBUG)
 			Return TimeZoneInfo.Local
 		End If
 		Dim label = "UTC" & FormatOffset(ofs)

@@ -44,20 +44,20 @@ Public Module UiTextManager
             Next
 
             If resourceName = "" Then
-                DebOut("[UI ][TXT][DEF][ERR][REASON:RESOURCE_NOT_FOUND]", 64UI)
+                DebOut("[UI ][TXT][DEF][ERR][REASON:RESOURCE_NOT_FOUND]", CM.LVL_ERR_LOW)
                 Return False
             End If
 
             Using stream As Stream = asm.GetManifestResourceStream(resourceName)
                 If stream Is Nothing Then
-                    DebOut("[UI ][TXT][DEF][ERR][REASON:RESOURCE_OPEN_FAILED]", 64UI)
+                    DebOut("[UI ][TXT][DEF][ERR][REASON:RESOURCE_OPEN_FAILED]", CM.LVL_ERR_LOW)
                     Return False
                 End If
 
                 ' Size is checked before reading so an oversized resource is never loaded into
                 ' memory. 1048576 bytes is 1 MiB.
                 If stream.Length > UI_TEXT_FILE_MAX_BYTES Then
-                    DebOut($"[UI ][TXT][DEF][ERR][REASON:RESOURCE_TOO_LARGE][SIZE:{stream.Length}]", 64UI)
+                    DebOut($"[UI ][TXT][DEF][ERR][REASON:RESOURCE_TOO_LARGE][SIZE:{stream.Length}]", CM.LVL_ERR_LOW)
                     Return False
                 End If
 
@@ -76,29 +76,29 @@ Public Module UiTextManager
                 End Using
             End Using
 
-            DebOut($"[UI ][TXT][DEF][OK][TOTAL:{UiText.Count}]", 1073741824UI)
+            DebOut($"[UI ][TXT][DEF][OK][TOTAL:{UiText.Count}]", CM.LVL_DEBUG)
             Return True
 
         Catch ex As DecoderFallbackException
-            DebOut($"[UI ][TXT][DEF][ERR][REASON:INVALID_UTF8]", 64UI)
+            DebOut($"[UI ][TXT][DEF][ERR][REASON:INVALID_UTF8]", CM.LVL_ERR_LOW)
             Return False
 
         Catch ex As Exception
-            DebOut($"[UI ][TXT][DEF][ERR][REASON:LOAD_FAILED][EX:{ex.GetType().Name}]", 64UI)
+            DebOut($"[UI ][TXT][DEF][ERR][REASON:LOAD_FAILED][EX:{ex.GetType().Name}]", CM.LVL_ERR_LOW)
             Return False
         End Try
     End Function
     Public Function UiTextLoad(fileName As String) As Boolean
-        DebOut($"[UI ][TXT][LOD][BGN][FILE:{fileName}]", 1073741824UI)
+        DebOut($"[UI ][TXT][LOD][BGN][FILE:{fileName}]", CM.LVL_DEBUG)
 
         ' A path of only whitespace counts as empty.
         If fileName Is Nothing OrElse fileName.Trim() = "" Then
-            DebOut($"[UI ][TXT][LOD][ERR][REASON:EMPTY_PATH]", 64UI)
+            DebOut($"[UI ][TXT][LOD][ERR][REASON:EMPTY_PATH]", CM.LVL_ERR_LOW)
             Return False
         End If
 
         If Not File.Exists(fileName) Then
-            DebOut($"[UI ][TXT][LOD][ERR][REASON:FILE_NOT_FOUND][FILE:{fileName}]", 64UI)
+            DebOut($"[UI ][TXT][LOD][ERR][REASON:FILE_NOT_FOUND][FILE:{fileName}]", CM.LVL_ERR_LOW)
             Return False
         End If
 
@@ -106,7 +106,7 @@ Public Module UiTextManager
             Dim fileInfo As New FileInfo(fileName)
             ' Same 1 MiB cap as the built-in resource, checked before the file is read.
             If fileInfo.Length > UI_TEXT_FILE_MAX_BYTES Then
-                DebOut($"[UI ][TXT][LOD][ERR][REASON:FILE_TOO_LARGE][FILE:{fileName}][SIZE:{fileInfo.Length}]", 64UI)
+                DebOut($"[UI ][TXT][LOD][ERR][REASON:FILE_TOO_LARGE][FILE:{fileName}][SIZE:{fileInfo.Length}]", CM.LVL_ERR_LOW)
                 Return False
             End If
 
@@ -131,19 +131,19 @@ Public Module UiTextManager
             ' The limit is checked after merging and before assignment, so exceeding it keeps the
             ' previous texts.
             If merged.Count > UI_TEXT_MAX_COUNT Then
-                DebOut($"[UI ][TXT][LOD][ERR][REASON:MERGED_TEXT_LIMIT][FILE:{fileName}]", 64UI)
+                DebOut($"[UI ][TXT][LOD][ERR][REASON:MERGED_TEXT_LIMIT][FILE:{fileName}]", CM.LVL_ERR_LOW)
                 Return False
             End If
 
             UiText = merged
-            DebOut($"[UI ][TXT][LOD][OK][FILE:{fileName}][LOAD:{loadData.Count}][TOTAL:{UiText.Count}]", 1073741824UI)
+            DebOut($"[UI ][TXT][LOD][OK][FILE:{fileName}][LOAD:{loadData.Count}][TOTAL:{UiText.Count}]", CM.LVL_DEBUG)
 
             Return True
         Catch ex As DecoderFallbackException
-            DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_UTF8][FILE:{fileName}]", 64UI)
+            DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_UTF8][FILE:{fileName}]", CM.LVL_ERR_LOW)
             Return False
         Catch ex As Exception
-            DebOut($"[UI ][TXT][LOD][ERR][REASON:LOAD_FAILED][FILE:{fileName}][EX:{ex.GetType().Name}]", 64UI)
+            DebOut($"[UI ][TXT][LOD][ERR][REASON:LOAD_FAILED][FILE:{fileName}][EX:{ex.GetType().Name}]", CM.LVL_ERR_LOW)
             Return False
         End Try
     End Function
@@ -166,7 +166,7 @@ Public Module UiTextManager
             Using JsonDoc As JsonDocument = JsonDocument.Parse(json, opt)
                 Dim root As JsonElement = JsonDoc.RootElement
                 If root.ValueKind <> JsonValueKind.Object Then
-                    DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_ROOT][FILE:{sourceName}]", 64UI)
+                    DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_ROOT][FILE:{sourceName}]", CM.LVL_ERR_LOW)
                     Return False
                 End If
 
@@ -177,7 +177,7 @@ Public Module UiTextManager
                 Dim rootNames As New HashSet(Of String)(StringComparer.Ordinal)
                 For Each prop As JsonProperty In root.EnumerateObject()
                     If Not rootNames.Add(prop.Name) Then
-                        DebOut($"[UI ][TXT][LOD][ERR][REASON:DUPLICATE_ROOT_KEY][FILE:{sourceName}]", 64UI)
+                        DebOut($"[UI ][TXT][LOD][ERR][REASON:DUPLICATE_ROOT_KEY][FILE:{sourceName}]", CM.LVL_ERR_LOW)
                         Return False
                     End If
                 Next
@@ -185,7 +185,7 @@ Public Module UiTextManager
                 If Not root.TryGetProperty("FileType", element) OrElse
                    element.ValueKind <> JsonValueKind.String OrElse
                    element.GetString() <> FILETYPE_UI_TEXT Then
-                    DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_FILETYPE][FILE:{sourceName}]", 64UI)
+                    DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_FILETYPE][FILE:{sourceName}]", CM.LVL_ERR_LOW)
                     Return False
                 End If
 
@@ -196,13 +196,13 @@ Public Module UiTextManager
                    element.ValueKind <> JsonValueKind.Number OrElse
                    Not element.TryGetInt32(version) OrElse
                    version <> UI_TEXT_JSON_VERSION Then
-                    DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_VERSION][FILE:{sourceName}]", 64UI)
+                    DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_VERSION][FILE:{sourceName}]", CM.LVL_ERR_LOW)
                     Return False
                 End If
 
                 If Not root.TryGetProperty("Text", element) OrElse
                    element.ValueKind <> JsonValueKind.Object Then
-                    DebOut($"[UI ][TXT][LOD][ERR][REASON:TEXT_MISSING][FILE:{sourceName}]", 64UI)
+                    DebOut($"[UI ][TXT][LOD][ERR][REASON:TEXT_MISSING][FILE:{sourceName}]", CM.LVL_ERR_LOW)
                     Return False
                 End If
 
@@ -211,17 +211,17 @@ Public Module UiTextManager
                     ' Duplicate ids inside Text are rejected for the same reason. This runs before
                     ' the pattern check, so a repeated malformed id reports DUPLICATE_ID.
                     If Not ids.Add(uiTextSection.Name) Then
-                        DebOut($"[UI ][TXT][LOD][ERR][REASON:DUPLICATE_ID][ID:{uiTextSection.Name}][FILE:{sourceName}]", 64UI)
+                        DebOut($"[UI ][TXT][LOD][ERR][REASON:DUPLICATE_ID][ID:{uiTextSection.Name}][FILE:{sourceName}]", CM.LVL_ERR_LOW)
                         Return False
                     End If
 
                     If Not uiIdPattern.IsMatch(uiTextSection.Name) Then
-                        DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_ID][ID:{uiTextSection.Name}][FILE:{sourceName}]", 64UI)
+                        DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_ID][ID:{uiTextSection.Name}][FILE:{sourceName}]", CM.LVL_ERR_LOW)
                         Return False
                     End If
 
                     If uiTextSection.Value.ValueKind <> JsonValueKind.String Then
-                        DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_TEXT_TYPE][ID:{uiTextSection.Name}][FILE:{sourceName}]", 64UI)
+                        DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_TEXT_TYPE][ID:{uiTextSection.Name}][FILE:{sourceName}]", CM.LVL_ERR_LOW)
                         Return False
                     End If
 
@@ -232,12 +232,12 @@ Public Module UiTextManager
 
                     ' Length counts UTF-16 code units, not characters.
                     If text.Length > UI_TEXT_MAX_LENGTH Then
-                        DebOut($"[UI ][TXT][LOD][ERR][REASON:TEXT_TOO_LONG][ID:{uiTextSection.Name}][FILE:{sourceName}]", 64UI)
+                        DebOut($"[UI ][TXT][LOD][ERR][REASON:TEXT_TOO_LONG][ID:{uiTextSection.Name}][FILE:{sourceName}]", CM.LVL_ERR_LOW)
                         Return False
                     End If
 
                     If UiTextHasInvalidControlChar(text) Then
-                        DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_CONTROL_CHAR][ID:{uiTextSection.Name}][FILE:{sourceName}]", 64UI)
+                        DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_CONTROL_CHAR][ID:{uiTextSection.Name}][FILE:{sourceName}]", CM.LVL_ERR_LOW)
                         Return False
                     End If
 
@@ -245,21 +245,21 @@ Public Module UiTextManager
                     ' format checks above. An unknown id with an invalid text still rejects the
                     ' whole file.
                     If Not UiTextTable.UiTextIsKnownId(uiTextSection.Name) Then
-                        DebOut($"[UI ][TXT][LOD][SKP][REASON:UNKNOWN_ID][ID:{uiTextSection.Name}]", 1073741824UI)
+                        DebOut($"[UI ][TXT][LOD][SKP][REASON:UNKNOWN_ID][ID:{uiTextSection.Name}]", CM.LVL_DEBUG)
                         Continue For
                     End If
 
                     ' Only user files are filtered by the use flag. The built-in resource passes
                     ' False and keeps every known id.
                     If applyUseFilter AndAlso Not UiTextTable.UiTextIsUseId(uiTextSection.Name) Then
-                        DebOut($"[UI ][TXT][LOD][SKP][REASON:USE_NO][ID:{uiTextSection.Name}]", 1073741824UI)
+                        DebOut($"[UI ][TXT][LOD][SKP][REASON:USE_NO][ID:{uiTextSection.Name}]", CM.LVL_DEBUG)
                         Continue For
                     End If
 
                     ' Checked before Add, so at most 4096 entries are accepted. Skipped ids do not
                     ' count.
                     If loadData.Count >= UI_TEXT_MAX_COUNT Then
-                        DebOut($"[UI ][TXT][LOD][ERR][REASON:TOO_MANY_TEXT][FILE:{sourceName}]", 64UI)
+                        DebOut($"[UI ][TXT][LOD][ERR][REASON:TOO_MANY_TEXT][FILE:{sourceName}]", CM.LVL_ERR_LOW)
                         Return False
                     End If
 
@@ -269,7 +269,7 @@ Public Module UiTextManager
 
             Return True
         Catch ex As JsonException
-            DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_JSON][FILE:{sourceName}][LINE:{ex.LineNumber}][BYTE:{ex.BytePositionInLine}]", 64UI)
+            DebOut($"[UI ][TXT][LOD][ERR][REASON:INVALID_JSON][FILE:{sourceName}][LINE:{ex.LineNumber}][BYTE:{ex.BytePositionInLine}]", CM.LVL_ERR_LOW)
             Return False
         End Try
     End Function
@@ -338,7 +338,7 @@ Public Module UiTextManager
         ' pattern, or the built-in pattern is used instead. For example, with default "{count}
         ' files", the text "{n} Dateien" is rejected. Order and repeat counts are not compared.
         If Not UiTextPlaceholderMatch(defaultPattern, resultText) Then
-            DebOut($"[UI ][TXT][FMT][ERR][ID:{uiId}][REASON:PLACEHOLDER_MISMATCH]", 64UI)
+            DebOut($"[UI ][TXT][FMT][ERR][ID:{uiId}][REASON:PLACEHOLDER_MISMATCH]", CM.LVL_ERR_LOW)
             resultText = defaultPattern
         End If
 
@@ -396,7 +396,7 @@ Public Module UiTextManager
         End If
 
         If UiText Is Nothing Then
-            DebOut($"[UI ][TXT][APL][SKP][FORM:{frm.Name}][REASON:NOT_LOADED]", 1073741824UI)
+            DebOut($"[UI ][TXT][APL][SKP][FORM:{frm.Name}][REASON:NOT_LOADED]", CM.LVL_DEBUG)
             Return
         End If
 
@@ -407,7 +407,7 @@ Public Module UiTextManager
             ' Excluded controls are skipped before the text lookup, so they never count as hits.
             If excludedControlNames IsNot Nothing AndAlso
                excludedControlNames.Contains(Entry.ControlName) Then
-                DebOut($"[UI ][TXT][APL][SKP][FORM:{frm.Name}][ID:{Entry.UiId}][CTRL:{Entry.ControlName}][REASON:EXCLUDED]", 1073741824UI)
+                DebOut($"[UI ][TXT][APL][SKP][FORM:{frm.Name}][ID:{Entry.UiId}][CTRL:{Entry.ControlName}][REASON:EXCLUDED]", CM.LVL_DEBUG)
                 Continue For
             End If
 
@@ -417,19 +417,19 @@ Public Module UiTextManager
             End If
 
             hitCount += 1
-            DebOut($"[UI ][TXT][APL][HIT][FORM:{frm.Name}][ID:{Entry.UiId}][CTRL:{Entry.ControlName}]", 1073741824UI)
+            DebOut($"[UI ][TXT][APL][HIT][FORM:{frm.Name}][ID:{Entry.UiId}][CTRL:{Entry.ControlName}]", CM.LVL_DEBUG)
 
             ' hitCount counts ids found, and setCount counts controls actually updated. A
             ' difference means a table entry names a control that was not found.
             If UiModeController.CtrlTextChange(Entry.ControlName, text, frm, Nothing) Then
                 setCount += 1
-                DebOut($"[UI ][TXT][APL][SET][FORM:{frm.Name}][ID:{Entry.UiId}][CTRL:{Entry.ControlName}]", 1073741824UI)
+                DebOut($"[UI ][TXT][APL][SET][FORM:{frm.Name}][ID:{Entry.UiId}][CTRL:{Entry.ControlName}]", CM.LVL_DEBUG)
             Else
-                DebOut($"[UI ][TXT][APL][ERR][FORM:{frm.Name}][ID:{Entry.UiId}][CTRL:{Entry.ControlName}][REASON:TARGET_NOT_FOUND]", 64UI)
+                DebOut($"[UI ][TXT][APL][ERR][FORM:{frm.Name}][ID:{Entry.UiId}][CTRL:{Entry.ControlName}][REASON:TARGET_NOT_FOUND]", CM.LVL_ERR_LOW)
             End If
         Next
 
-        DebOut($"[UI ][TXT][APL][DON][FORM:{frm.Name}][TABLE:{table.Length}][HIT:{hitCount}][SET:{setCount}]", 1073741824UI)
+        DebOut($"[UI ][TXT][APL][DON][FORM:{frm.Name}][TABLE:{table.Length}][HIT:{hitCount}][SET:{setCount}]", CM.LVL_DEBUG)
     End Sub
     Public Function UiTextGetComboDefault(table() As T_UI_COMBO_TEXT,
                                           controlName As String,

@@ -71,7 +71,7 @@ Partial Public Class frmFindGPX
         ' Drops the main form's reference once the form is really closed, so it is not reused
         ' after disposal.
         MainForm.findgpxForm = Nothing
-        CM.DebOut("[FRM][CLO][END][FND]", &H40000000UI)
+        CM.DebOut("[FRM][CLO][END][FND]", CM.LVL_DEBUG)
         Return
     End Sub
 
@@ -79,7 +79,7 @@ Partial Public Class frmFindGPX
     Private Sub frmFindGPX_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         Dim reason As CloseReason = e.CloseReason
 
-        CM.DebOut("[FRM][CLO][ING][FND]", &H40000000UI)
+        CM.DebOut("[FRM][CLO][ING][FND]", CM.LVL_DEBUG)
         ' 仮のハイライトを消す
         SearchParamChanged()
         ' Every close attempt, even one that only hides, first clears the selection and match
@@ -91,19 +91,19 @@ Partial Public Class frmFindGPX
        reason = CloseReason.MdiFormClosing OrElse
        reason = CloseReason.TaskManagerClosing OrElse
        reason = CloseReason.WindowsShutDown Then
-            CM.DebOut("[FRM][CLO][FND]", &H40000000UI)
+            CM.DebOut("[FRM][CLO][FND]", CM.LVL_DEBUG)
             e.Cancel = False
             Return
         End If
         If reason = CloseReason.UserClosing Then
-            CM.DebOut("[FRM][CLO][FND][×]", &H40000000UI)
+            CM.DebOut("[FRM][CLO][FND][×]", CM.LVL_DEBUG)
             ' Cancelling keeps this instance and its state alive. FormClosed does not run, so
             ' MainForm.findgpxForm still points here.
             e.Cancel = True
             Me.Hide()
             Return
         End If
-        CM.DebOut("[FRM][CLO][FND]", &H40000000UI)
+        CM.DebOut("[FRM][CLO][FND]", CM.LVL_DEBUG)
         e.Cancel = False
         Return
     End Sub
@@ -170,7 +170,7 @@ Partial Public Class frmFindGPX
     Private Sub GoFind()
         Dim selIndex As Integer = FindNext()
 
-        CM.DebOut($"[FND][IDX:{selIndex}]", &H40000000UI)
+        CM.DebOut($"[FND][IDX:{selIndex}]", CM.LVL_DEBUG)
 
         If selIndex >= 0 Then
             ' 見つかった → 選択＆可視化

@@ -40,7 +40,7 @@ Partial Public Class frmMain
         MapForm.Activate()
         MapForm.BringToFront()
         DebOut(String.Format("[MAP][FRM][X:{0}][Y:{1}][W:{2}][H:{3}][State:{4}]",
-                             MapForm.Left, MapForm.Top, MapForm.Width, MapForm.Height, MapForm.WindowState), &H40000000UI)
+                             MapForm.Left, MapForm.Top, MapForm.Width, MapForm.Height, MapForm.WindowState), CM.LVL_DEBUG)
     End Sub
     Public Sub ShowMapFromListView(ByVal lv As ListView, ByVal MapMode As Integer, ByVal nn As Integer, ByVal mm As Integer, Optional ByVal flgMC As Boolean = True)
         ' Map Mode Setting
@@ -225,7 +225,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub ViewToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles mnuMapView.Click
-        DebOut(String.Format("[BLK][MENU][MAP_VIEW][BLOCKED:{0}]", AppInputBlocker.IsBlocked()), &H40000000UI)
+        DebOut(String.Format("[BLK][MENU][MAP_VIEW][BLOCKED:{0}]", AppInputBlocker.IsBlocked()), CM.LVL_DEBUG)
         If MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) = True Then
             MapAction(0, 0, True)
         End If
@@ -276,7 +276,7 @@ Partial Public Class frmMain
             If cds.dwData.ToInt64() = 1 Then ' Type:GPX
                 Dim gpxFilePath As String = Marshal.PtrToStringUni(cds.lpData)
                 If String.IsNullOrWhiteSpace(gpxFilePath) = False Then
-                    DebOut(String.Format("[IPC][GPX][RCV][{0}]", gpxFilePath), &H40000000UI)
+                    DebOut(String.Format("[IPC][GPX][RCV][{0}]", gpxFilePath), CM.LVL_DEBUG)
 
                     ' The path is copied into a managed string before BeginInvoke. The open then
                     ' runs after this message returns, so the sender's SendMessage is not held up
@@ -295,7 +295,7 @@ Partial Public Class frmMain
     Private Sub OpenAssociatedGpx(ByVal gpxFilePath As String)
         ' Paths from another copy pass the same menu permission check as File > Open.
         If AllowMainMenu(mnuFileOpenNew) = True Then
-            DebOut(String.Format("[FIL][OPE][ASC][{0}]", gpxFilePath), &H40000000UI)
+            DebOut(String.Format("[FIL][OPE][ASC][{0}]", gpxFilePath), CM.LVL_DEBUG)
             OpenFileGpx(gpxFilePath, 3, 0, 0)
         End If
     End Sub
@@ -307,11 +307,11 @@ Partial Public Class frmMain
 
         ' Only keys matched in the Select are acted on; any other key is logged and ignored.
         Dim dic As Dictionary(Of String, String) = ParseArguments("/", args)
-        DebOut(String.Format("[ARG][Cnt:{0}]", dic.Count.ToString), &H40000000UI)
+        DebOut(String.Format("[ARG][Cnt:{0}]", dic.Count.ToString), CM.LVL_DEBUG)
 
         If 0 < dic.Count Then
             For Each kvp As KeyValuePair(Of String, String) In dic
-                DebOut(String.Format("[ARG][KEY][{0}]", kvp.Key), 1)
+                DebOut(String.Format("[ARG][KEY][{0}]", kvp.Key), CM.LVL_INFO)
 
                 Select Case kvp.Key
                     '--- File
@@ -319,7 +319,7 @@ Partial Public Class frmMain
                         ' Each command line action needs the same menu permission as the matching
                         ' menu item.
                         If AllowMainMenu(mnuFileOpenNew) = False Then Continue For
-                        DebOut(String.Format("[FIL][OPE][TXT][{0}]", kvp.Value), &H40000000UI)
+                        DebOut(String.Format("[FIL][OPE][TXT][{0}]", kvp.Value), CM.LVL_DEBUG)
                         OpenFileGpx(kvp.Value, 3, 0, 0)
 
                     Case "MAP"  ' /MAP [file]
@@ -358,16 +358,16 @@ Partial Public Class frmMain
                     Case "FHD"
                         Globals.flgHeadingUpCalc = True
                 End Select
-                DebOut(String.Format("[ARG][{0}][{1}]", kvp.Key, kvp.Value), &H40000000UI)
+                DebOut(String.Format("[ARG][{0}][{1}]", kvp.Key, kvp.Value), CM.LVL_DEBUG)
             Next
         End If
     End Sub
 
     Private Sub frmMain_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         Globals.BOOT_MODE = 2 ' Booting
-        DebOut(String.Format("[MAI][FRM][X:{0}][Y:{1}][W:{2}][H:{3}]", Left, Top, Width, Height), &H40000000UI)
+        DebOut(String.Format("[MAI][FRM][X:{0}][Y:{1}][W:{2}][H:{3}]", Left, Top, Width, Height), CM.LVL_DEBUG)
 
-        DebOut(String.Format("[MAI][STP][{0}][{1}][{2}]", stp.Height, stpMsg.Height, stpBar.Height), &H40000000UI)
+        DebOut(String.Format("[MAI][STP][{0}][{1}][{2}]", stp.Height, stpMsg.Height, stpBar.Height), CM.LVL_DEBUG)
 
         ' Command line actions run while input is still blocked; the block is lifted only after
         ' ArgsProc returns.
@@ -510,7 +510,7 @@ Partial Public Class frmMain
 
     Private Function LoadINI(ByVal iniFMame As String) As UInt32
         Dim Ret As Integer = 0
-        DebOut(String.Format("[INI][LOD][{0}]", iniFMame), &H40000000UI)
+        DebOut(String.Format("[INI][LOD][{0}]", iniFMame), CM.LVL_DEBUG)
 
         ' Ret is the sum of the loaders' return codes; each loader shown here returns 0.
         Ret += LoadFormLayout(iniFMame, Me, lvwGpx, "MAIN")
@@ -567,7 +567,7 @@ Partial Public Class frmMain
             frm.SetBounds(left, top, width, height)
         End If
         DebOut(String.Format("[FRM][LOD][{0}][X:{1}[Y:{2}][W:{3}][H:{4}]",
-                              sname, frm.Left, frm.Top, frm.Width, frm.Height), &H40000000UI)
+                              sname, frm.Left, frm.Top, frm.Width, frm.Height), CM.LVL_DEBUG)
 
         If lvw IsNot Nothing Then
             ' Column 0 is always 40 wide whatever the INI holds. Sensor columns are never read
@@ -585,7 +585,7 @@ Partial Public Class frmMain
                 Else
                     lvw.Columns(i).Width = ini.ReadValueInt(secName, String.Format("colwidth{0}", i), lvw.Columns(i).Width)
                 End If
-                DebOut(String.Format("[INI][LOD][LVW][{0}][{1}][{2}][{3}][{4}]", sname, lvw.Columns.Count, i, lvw.Columns(i).Text, lvw.Columns(i).Width), &H40000000UI)
+                DebOut(String.Format("[INI][LOD][LVW][{0}][{1}][{2}][{3}][{4}]", sname, lvw.Columns.Count, i, lvw.Columns(i).Text, lvw.Columns(i).Width), CM.LVL_DEBUG)
             Next
             If lvw Is Me.lvwGpx Then
                 ApplySensorViewColumns()
@@ -631,7 +631,7 @@ Partial Public Class frmMain
                     Continue For
                 End If
                 ini.WriteValueInt(secName, String.Format("colwidth{0}", i), lvw.Columns(i).Width)
-                DebOut(String.Format("[INI][WRI][LVW][{0}][{1}][{2}][{3}][{4}]", sname, lvw.Columns.Count, i, lvw.Columns(i).Text, lvw.Columns(i).Width), &H40000000UI)
+                DebOut(String.Format("[INI][WRI][LVW][{0}][{1}][{2}][{3}][{4}]", sname, lvw.Columns.Count, i, lvw.Columns(i).Text, lvw.Columns(i).Width), CM.LVL_DEBUG)
             Next
         End If
 
@@ -642,7 +642,7 @@ Partial Public Class frmMain
     Private Function LoadTimeZone(ByVal iniFMame As String) As UInt32
         If Globals.skipTimeZone = True Then Return 0
 
-        DebOut(String.Format("[INI][LOD][TZ][{0}]", iniFMame), &H40000000UI)
+        DebOut(String.Format("[INI][LOD][TZ][{0}]", iniFMame), CM.LVL_DEBUG)
         Dim ini As New iniFile(iniFMame)
 
         Dim sName As String = "TIMEZONE"
@@ -655,7 +655,7 @@ Partial Public Class frmMain
     End Function
 
     Private Function LoadSlope(ByVal iniFMame As String) As UInt32
-        DebOut(String.Format("[INI][LOD][SLOPE][{0}]", iniFMame), &H40000000UI)
+        DebOut(String.Format("[INI][LOD][SLOPE][{0}]", iniFMame), CM.LVL_DEBUG)
         Dim ini As New iniFile(iniFMame)
 
         Dim sName As String = "SLOPE"
@@ -671,7 +671,7 @@ Partial Public Class frmMain
         Return 0
     End Function
     Private Function LoadStats(ByVal iniFMame As String) As UInt32
-        DebOut(String.Format("[INI][LOD][Stats][{0}]", iniFMame), &H40000000UI)
+        DebOut(String.Format("[INI][LOD][Stats][{0}]", iniFMame), CM.LVL_DEBUG)
         Dim ini As New iniFile(iniFMame)
 
         Dim sName As String = "STATS"
@@ -682,7 +682,7 @@ Partial Public Class frmMain
     End Function
 
     Public Function LoadParam(ByVal iniFName As String) As UInt32
-        DebOut(String.Format("[INI][LOD][Param][{0}]", iniFName), &H40000000UI)
+        DebOut(String.Format("[INI][LOD][Param][{0}]", iniFName), CM.LVL_DEBUG)
         Dim ini As New iniFile(iniFName)
 
         Dim sName As String
@@ -723,7 +723,7 @@ Partial Public Class frmMain
         ' A missing version key reads as "**.**", which fails the comparison unless chkVer is the
         ' same text.
         Dim ret As String = ini.ReadValueString(sName, "version", "**.**")
-        DebOut(String.Format("[INI][VER][{0}][{1}])", ret, chkVer), &H40000000UI)
+        DebOut(String.Format("[INI][VER][{0}][{1}])", ret, chkVer), CM.LVL_DEBUG)
         If ret = chkVer Then
             Return True
         End If
@@ -731,7 +731,7 @@ Partial Public Class frmMain
     End Function
     Private Sub MakeAppDataFolder()
         Dim appdir As String = GetAppDataFolder()
-        DebOut(String.Format("[DAT][DIR][{0}]", appdir), &H40000000UI)
+        DebOut(String.Format("[DAT][DIR][{0}]", appdir), CM.LVL_DEBUG)
         ' Folder 作成、既に存在すれば何もしない
         System.IO.Directory.CreateDirectory(appdir)
     End Sub

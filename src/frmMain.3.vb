@@ -105,7 +105,7 @@ Partial Public Class frmMain
                             mode = 0
 
                         End If
-                        CM.DebOut(String.Format("[FIL][OPE][MNU][{0}]", gpxFilePath), &H40000000UI)
+                        CM.DebOut(String.Format("[FIL][OPE][MNU][{0}]", gpxFilePath), CM.LVL_DEBUG)
                         ' ファイルを開く
                         OpenFileGpx(
                         gpxFilePath,
@@ -144,7 +144,7 @@ Partial Public Class frmMain
         Dim remaining As Integer = cnt
         Dim OverLimit As Boolean = False
         Dim LoadedCount As Integer = 0
-        CM.DebOut(String.Format("[GPX][LOD][{0}/{1}][File:{2}][Mode:{3}]", nn, mm, gpxFilePath, mode.ToString), 1UI)
+        CM.DebOut(String.Format("[GPX][LOD][{0}/{1}][File:{2}][Mode:{3}]", nn, mm, gpxFilePath, mode.ToString), CM.LVL_INFO)
 
         ' === フォーム操作開始 ===
         ProgressHub.PROGRESS_BEGIN(strMsk, False, "MAIN", False)
@@ -853,7 +853,7 @@ Partial Public Class frmMain
                 index,
                 source,
                 setPin),
-                &H40000000UI)
+                CM.LVL_DEBUG)
             Return
 
         End If
@@ -876,7 +876,7 @@ Partial Public Class frmMain
 
         CM.DebOut(
         $"[SYN][IDX:{index.ToString}][SRC:{source.ToString}][PIN:{setPin.ToString}][SEL:{selectedCount.ToString}][MLT:{flgMultiSelect.ToString}]",
-        &H40000000UI)
+        CM.LVL_DEBUG)
 
         AppInputBlocker.Block("SYNC", 0)
         LapStopwatch.SW_BEGIN("SYNC*")
@@ -1213,7 +1213,7 @@ Partial Public Class frmMain
             If photoIndex >= 0 AndAlso photoIndex < PhotoGpxModule.PhotoList.Count Then
                 Dim photo As PhotoGpxModule.T_PHOTO_META = PhotoGpxModule.PhotoList(photoIndex)
 
-                CM.DebOut($"[PHT][VIW][UID={uid}][INDEX={index}][FILE={photo.FilePath}]", &H40000000UI)
+                CM.DebOut($"[PHT][VIW][UID={uid}][INDEX={index}][FILE={photo.FilePath}]", CM.LVL_DEBUG)
 
             End If
         End If
@@ -1222,7 +1222,7 @@ Partial Public Class frmMain
     Private Sub formActive(frm As Form)
 
         If frm Is Nothing OrElse frm.IsDisposed() Then
-            CM.DebOut(String.Format("[ERR][FRM][ACT][FRM:{0}]", If(frm Is Nothing, "", frm.Text)), &H40000000UI)
+            CM.DebOut(String.Format("[ERR][FRM][ACT][FRM:{0}]", If(frm Is Nothing, "", frm.Text)), CM.LVL_DEBUG)
             Return
         End If
 

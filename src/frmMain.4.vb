@@ -135,7 +135,7 @@ Partial Public Class frmMain
             ' 1 up to iNum, e.g. three files give 1/3, 2/3, 3/3.
             Dim iVid As Integer = If(fl, 0, 3) 'VIEW_ID.DROP
 
-            CM.DebOut($"[FIL][OPE][DRP][{gpxPath}]", &H40000000UI)
+            CM.DebOut($"[FIL][OPE][DRP][{gpxPath}]", CM.LVL_DEBUG)
             OpenFileGpx(gpxPath, iVid, iSid, iNum)
 
             fl = True
@@ -204,7 +204,7 @@ Partial Public Class frmMain
 
         If lvwGpx.Items.Count = 0 Then Exit Sub
 
-        CM.DebOut($"[IPL][ON ][{multiply}]", &H40000000UI)
+        CM.DebOut($"[IPL][ON ][{multiply}]", CM.LVL_DEBUG)
         STPOutVIL($"x{multiply}")
 
         ' 対応する倍率の検査
@@ -226,7 +226,7 @@ Partial Public Class frmMain
 
     Public Sub ViewInterpolationOff(Optional noupdate As Boolean = False)
 
-        CM.DebOut("[IPL][OFF]", &H40000000UI)
+        CM.DebOut("[IPL][OFF]", CM.LVL_DEBUG)
         STPOutVIL("")
 
         ViewInterpEnabled = False
@@ -302,7 +302,7 @@ Partial Public Class frmMain
         Select Case fileType
 
             Case 1
-                CM.DebOut($"[FIL][OPE][RST[{filePath}]", &H40000000UI)
+                CM.DebOut($"[FIL][OPE][RST[{filePath}]", CM.LVL_DEBUG)
                 AppInputBlocker.Block("OPEN_GPX", 0)
                 Try
                     OpenFileGpx(filePath, 3, 0, 0)

@@ -485,7 +485,7 @@ Partial Public Class frmMain
 
     Public Sub DpiChangeCompleted(info As T_DPI_CHANGE_INFO) Implements IDpiChangeClient.DpiChangeCompleted
         DebOut(String.Format("[DPI][END][{0}->{1}][{2}][{3}][{4}]", info.OldDpi, info.NewDpi,
-                             info.BoundsBeforeFramework, info.BoundsAfterFramework, info.BoundsAfterApplication), &H40000000UI)
+                             info.BoundsBeforeFramework, info.BoundsAfterFramework, info.BoundsAfterApplication), CM.LVL_DEBUG)
     End Sub
 
     ''' <summary>

@@ -312,12 +312,12 @@ Public Class frmRace
     End Sub
 
     Private Sub frmRace_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
-        CM.DebOut("[FRM][CLO][ING][RCE]", 1073741824UI)
-        CM.DebOut("[FRM][CLO]RCE]", 1073741824UI)
+        CM.DebOut("[FRM][CLO][ING][RCE]", CM.LVL_DEBUG)
+        CM.DebOut("[FRM][CLO]RCE]", CM.LVL_DEBUG)
     End Sub
 
     Private Sub frmRace_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
-        CM.DebOut("[FRM][CLO][END][RCE]", 1073741824UI)
+        CM.DebOut("[FRM][CLO][END][RCE]", CM.LVL_DEBUG)
     End Sub
 
 End Class

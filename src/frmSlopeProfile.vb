@@ -1659,7 +1659,7 @@ Public Class frmSlopeProfile
 
         Dim closereason As CloseReason = e.CloseReason
 
-        CM.DebOut("[FRM][CLO][ING][SLP]", &H40000000UI)
+        CM.DebOut("[FRM][CLO][ING][SLP]", CM.LVL_DEBUG)
 
         ' An explicit app exit or a system or owner close always lets the form close. FormClosed
         ' then clears MainForm.slopeForm.
@@ -1670,14 +1670,14 @@ Public Class frmSlopeProfile
            (closereason = CloseReason.TaskManagerClosing) OrElse
            (closereason = CloseReason.WindowsShutDown) Then
             'アプリケーションが終了可能な場合。
-            CM.DebOut("[FRM][CLO][SLP]", &H40000000UI)
+            CM.DebOut("[FRM][CLO][SLP]", CM.LVL_DEBUG)
             e.Cancel = False
             Exit Sub
         End If
 
         If (closereason = CloseReason.UserClosing) Then
             'ユーザーが閉じようとした場合。
-            CM.DebOut("[FRM][CLO][SLP][×]", &H40000000UI)
+            CM.DebOut("[FRM][CLO][SLP][×]", CM.LVL_DEBUG)
 
             'クローズ可能かどうか問い合わせる。
             If (ConfirmDialogs.ConfirmClose() = False) Then
@@ -1691,7 +1691,7 @@ Public Class frmSlopeProfile
             Me.Hide()
         Else
             'その他の要因で閉じようとした場合。
-            CM.DebOut("[FRM][CLO][SLP]", &H40000000UI)
+            CM.DebOut("[FRM][CLO][SLP]", CM.LVL_DEBUG)
             ' Any other reason closes the form for real.
             e.Cancel = False
         End If
@@ -1702,7 +1702,7 @@ Public Class frmSlopeProfile
         ' MainForm must be set, because it is dereferenced here. The constructor is the only place
         ' that sets it.
         MainForm.slopeForm = Nothing
-        CM.DebOut("[FRM][CLO][END][SLP]", 1UI)
+        CM.DebOut("[FRM][CLO][END][SLP]", CM.LVL_INFO)
     End Sub
 
 End Class

@@ -1239,14 +1239,14 @@ Partial Public Class frmStatsExt
 
     Private Sub frmStats_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         Dim reason As CloseReason = e.CloseReason
-        CM.DebOut("[FRM][CLO][ING][STS]", 1UI)
+        CM.DebOut("[FRM][CLO][ING][STS]", CM.LVL_INFO)
         ' Closing caused by the application, its owner, the system or the task manager really
         ' closes the form.
         If isAppExit OrElse reason = CloseReason.ApplicationExitCall OrElse reason = CloseReason.FormOwnerClosing OrElse reason = CloseReason.MdiFormClosing OrElse reason = CloseReason.TaskManagerClosing OrElse reason = CloseReason.WindowsShutDown Then
-            CM.DebOut("[FRM][CLO][EXT][STS]", 1UI)
+            CM.DebOut("[FRM][CLO][EXT][STS]", CM.LVL_INFO)
             e.Cancel = False
         ElseIf reason = CloseReason.UserClosing Then
-            CM.DebOut("[FRM][CLO][STS][×]", 1UI)
+            CM.DebOut("[FRM][CLO][STS][×]", CM.LVL_INFO)
             ' A declined confirmation keeps the window open. After confirmation the window is only
             ' hidden, and the main menu check is cleared to match.
             If Not ConfirmDialogs.ConfirmClose() Then
@@ -1257,7 +1257,7 @@ Partial Public Class frmStatsExt
             Me.Hide()
             MainForm.mnuMapStats.Checked = False
         Else
-            CM.DebOut("[FRM][CLO][STS]", 1UI)
+            CM.DebOut("[FRM][CLO][STS]", CM.LVL_INFO)
             e.Cancel = False
         End If
     End Sub
@@ -1267,7 +1267,7 @@ Partial Public Class frmStatsExt
         timStatsExt.Stop()
         ' The main form's reference is cleared so it does not keep using a closed window.
         MainForm.statsForm = Nothing
-        CM.DebOut("[FRM][CLO][END][STS]", 1UI)
+        CM.DebOut("[FRM][CLO][END][STS]", CM.LVL_INFO)
     End Sub
 
     Public Function isShow() As Boolean

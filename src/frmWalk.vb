@@ -236,7 +236,7 @@ Public Class frmWalk
     Public Sub StartPlayback(pStepEvery As Integer, pintervalMs As Integer, ppitch As Double,
                          pfov As Double, pnearSkipM As Double, pDelayMs As Double, Optional pstartIndex As Integer = -1)                       '再生開始
 
-        CM.DebOut($"[WLK][STA][PLY][STP:{pStepEvery.ToString}][INT:{pintervalMs.ToString}][PCH:{ppitch.ToString}][FOV:{pfov.ToString}][NER:{pnearSkipM.ToString}][UDX:{pstartIndex.ToString}]", &H40000000UI)
+        CM.DebOut($"[WLK][STA][PLY][STP:{pStepEvery.ToString}][INT:{pintervalMs.ToString}][PCH:{ppitch.ToString}][FOV:{pfov.ToString}][NER:{pnearSkipM.ToString}][UDX:{pstartIndex.ToString}]", CM.LVL_DEBUG)
 
         StepEvery = Math.Max(1, pStepEvery)
         PlaybackIntervalMs = Math.Max(0, pintervalMs)
@@ -282,7 +282,7 @@ Public Class frmWalk
             If UseStreetView Then PlaybackTickCore()
 
             If Not UseStreetView Then
-                CM.DebOut("[WLK][STV]][MAP]ONLY", &H40000000UI)
+                CM.DebOut("[WLK][STV]][MAP]ONLY", CM.LVL_DEBUG)
                 MapMax(Me.PlaybackIntervalMs)                                      'マップスクロール
                 Exit Sub
             End If
@@ -313,7 +313,7 @@ Public Class frmWalk
     ''' step to the next; -1 means nothing is queued yet.
     ''' </summary>
     Private Sub PlaybackTickCore()
-        CM.DebOut("[WLK][TIC][IN ]", &H40000000UI)
+        CM.DebOut("[WLK][TIC][IN ]", CM.LVL_DEBUG)
         Dim count As Integer = GetItemCount(Me.SourceListView)
         If count <= 0 Then
             RaiseEvent PlaybackCompleted()
@@ -366,7 +366,7 @@ Public Class frmWalk
             Me.LoadToFace(f, nextIdx)
         End If
         Me.nextIdxBuf = nextIdx
-        CM.DebOut("[WLK][TIC][OUT]", &H40000000UI)
+        CM.DebOut("[WLK][TIC][OUT]", CM.LVL_DEBUG)
     End Sub
 
     Public Event PlaybackIndexChanged(index As Integer)
@@ -378,7 +378,7 @@ Public Class frmWalk
     Private Sub EscapeKeyManager_EscapePressed(sender As Object, e As EventArgs)
         'ESCAPE SW HIT!!!
         If Me.isPlaying Then
-            CM.DebOut("[ESC][WLK][REQ]", &H40000000UI)
+            CM.DebOut("[ESC][WLK][REQ]", CM.LVL_DEBUG)
             StopPlayback()
         End If
 
@@ -520,7 +520,7 @@ Public Class frmWalk
     ''' </summary>
     Public Function BuildStreetViewUrl(lat As Double, lon As Double, heading As Double, pitch As Double, fov As Double) As String
 
-        CM.DebOut($"[WLK][STV][URL][Lat:{lat}][Lon:{lon}][Heading:{heading}][Pitch:{pitch}][Fov:{fov}]", &H40000000UI)
+        CM.DebOut($"[WLK][STV][URL][Lat:{lat}][Lon:{lon}][Heading:{heading}][Pitch:{pitch}][Fov:{fov}]", CM.LVL_DEBUG)
 
         Dim latStr As String = lat.ToString("G17", CultureInfo.InvariantCulture)
         Dim lonStr As String = lon.ToString("G17", CultureInfo.InvariantCulture)
@@ -532,7 +532,7 @@ Public Class frmWalk
         Dim fovStr As String = Math.Max(10.0R, Math.Min(120.0R, fov)).ToString("F1", CultureInfo.InvariantCulture)
         Dim url As String = $"https://www.google.com/maps/@?api=1&map_action=pano&viewpoint={latStr},{lonStr}&heading={headingStr}&pitch={pitchStr}&fov={fovStr}"
 
-        CM.DebOut($"[WLK][STV][URL][{url}]", &H40000000UI)
+        CM.DebOut($"[WLK][STV][URL][{url}]", CM.LVL_DEBUG)
         Return url
     End Function
 
@@ -582,7 +582,7 @@ Public Class frmWalk
     ''' swallowed. The title is cleared when the stats view is not shown and flg is False.
     ''' </summary>
     Public Sub UpdateWalkStats(currentIdx As Integer, Optional flg As Boolean = False)
-        CM.DebOut($"[WLK][STS][IDX:{currentIdx}][FLG:{flg}]", &H40000000UI)
+        CM.DebOut($"[WLK][STS][IDX:{currentIdx}][FLG:{flg}]", CM.LVL_DEBUG)
         Dim strTitle As String = ""
         Try
             If Me.SourceListView Is Nothing Then Exit Sub
@@ -590,7 +590,7 @@ Public Class frmWalk
             Dim safESt As Integer = Math.Max(0, Math.Min(walkStartIdx, safeIdx))
             Dim view = MainForm.statsForm
 
-            CM.DebOut($"[WLK][STS][WLK][START:{safESt}][END:{safeIdx}][SHOW:{view.isShow()}]", &H40000000UI)
+            CM.DebOut($"[WLK][STS][WLK][START:{safESt}][END:{safeIdx}][SHOW:{view.isShow()}]", CM.LVL_DEBUG)
 
             If (view IsNot Nothing AndAlso view.isShow() AndAlso Not view.IsDisposed AndAlso view.IsHandleCreated) OrElse flg = True Then
                 If view.InvokeRequired Then
@@ -793,7 +793,7 @@ Public Class frmWalk
     ''' </summary>
     Private Sub PanelViewChange(ByVal flgStreetView As Boolean)
         ' チェックボックスによる表示モード変更
-        CM.DebOut($"[WLK][MOD][CHG:{flgStreetView}]", &H40000000UI)
+        CM.DebOut($"[WLK][MOD][CHG:{flgStreetView}]", CM.LVL_DEBUG)
         WalkWaitEvent(WAIT_EVENT_CANCEL, 0)
         Me.SuspendLayout()
         If flgStreetView Then
@@ -872,7 +872,7 @@ Public Class frmWalk
     ''' </summary>
     Public Sub ClearFace(face As Integer)
         If face < 0 OrElse face >= webviews.Count Then Exit Sub
-        CM.DebOut($"[WLK][CLR][WEB][FCE:{face.ToString}]", &H40000000UI)
+        CM.DebOut($"[WLK][CLR][WEB][FCE:{face.ToString}]", CM.LVL_DEBUG)
         Dim wv As WebView2 = webviews(face)
         Try
             If wv Is Nothing Then Return
@@ -891,14 +891,14 @@ Public Class frmWalk
     Private Sub WebView_NavigationCompleted(sender As Object, e As Microsoft.Web.WebView2.Core.CoreWebView2NavigationCompletedEventArgs)
         Dim wv = DirectCast(sender, WebView2)
         Dim face As Integer = webviews.IndexOf(wv)
-        CM.DebOut($"[WLK][STV][NAV][CMP][FCE:{face}]", &H40000000UI)
+        CM.DebOut($"[WLK][STV][NAV][CMP][FCE:{face}]", CM.LVL_DEBUG)
 
     End Sub
 
     Private Sub frmWalk_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         Me.isRdy = True
         is1st = False
-        CM.DebOut($"[WLK][FRM][Form:{Me.ClientSize}]", &H40000000UI)
+        CM.DebOut($"[WLK][FRM][Form:{Me.ClientSize}]", CM.LVL_DEBUG)
 
     End Sub
 
@@ -914,7 +914,7 @@ Public Class frmWalk
         Dim reason As CloseReason = e.CloseReason
 
 
-        CM.DebOut($"[FRM][CLO][ING][WLK]", 1)
+        CM.DebOut($"[FRM][CLO][ING][WLK]", CM.LVL_INFO)
         ' アプリケーションが閉じられる場合
         If isAppExit OrElse
            reason = CloseReason.ApplicationExitCall OrElse
@@ -925,7 +925,7 @@ Public Class frmWalk
 
             ' 何かする場合はここに記述
             Dim parentName As String = If(Me.Owner Is Nothing, "Nothing", Me.Owner.Name)
-            CM.DebOut("[FRM][CLO][WLK] isAppExit=" & isAppExit.ToString() & " CloseReason=" & reason.ToString() & " Owner=" & parentName, 1)
+            CM.DebOut("[FRM][CLO][WLK] isAppExit=" & isAppExit.ToString() & " CloseReason=" & reason.ToString() & " Owner=" & parentName, CM.LVL_INFO)
             ' ★ touch を止めて WebView をクリアしてから閉じる
             StopPlayback()
             ClearStreetView()
@@ -936,7 +936,7 @@ Public Class frmWalk
         ElseIf reason = CloseReason.UserClosing Then
             ' is1st turns False in Shown, so the confirmation is skipped only for a close before
             ' the form was first shown.
-            CM.DebOut($"[FRM][CLO][WLK][×]", 1)
+            CM.DebOut($"[FRM][CLO][WLK][×]", CM.LVL_INFO)
             ' ユーザーによる閉じる操作の場合
             ' キャンセルしてリンク表示だけをOFFにする
             If is1st = False Then
@@ -967,7 +967,7 @@ Public Class frmWalk
         Else
             ' その他の閉じる操作の場合
             ' アプリケーション終了: 閉じる操作を許可する
-            CM.DebOut($"[FRM][CLO][WLK]", 1)
+            CM.DebOut($"[FRM][CLO][WLK]", CM.LVL_INFO)
             e.Cancel = False
 
         End If
@@ -977,7 +977,7 @@ Public Class frmWalk
         ' フォームが完全に閉じられた後の処理
         RemoveHandler EscapeKeyManager.EscapePressed, AddressOf EscapeKeyManager_EscapePressed
         MainForm.walkForm = Nothing
-        CM.DebOut($"[FRM][CLO][END][WLK]", 1)
+        CM.DebOut($"[FRM][CLO][END][WLK]", CM.LVL_INFO)
 
     End Sub
 
@@ -985,7 +985,7 @@ Public Class frmWalk
         ' MAIN側からの内部ステータスの変更（連動）
         ' チャックボックスの初期値セットを想定
         chkStreetView.Checked = flg
-        CM.DebOut($"[WLK][flg:{flg}][chkStreetView:{chkStreetView.Checked}]", &H40000000UI)
+        CM.DebOut($"[WLK][flg:{flg}][chkStreetView:{chkStreetView.Checked}]", CM.LVL_DEBUG)
 
     End Sub
 
@@ -1203,7 +1203,7 @@ tv As Integer)
                     playbackTimer.Interval =
             Math.Min(WALK_WAIT_PROGRESS_INTERVAL, walkWaitTotalMs)
                     playbackTimer.Start()
-                    CM.DebOut($"[WLK][STV][TMR][TIK][STA][{walkWaitTotalMs.ToString}]", &H40000000UI)
+                    CM.DebOut($"[WLK][STV][TMR][TIK][STA][{walkWaitTotalMs.ToString}]", CM.LVL_DEBUG)
 
                 End If
 
@@ -1263,9 +1263,9 @@ tv As Integer)
             walkWaitStep = 0
             walkWaitTotal = 0
             If waitEvent = WAIT_EVENT_CANCEL Then
-                CM.DebOut($"[WLK][STV][TMR][CNL]", &H40000000UI)
+                CM.DebOut($"[WLK][STV][TMR][CNL]", CM.LVL_DEBUG)
             Else
-                CM.DebOut($"[WLK][STV][TMR][STP]", &H40000000UI)
+                CM.DebOut($"[WLK][STV][TMR][STP]", CM.LVL_DEBUG)
             End If
         End If
     End Sub
@@ -1413,7 +1413,7 @@ tv As Integer)
         ' Taken before any await and compared with streetViewRequestId after initialisation, so a
         ' request superseded by ClearStreetView does not navigate.
         Dim reqId As Integer = streetViewRequestId
-        CM.DebOut($"[WLK][STV][LOD][FCE:{face.ToString}][IDX:{idx.ToString}]", &H40000000UI)
+        CM.DebOut($"[WLK][STV][LOD][FCE:{face.ToString}][IDX:{idx.ToString}]", CM.LVL_DEBUG)
         If webviews.Count < 2 Then
             CM.ErrMsg("WebView is not ready.", "")
             Exit Sub
@@ -1445,7 +1445,7 @@ tv As Integer)
             ' wv は使っても安全（Dispose済みならCoreWebView2がNothingになる）
             If wv.CoreWebView2 Is Nothing Then Exit Sub
             wv.CoreWebView2.Navigate(url)
-            CM.DebOut($"[WLK][STV][LOD][FCE:{wvIdx.ToString}][IDX:{idx.ToString}]", &H40000000UI)
+            CM.DebOut($"[WLK][STV][LOD][FCE:{wvIdx.ToString}][IDX:{idx.ToString}]", CM.LVL_DEBUG)
 
         Catch ex As Exception
             CM.ErrMsg("Failed to load Street View." & vbCrLf & ex.Message, "")
