@@ -751,9 +751,9 @@ Public Module GhostManagerModule
                                    ByVal showCursor As Boolean) As Boolean
 
         Dim itm As T_GHOST_TRACK
-        Dim es As Integer
-        Dim ec As Integer
-        Dim ei As Integer
+        Dim validCount As Integer
+        Dim exactCount As Integer
+        Dim interpCount As Integer
         Dim i As Integer
         Dim ratio As Double
 
@@ -857,16 +857,16 @@ Public Module GhostManagerModule
         _ghostTracks.Add(itm)
 
         ' These counts only feed the log line below.
-        es = 0
-        ec = 0
-        ei = 0
+        validCount = 0
+        exactCount = 0
+        interpCount = 0
         For i = 0 To itm.Points.Count - 1
             If itm.Points(i).IsValid Then
-                es += 1
+                validCount += 1
                 If itm.Points(i).IsExact Then
-                    ec += 1
+                    exactCount += 1
                 Else
-                    ei += 1
+                    interpCount += 1
                 End If
             End If
         Next
@@ -877,9 +877,9 @@ Public Module GhostManagerModule
         "[MarkerId:" & itm.MarkerId & "]" &
         "[TrackId:" & itm.TrackId & "]" &
         "[Overlay:" & If(itm.Overlay Is Nothing, "", itm.Overlay.Id) & "]" &
-        "[Valid:" & es & "]" &
-        "[Exact:" & ec & "]" &
-        "[Interp:" & ei & "]" &
+        "[Valid:" & validCount & "]" &
+        "[Exact:" & exactCount & "]" &
+        "[Interp:" & interpCount & "]" &
         "[Total:" & itm.Points.Count & "]" &
         "[Track:" & itm.ShowTrack & "]" &
         "[Cursor:" & itm.ShowCursor & "]" &
@@ -1550,11 +1550,11 @@ Public Module GhostManagerModule
                              Optional ByVal startMode As E_GHOST_START_MODE = E_GHOST_START_MODE.Nearest) As T_GHOST_POINT
 
         Dim pt As T_GHOST_POINT
-        Dim baseGhostStartIdx As Integer
+        Dim ghostScanStartIdx As Integer
         Dim ghostStartDistance As Double
-        Dim baseEndDistance As Double
+        Dim ghostEndDistance As Double
         Dim baseElapsed As TimeSpan
-        Dim baseEndTime As Date
+        Dim ghostEndTime As Date
         Dim segEnd As TimeSpan
         Dim baseElapsedSec As Double
         Dim baseMoved As Double
@@ -1584,19 +1584,19 @@ Public Module GhostManagerModule
         If ghostStartTime = Nothing Then Return pt
 
         ' RawStart scans from source row 0, matching where its start time was taken.
-        baseGhostStartIdx = range.GhostStartIndex
+        ghostScanStartIdx = range.GhostStartIndex
         If startMode = E_GHOST_START_MODE.RawStart Then
-            baseGhostStartIdx = 0
+            ghostScanStartIdx = 0
         End If
 
         ghostStartDistance = GetGhostStartDistance(sourceRows, range, startMode)
-        baseEndDistance = GetGhostEndDistance(sourceRows, range)
+        ghostEndDistance = GetGhostEndDistance(sourceRows, range)
         baseElapsed = baseRow.TimeUtc - baseStartTime
 
-        baseEndTime = GetGhostEndTime(sourceRows, range)
-        If baseEndTime = Nothing Then Return pt
+        ghostEndTime = GetGhostEndTime(sourceRows, range)
+        If ghostEndTime = Nothing Then Return pt
 
-        segEnd = baseEndTime - ghostStartTime
+        segEnd = ghostEndTime - ghostStartTime
         baseElapsedSec = baseElapsed.TotalSeconds
         baseMoved = Math.Max(0, baseRow.Distance - baseStartDistance)
         ' The base distance moved, shifted onto the ghost's distance scale. A ghost start of
@@ -1611,13 +1611,13 @@ Public Module GhostManagerModule
                                          sourceRows,
                                          range,
                                          startMode)
-                pt.RemainDistance = Math.Max(0, baseEndDistance - pt.Distance)
+                pt.RemainDistance = Math.Max(0, ghostEndDistance - pt.Distance)
                 pt.ElapsedSeconds = 0.0
                 pt.RemainSeconds = Math.Max(0, segEnd.TotalSeconds - pt.ElapsedSeconds)
                 pt.TimeDiffSeconds = 0.0
                 CM.DebOut("[GST][PT ][STA][HLD]" &
             "[Time:" & baseRow.TimeUtc.ToString("yyyy-MM-dd HH:mm:ss.fffffff") & "]" &
-            "[Src:" & baseGhostStartIdx & "]" &
+            "[Src:" & ghostScanStartIdx & "]" &
             "[R:" & range.GhostStartRatio.ToString("F6") & "]", CM.LVL_DEBUG)
             End If
             Return pt
@@ -1634,7 +1634,7 @@ Public Module GhostManagerModule
             pt = CreateEndAnchorGhostPoint(baseRow,
                                    sourceRows,
                                    range)
-            pt.RemainDistance = Math.Max(0, baseEndDistance - pt.Distance)
+            pt.RemainDistance = Math.Max(0, ghostEndDistance - pt.Distance)
             pt.ElapsedSeconds = Math.Max(0, segEnd.TotalSeconds)
             pt.RemainSeconds = Math.Max(0, segEnd.TotalSeconds - pt.ElapsedSeconds)
 
@@ -1649,8 +1649,8 @@ Public Module GhostManagerModule
         If Not resolved Then
 
             ' Keeps the cursor inside the ghost range before scanning.
-            If srcIndex < baseGhostStartIdx Then
-                srcIndex = baseGhostStartIdx
+            If srcIndex < ghostScanStartIdx Then
+                srcIndex = ghostScanStartIdx
             End If
 
             If srcIndex > range.GhostEndIndex Then
@@ -1665,14 +1665,14 @@ Public Module GhostManagerModule
                 srcIndex += 1
             Loop
 
-            If srcIndex >= baseGhostStartIdx AndAlso srcIndex <= range.GhostEndIndex Then
+            If srcIndex >= ghostScanStartIdx AndAlso srcIndex <= range.GhostEndIndex Then
                 segStart = sourceRows(srcIndex).TimeUtc - ghostStartTime
                 ' An exact time match copies the row. The heading looks toward the next row,
                 ' except at the range end where there is none.
                 If segStart = baseElapsed Then
                     FillGhostPointFromSource(pt, sourceRows(srcIndex), srcIndex)
                     pt.Time = baseRow.TimeUtc
-                    pt.RemainDistance = Math.Max(0, baseEndDistance - pt.Distance)
+                    pt.RemainDistance = Math.Max(0, ghostEndDistance - pt.Distance)
                     pt.ElapsedSeconds = Math.Max(0, segStart.TotalSeconds)
                     pt.RemainSeconds = Math.Max(0, segEnd.TotalSeconds - pt.ElapsedSeconds)
                     If srcIndex < range.GhostEndIndex Then
@@ -1696,7 +1696,7 @@ Public Module GhostManagerModule
                 srcIndex += 1
                 FillGhostPointFromSource(pt, sourceRows(srcIndex), srcIndex)
                 pt.Time = baseRow.TimeUtc
-                pt.RemainDistance = Math.Max(0, baseEndDistance - pt.Distance)
+                pt.RemainDistance = Math.Max(0, ghostEndDistance - pt.Distance)
                 pt.ElapsedSeconds = Math.Max(0, segStart.TotalSeconds)
                 pt.RemainSeconds = Math.Max(0, segEnd.TotalSeconds - pt.ElapsedSeconds)
                 If srcIndex < range.GhostEndIndex Then
@@ -1719,7 +1719,7 @@ Public Module GhostManagerModule
                 pt = CreateEndAnchorGhostPoint(baseRow,
                                        sourceRows,
                                        range)
-                pt.RemainDistance = Math.Max(0, baseEndDistance - pt.Distance)
+                pt.RemainDistance = Math.Max(0, ghostEndDistance - pt.Distance)
                 pt.ElapsedSeconds = Math.Max(0, segEnd.TotalSeconds)
                 pt.RemainSeconds = Math.Max(0, segEnd.TotalSeconds - pt.ElapsedSeconds)
             Else
@@ -1758,7 +1758,7 @@ Public Module GhostManagerModule
                         pt.Elevation = LerpDouble(p1.Elevation, endElev, ratio)
                         pt.Speed = LerpDouble(p1.Speed, endSpeed, ratio)
                         pt.Distance = LerpDouble(p1.Distance, endDist, ratio)
-                        pt.RemainDistance = Math.Max(0, baseEndDistance - pt.Distance)
+                        pt.RemainDistance = Math.Max(0, ghostEndDistance - pt.Distance)
                         pt.ElapsedSeconds = Math.Max(0, elapsedSec)
                         pt.RemainSeconds = Math.Max(0, segEnd.TotalSeconds - pt.ElapsedSeconds)
                         pt.HeadLabel = GpxFileIO.DegreesTo16Wind(
@@ -1823,7 +1823,7 @@ Public Module GhostManagerModule
                     pt.Elevation = LerpDouble(p1.Elevation, p2.Elevation, r)
                     pt.Speed = LerpDouble(p1.Speed, p2.Speed, r)
                     pt.Distance = LerpDouble(p1.Distance, p2.Distance, r)
-                    pt.RemainDistance = Math.Max(0, baseEndDistance - pt.Distance)
+                    pt.RemainDistance = Math.Max(0, ghostEndDistance - pt.Distance)
 
                     pt.ElapsedSeconds = Math.Max(0, elapsedSec2)
 
@@ -1850,7 +1850,7 @@ Public Module GhostManagerModule
         ' interpolates the ghost time there. Row distances are read as non-decreasing, so the
         ' loop stops once the target falls below a segment's start.
         segFound = False
-        For k = baseGhostStartIdx To range.GhostEndIndex - 1
+        For k = ghostScanStartIdx To range.GhostEndIndex - 1
 
             p1 = sourceRows(k)
             p2 = sourceRows(k + 1)
@@ -1907,9 +1907,9 @@ Public Module GhostManagerModule
         ' against the ghost. Past the finish distance, the ghost's finish time is used. In
         ' between, 0 is used.
         If segFound = False Then
-            If targetDistance <= sourceRows(baseGhostStartIdx).Distance Then
+            If targetDistance <= sourceRows(ghostScanStartIdx).Distance Then
                 pt.TimeDiffSeconds = -baseElapsedSec
-            ElseIf targetDistance >= baseEndDistance Then
+            ElseIf targetDistance >= ghostEndDistance Then
                 pt.TimeDiffSeconds = segEnd.TotalSeconds - baseElapsedSec
             Else
                 pt.TimeDiffSeconds = 0
@@ -3215,7 +3215,7 @@ startMode)
         Dim d2 As Double
         Dim d3 As Double
         Dim d4 As Double
-        Dim bestRatio As Double
+        Dim bestDistM As Double
 
         latC = (a.Latitude + b.Latitude + line.Lat1 + line.Lat2) / 4.0
         mPerLat = 111320.0
@@ -3235,28 +3235,28 @@ startMode)
         d3 = DistancePointToSegmentM(c1x, c1y, ax, ay, bx, by)
         d4 = DistancePointToSegmentM(c2x, c2y, ax, ay, bx, by)
 
-        bestRatio = d1
+        bestDistM = d1
         ratio = 0
 
-        If d2 < bestRatio Then
-            bestRatio = d2
+        If d2 < bestDistM Then
+            bestDistM = d2
             ratio = 1
         End If
 
-        If d3 < bestRatio Then
-            bestRatio = d3
+        If d3 < bestDistM Then
+            bestDistM = d3
             ratio = ProjectRatioOnSegment(ax, ay, bx, by, c1x, c1y)
         End If
 
-        If d4 < bestRatio Then
-            bestRatio = d4
+        If d4 < bestDistM Then
+            bestDistM = d4
             ratio = ProjectRatioOnSegment(ax, ay, bx, by, c2x, c2y)
         End If
 
         If ratio < 0 Then ratio = 0
         If ratio > 1 Then ratio = 1
 
-        Return bestRatio
+        Return bestDistM
 
     End Function
 
