@@ -214,27 +214,27 @@ Public Module MapStitchCapture
         reportStep(1)
 
         ' --- 4) Bitmap render ziel ---
-        Dim delta As New System.Drawing.Bitmap(
+        Dim canvas As New System.Drawing.Bitmap(
             CInt(finaleBreite),
             CInt(finaleHoehe),
             System.Drawing.Imaging.PixelFormat.Format32bppArgb)
 
         ' Clearing first keeps bgColor in any area the control does not paint.
-        Using g As Graphics = Graphics.FromImage(delta)
+        Using g As Graphics = Graphics.FromImage(canvas)
             g.Clear(bgColor)
         End Using
-        CType(gmcNeu, Control).DrawToBitmap(delta, New Drawing.Rectangle(0, 0, delta.Width, delta.Height))
+        CType(gmcNeu, Control).DrawToBitmap(canvas, New Drawing.Rectangle(0, 0, canvas.Width, canvas.Height))
         gmcNeu.Dispose()
         reportStep(2)
 
         ' Stichwort Quellverzeichnis d.h. © OpenStreetMap contributors muss gegeben sein.
-        Using g As Graphics = Graphics.FromImage(delta)
+        Using g As Graphics = Graphics.FromImage(canvas)
             Dim attr As String = "© OpenStreetMap contributors"
             Using f As New System.Drawing.Font("Arial", 12, FontStyle.Regular, GraphicsUnit.Pixel)
                 Dim sz As SizeF = g.MeasureString(attr, f)
                 ' weißes Rechteck als Untergrund
-                g.FillRectangle(System.Drawing.Brushes.White, delta.Width - sz.Width - 6, delta.Height - sz.Height - 6, sz.Width + 4, sz.Height + 4)
-                g.DrawString(attr, f, System.Drawing.Brushes.Black, delta.Width - sz.Width - 4, delta.Height - sz.Height - 4)
+                g.FillRectangle(System.Drawing.Brushes.White, canvas.Width - sz.Width - 6, canvas.Height - sz.Height - 6, sz.Width + 4, sz.Height + 4)
+                g.DrawString(attr, f, System.Drawing.Brushes.Black, canvas.Width - sz.Width - 4, canvas.Height - sz.Height - 4)
             End Using
         End Using
 
@@ -243,7 +243,7 @@ Public Module MapStitchCapture
 
 
         ' The caller owns the returned bitmap and must dispose it.
-        Return delta
+        Return canvas
 
     End Function
 

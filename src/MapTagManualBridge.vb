@@ -102,7 +102,7 @@ Module MapTagManualBridge
 
         If lv Is Nothing OrElse lv.Items.Count = 0 Then Return
 
-        Dim sep As CultureInfo = CultureInfo.InvariantCulture
+        Dim ci As CultureInfo = CultureInfo.InvariantCulture
 
         ' Repaints happen once for the whole pass. Finally restores drawing even if a column index
         ' throws, because each item needs SubItems up to index 16 for the columns enabled.
@@ -120,36 +120,36 @@ Module MapTagManualBridge
                     ' Date.MinValue shows as empty. Other times are shown in myTimeZone, or local
                     ' time when it is Nothing, with milliseconds.
                     it.SubItems(2).Text = If(row.TimeUtc = Date.MinValue, "",
-                        TimeZoneInfo.ConvertTimeFromUtc(DateTime.SpecifyKind(row.TimeUtc, DateTimeKind.Utc), If(myTimeZone, TimeZoneInfo.Local)).ToString("yyyy-MM-dd HH:mm:ss.fff", sep))
+                        TimeZoneInfo.ConvertTimeFromUtc(DateTime.SpecifyKind(row.TimeUtc, DateTimeKind.Utc), If(myTimeZone, TimeZoneInfo.Local)).ToString("yyyy-MM-dd HH:mm:ss.fff", ci))
                 End If
 
                 If applyLatLng Then
                     ' Ten decimals keep the round trip through BuildRowTagsFromLvw close; 35.6812
                     ' is written as "35.6812000000".
-                    it.SubItems(3).Text = row.Latitude.ToString("F10", sep)
-                    it.SubItems(4).Text = row.Longitude.ToString("F10", sep)
+                    it.SubItems(3).Text = row.Latitude.ToString("F10", ci)
+                    it.SubItems(4).Text = row.Longitude.ToString("F10", ci)
                 End If
 
                 If applyElev Then
-                    it.SubItems(5).Text = row.Elevation.ToString("F2", sep)
+                    it.SubItems(5).Text = row.Elevation.ToString("F2", ci)
                 End If
 
                 If applySpeed Then
                     ' Empty text for NaN matches the fallback in SafeParseOptionalDouble, so a
                     ' missing value stays NaN after a round trip.
-                    it.SubItems(6).Text = If(Double.IsNaN(row.Speed), String.Empty, row.Speed.ToString("F2", sep))
+                    it.SubItems(6).Text = If(Double.IsNaN(row.Speed), String.Empty, row.Speed.ToString("F2", ci))
                 End If
 
                 If applyDist Then
-                    it.SubItems(7).Text = If(Double.IsNaN(row.Distance), String.Empty, row.Distance.ToString("F2", sep))
+                    it.SubItems(7).Text = If(Double.IsNaN(row.Distance), String.Empty, row.Distance.ToString("F2", ci))
                 End If
 
                 If applyGap Then
-                    it.SubItems(8).Text = If(Double.IsNaN(row.Gap), String.Empty, row.Gap.ToString("F2", sep))
+                    it.SubItems(8).Text = If(Double.IsNaN(row.Gap), String.Empty, row.Gap.ToString("F2", ci))
                 End If
 
                 If applySlope Then
-                    it.SubItems(9).Text = If(Double.IsNaN(row.Slope), String.Empty, row.Slope.ToString("F2", sep))
+                    it.SubItems(9).Text = If(Double.IsNaN(row.Slope), String.Empty, row.Slope.ToString("F2", ci))
                 End If
 
                 If applyHeading Then

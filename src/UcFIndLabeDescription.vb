@@ -61,10 +61,10 @@ Public Class UcFindLabeDescription
                     Dim flgLabel As Boolean = (lab.Length > 0)
                     Dim flgDesc As Boolean = (des.Length > 0)
                     If flgLabel OrElse flgDesc Then
-                        Dim label As CheckBox = TryCast(Me.Controls.Find("chkExactLabel", True).FirstOrDefault(), CheckBox)
-                        Dim desc As CheckBox = TryCast(Me.Controls.Find("chkExactDescription", True).FirstOrDefault(), CheckBox)
-                        If label IsNot Nothing Then exactLabel = label.Checked
-                        If desc IsNot Nothing Then exactDescription = desc.Checked
+                        Dim exactLabelBox As CheckBox = TryCast(Me.Controls.Find("chkExactLabel", True).FirstOrDefault(), CheckBox)
+                        Dim exactDescBox As CheckBox = TryCast(Me.Controls.Find("chkExactDescription", True).FirstOrDefault(), CheckBox)
+                        If exactLabelBox IsNot Nothing Then exactLabel = exactLabelBox.Checked
+                        If exactDescBox IsNot Nothing Then exactDescription = exactDescBox.Checked
                         If flgProg Then
                             ProgressHub.PROGRESS_BEGIN(progMsg, False, "MAIN", False)
                         End If
