@@ -198,7 +198,7 @@ Public Module MapEditMarkersDirect
     Public Sub RebuildAllFromListView(lv As ListView, oly As GMapOverlay)
 
         If lv Is Nothing OrElse oly Is Nothing Then Exit Sub
-        Dim i, num As Integer
+        Dim i As Integer
 
         ' Clears the whole overlay, not only markers made here, and resets module state so no
         ' stale row or route entries remain.
@@ -218,10 +218,9 @@ Public Module MapEditMarkersDirect
             ' the loop instead of once per row.
             AddMarkerForRow(lv, oly, i, False)
 
-            num = i
             ' Progress reports the zero-based index against the row count; e.g. 200 rows end at
             ' 199 of 200.
-            ProgressHub.PROGRESS_UPDATEEX(num, lv.Items.Count, STR_PROGRESS_HEADER, 5, False, "MAP", False, 100)
+            ProgressHub.PROGRESS_UPDATEEX(i, lv.Items.Count, STR_PROGRESS_HEADER, 5, False, "MAP", False, 100)
 
         Next
 
@@ -295,7 +294,7 @@ Public Module MapEditMarkersDirect
     Public Sub RebuildRouteFromListView(lv As ListView, overlay As GMapOverlay, Optional mode As Integer = REBUILD_ALL)
         If lv Is Nothing OrElse overlay Is Nothing Then Exit Sub
 
-        Dim iStart, i, num As Integer
+        Dim iStart, i As Integer
         Dim str As String
         Dim tmpList As List(Of PointLatLng)
         Dim lat As Double
@@ -336,8 +335,7 @@ Public Module MapEditMarkersDirect
                 tmpList.Add(New PointLatLng(lat, lng))
             End If
 
-            num = i
-            ProgressHub.PROGRESS_UPDATEEX(num, lv.Items.Count, str, 5, False, "MAP", False, 100)
+            ProgressHub.PROGRESS_UPDATEEX(i, lv.Items.Count, str, 5, False, "MAP", False, 100)
 
         Next
 

@@ -123,8 +123,8 @@ Public Module MapStitchCapture
         Dim gmcNeu As New GMapControl()
 
         ' Ansichtsgröße
-        CType(gmcNeu, Control).Width = CInt(finaleBreite)
-        CType(gmcNeu, Control).Height = CInt(finaleHoehe)
+        gmcNeu.Width = CInt(finaleBreite)
+        gmcNeu.Height = CInt(finaleHoehe)
 
         ' Gleicher Kartenanbieter/Style
         gmcNeu.MapProvider = provider
@@ -158,7 +158,7 @@ Public Module MapStitchCapture
 
         ' Canvas ist weiß, kann durch bgColor Übergabe gefüllt werden.
         ' Fallback 'Weiß'.
-        CType(gmcNeu, Control).BackColor = bgColor
+        gmcNeu.BackColor = bgColor
 
         ' Mittelpunkt so wählen, dass Inhalt innerhalb Canvas liegt.
         Dim upperLeftX As Long = minPX - paddingPx
@@ -223,7 +223,7 @@ Public Module MapStitchCapture
         Using g As Graphics = Graphics.FromImage(canvas)
             g.Clear(bgColor)
         End Using
-        CType(gmcNeu, Control).DrawToBitmap(canvas, New Drawing.Rectangle(0, 0, canvas.Width, canvas.Height))
+        gmcNeu.DrawToBitmap(canvas, New Drawing.Rectangle(0, 0, canvas.Width, canvas.Height))
         gmcNeu.Dispose()
         reportStep(2)
 

@@ -18,8 +18,6 @@ Module MapTagManualBridge
         ' A missing or empty list is left as it is.
         If lv Is Nothing OrElse lv.Items.Count = 0 Then Return
 
-        Dim sep As CultureInfo = CultureInfo.InvariantCulture
-
         For i As Integer = 0 To lv.Items.Count - 1
             Dim it = lv.Items(i)
             If it Is Nothing Then Continue For
