@@ -115,8 +115,8 @@ Module GpxListViewRegister
             Dim no As Integer
             ' Rows whose No is empty or not an integer are left out of the table. TryParse also
             ' accepts text like " 07", which maps to 7.
-            If lv.Items(i).SubItems.Count > 1 AndAlso
-            Integer.TryParse(lv.Items(i).SubItems(1).Text, NumberStyles.Integer, CultureInfo.InvariantCulture, no) Then
+            If lv.Items(i).SubItems.Count > LVW_NO AndAlso
+            Integer.TryParse(lv.Items(i).SubItems(LVW_NO).Text, NumberStyles.Integer, CultureInfo.InvariantCulture, no) Then
                 If Not noToIndex.ContainsKey(no) Then noToIndex.Add(no, i)
             End If
         Next
@@ -136,8 +136,8 @@ Module GpxListViewRegister
             ' when that row's text is exactly "7".
             If targetNo > 0 AndAlso targetNo <= lv.Items.Count Then
                 Dim it = lv.Items(targetNo - 1)
-                If it.SubItems.Count > 1 AndAlso
-                   String.Equals(it.SubItems(1).Text, expectNo, StringComparison.Ordinal) Then
+                If it.SubItems.Count > LVW_NO AndAlso
+                   String.Equals(it.SubItems(LVW_NO).Text, expectNo, StringComparison.Ordinal) Then
                     hitIdx = targetNo - 1
                 End If
             End If
@@ -155,8 +155,8 @@ Module GpxListViewRegister
                 FillItem(lvi, items(idx))
                 ' FillItem never writes the No column. A row found through the table with text
                 ' like "07" is rewritten here to "7".
-                If lvi.SubItems(1).Text <> expectNo Then
-                    lvi.SubItems(1).Text = expectNo
+                If lvi.SubItems(LVW_NO).Text <> expectNo Then
+                    lvi.SubItems(LVW_NO).Text = expectNo
                 End If
             Else
                 missing.Add(targetNo)
@@ -201,7 +201,7 @@ Module GpxListViewRegister
 
         ' A new item has one subitem. This pads it to 17 (indexes 0 to 16) so ApplyToSubItems can
         ' write every column.
-        While lvi.SubItems.Count <= 16
+        While lvi.SubItems.Count <= LVW_LAST
             lvi.SubItems.Add(String.Empty)
         End While
 
@@ -209,7 +209,7 @@ Module GpxListViewRegister
         ApplyToSubItems(lvi, gdt, BlankSlope:=BlankSlope, TimeBlank:=TimeBlank, dispTZ:=tz)
         ' The constructor text lands in SubItem 0, which ApplyToSubItems overwrites with the check
         ' mark text, so the No is written to column 1 here.
-        lvi.SubItems(1).Text = wNo
+        lvi.SubItems(LVW_NO).Text = wNo
 
         Return lvi
     End Function
@@ -243,7 +243,7 @@ Module GpxListViewRegister
     Public Sub FillItem(item As ListViewItem, gdt As frmMain.T_GPX_LISTITEM)
 
         ' Pads rows that were created with fewer subitems before any column is written.
-        While item.SubItems.Count <= 16
+        While item.SubItems.Count <= LVW_LAST
             item.SubItems.Add(String.Empty)
         End While
 
@@ -278,29 +278,29 @@ Module GpxListViewRegister
         ' Synced before column 0 is built, so the check text reflects the interpolation flag.
         ChkMarkManagerModule.SyncInterpolationMark(item.Name, gdt.IsInterpolated)
 
-        GpxSlope.SetSubItemTextIfChanged(item, 0, ChkMarkManagerModule.BuildChkText(item.Name))
-        GpxSlope.SetSubItemTextIfChanged(item, 2, wTime)
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_CHK, ChkMarkManagerModule.BuildChkText(item.Name))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_TIME, wTime)
         ' Latitude, longitude and elevation are always formatted. The optional values below show
         ' empty for NaN.
-        GpxSlope.SetSubItemTextIfChanged(item, 3, gdt.Latitude.ToString("F10", CultureInfo.InvariantCulture))
-        GpxSlope.SetSubItemTextIfChanged(item, 4, gdt.Longitude.ToString("F10", CultureInfo.InvariantCulture))
-        GpxSlope.SetSubItemTextIfChanged(item, 5, gdt.Elevation.ToString("F2", CultureInfo.InvariantCulture))
-        GpxSlope.SetSubItemTextIfChanged(item, 6, If(Double.IsNaN(gdt.Speed), String.Empty, gdt.Speed.ToString("F2", CultureInfo.InvariantCulture)))
-        GpxSlope.SetSubItemTextIfChanged(item, 7, If(Double.IsNaN(gdt.Distance), String.Empty, gdt.Distance.ToString("F2", CultureInfo.InvariantCulture)))
-        GpxSlope.SetSubItemTextIfChanged(item, 8, If(Double.IsNaN(gdt.Gap), String.Empty, gdt.Gap.ToString("F2", CultureInfo.InvariantCulture)))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_LATI, gdt.Latitude.ToString("F10", CultureInfo.InvariantCulture))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_LONG, gdt.Longitude.ToString("F10", CultureInfo.InvariantCulture))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_ELEV, gdt.Elevation.ToString("F2", CultureInfo.InvariantCulture))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_SPED, If(Double.IsNaN(gdt.Speed), String.Empty, gdt.Speed.ToString("F2", CultureInfo.InvariantCulture)))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_DIST, If(Double.IsNaN(gdt.Distance), String.Empty, gdt.Distance.ToString("F2", CultureInfo.InvariantCulture)))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_DGAP, If(Double.IsNaN(gdt.Gap), String.Empty, gdt.Gap.ToString("F2", CultureInfo.InvariantCulture)))
         If BlankSlope OrElse Double.IsNaN(gdt.Slope) Then 'resync 時 一旦slopeを消す(Under Test)
-            GpxSlope.SetSubItemTextIfChanged(item, 9, "")
+            GpxSlope.SetSubItemTextIfChanged(item, LVW_SLOP, "")
         Else
-            GpxSlope.SetSubItemTextIfChanged(item, 9, gdt.Slope.ToString("F2", CultureInfo.InvariantCulture))
+            GpxSlope.SetSubItemTextIfChanged(item, LVW_SLOP, gdt.Slope.ToString("F2", CultureInfo.InvariantCulture))
         End If
-        GpxSlope.SetSubItemTextIfChanged(item, 10, If(gdt.Heading, String.Empty))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_HEAD, If(gdt.Heading, String.Empty))
         ' An HR of zero or less counts as absent.
-        GpxSlope.SetSubItemTextIfChanged(item, 11, If(gdt.HR <= 0, String.Empty, gdt.HR.ToString(CultureInfo.InvariantCulture)))
-        GpxSlope.SetSubItemTextIfChanged(item, 12, If(Double.IsNaN(gdt.Cadence), String.Empty, gdt.Cadence.ToString("F2", CultureInfo.InvariantCulture)))
-        GpxSlope.SetSubItemTextIfChanged(item, 13, If(Double.IsNaN(gdt.Power), String.Empty, gdt.Power.ToString("F2", CultureInfo.InvariantCulture)))
-        GpxSlope.SetSubItemTextIfChanged(item, 14, If(Double.IsNaN(gdt.AirTemp), String.Empty, gdt.AirTemp.ToString("F2", CultureInfo.InvariantCulture)))
-        GpxSlope.SetSubItemTextIfChanged(item, 15, If(gdt.Label, String.Empty))
-        GpxSlope.SetSubItemTextIfChanged(item, 16, If(gdt.Description, String.Empty))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_HR, If(gdt.HR <= 0, String.Empty, gdt.HR.ToString(CultureInfo.InvariantCulture)))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_CAD, If(Double.IsNaN(gdt.Cadence), String.Empty, gdt.Cadence.ToString("F2", CultureInfo.InvariantCulture)))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_PWR, If(Double.IsNaN(gdt.Power), String.Empty, gdt.Power.ToString("F2", CultureInfo.InvariantCulture)))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_ATMP, If(Double.IsNaN(gdt.AirTemp), String.Empty, gdt.AirTemp.ToString("F2", CultureInfo.InvariantCulture)))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_LABL, If(gdt.Label, String.Empty))
+        GpxSlope.SetSubItemTextIfChanged(item, LVW_DESC, If(gdt.Description, String.Empty))
 
     End Sub
 
@@ -319,8 +319,8 @@ Module GpxListViewRegister
                                                   For i As Integer = 0 To total - 1
                                                       Dim newText = (i + 1).ToString(CultureInfo.InvariantCulture)
                                                       Dim it = lv.Items(i)
-                                                      If it.SubItems(1).Text <> newText Then
-                                                          it.SubItems(1).Text = newText
+                                                      If it.SubItems(LVW_NO).Text <> newText Then
+                                                          it.SubItems(LVW_NO).Text = newText
                                                       End If
                                                       ProgressHub.PROGRESS_UPDATEEX(i + 1, total, prgText)
                                                   Next
@@ -370,7 +370,7 @@ Module GpxListViewRegister
                                                    Dim total = lvw.Items.Count
                                                    For i As Integer = 0 To total - 1
                                                        Dim it = lvw.Items(i)
-                                                       If it Is Nothing OrElse it.SubItems.Count <= 2 Then Continue For
+                                                       If it Is Nothing OrElse it.SubItems.Count <= LVW_TIME Then Continue For
 
                                                        Dim gdt = TryCast(it.Tag, frmMain.T_GPX_LISTITEM)
                                                        If gdt Is Nothing OrElse gdt.TimeUtc = Nothing Then Continue For
@@ -380,7 +380,7 @@ Module GpxListViewRegister
                                                        Dim local As Date = UtcTicksToLocal(gdt.TimeUtc.Ticks, tz)
                                                        Dim s = local.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
 
-                                                       Dim sub2 = it.SubItems(2)
+                                                       Dim sub2 = it.SubItems(LVW_TIME)
                                                        If Not String.Equals(sub2.Text, s, StringComparison.Ordinal) Then
                                                            sub2.Text = s
                                                        End If

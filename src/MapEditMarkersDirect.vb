@@ -447,16 +447,16 @@ Public Module MapEditMarkersDirect
         End If
 
         ' Column 3 holds latitude and column 4 longitude, so a row needs at least five subitems.
-        If it.SubItems.Count <= 3 Then ' LAT列
+        If it.SubItems.Count <= LVW_LATI Then ' LAT列
             Return False
         End If
 
-        If it.SubItems.Count <= 4 Then ' LNG列
+        If it.SubItems.Count <= LVW_LONG Then ' LNG列
             Return False
         End If
 
-        Dim slat As String = it.SubItems(3).Text
-        Dim slng As String = it.SubItems(4).Text
+        Dim slat As String = it.SubItems(LVW_LATI).Text
+        Dim slng As String = it.SubItems(LVW_LONG).Text
         Dim ci = System.Globalization.CultureInfo.InvariantCulture
         ' Invariant culture makes "35.5" parse the same on systems using a comma decimal
         ' separator; Float allows sign, exponent and surrounding spaces but not thousands

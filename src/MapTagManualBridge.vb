@@ -57,24 +57,24 @@ Module MapTagManualBridge
             End If
 
             ' 表示テキストを基準に値を読み直す
-            newTag.Latitude = SafeParseDouble(GetSubText(it, 3))
+            newTag.Latitude = SafeParseDouble(GetSubText(it, LVW_LATI))
             ' Latitude, longitude and elevation become 0 when their text is missing or does not
             ' parse. The old value is not kept.
-            newTag.Longitude = SafeParseDouble(GetSubText(it, 4))
-            newTag.Elevation = SafeParseDouble(GetSubText(it, 5))
+            newTag.Longitude = SafeParseDouble(GetSubText(it, LVW_LONG))
+            newTag.Elevation = SafeParseDouble(GetSubText(it, LVW_ELEV))
             ' Speed through slope fall back to the copied value, so a blank cell keeps the old
             ' number, or NaN when there was no record.
-            newTag.Speed = SafeParseOptionalDouble(GetSubText(it, 6), newTag.Speed)
-            newTag.Distance = SafeParseOptionalDouble(GetSubText(it, 7), newTag.Distance)
-            newTag.Gap = SafeParseOptionalDouble(GetSubText(it, 8), newTag.Gap)
-            newTag.Slope = SafeParseOptionalDouble(GetSubText(it, 9), newTag.Slope)
+            newTag.Speed = SafeParseOptionalDouble(GetSubText(it, LVW_SPED), newTag.Speed)
+            newTag.Distance = SafeParseOptionalDouble(GetSubText(it, LVW_DIST), newTag.Distance)
+            newTag.Gap = SafeParseOptionalDouble(GetSubText(it, LVW_DGAP), newTag.Gap)
+            newTag.Slope = SafeParseOptionalDouble(GetSubText(it, LVW_SLOP), newTag.Slope)
             ' Heading, label and description are taken as raw text. A missing column gives "".
-            newTag.Heading = GetSubText(it, 10)
-            newTag.Label = GetSubText(it, 15)
-            newTag.Description = GetSubText(it, 16)
+            newTag.Heading = GetSubText(it, LVW_HEAD)
+            newTag.Label = GetSubText(it, LVW_LABL)
+            newTag.Description = GetSubText(it, LVW_DESC)
             ' The time comes from column 2 as displayed text. The copied TimeUtc is passed as the
             ' third argument.
-            newTag.TimeUtc = CM.ParseLocalTimeToUtc(GetSubText(it, 2), Nothing, newTag.TimeUtc)
+            newTag.TimeUtc = CM.ParseLocalTimeToUtc(GetSubText(it, LVW_TIME), Nothing, newTag.TimeUtc)
 
             ' The Tag is replaced, not edited in place, so other references to the old record do
             ' not see these values.
@@ -117,49 +117,49 @@ Module MapTagManualBridge
                 If applyTime Then
                     ' Date.MinValue shows as empty. Other times are shown in myTimeZone, or local
                     ' time when it is Nothing, with milliseconds.
-                    it.SubItems(2).Text = If(row.TimeUtc = Date.MinValue, "",
+                    it.SubItems(LVW_TIME).Text = If(row.TimeUtc = Date.MinValue, "",
                         TimeZoneInfo.ConvertTimeFromUtc(DateTime.SpecifyKind(row.TimeUtc, DateTimeKind.Utc), If(myTimeZone, TimeZoneInfo.Local)).ToString("yyyy-MM-dd HH:mm:ss.fff", ci))
                 End If
 
                 If applyLatLng Then
                     ' Ten decimals keep the round trip through BuildRowTagsFromLvw close; 35.6812
                     ' is written as "35.6812000000".
-                    it.SubItems(3).Text = row.Latitude.ToString("F10", ci)
-                    it.SubItems(4).Text = row.Longitude.ToString("F10", ci)
+                    it.SubItems(LVW_LATI).Text = row.Latitude.ToString("F10", ci)
+                    it.SubItems(LVW_LONG).Text = row.Longitude.ToString("F10", ci)
                 End If
 
                 If applyElev Then
-                    it.SubItems(5).Text = row.Elevation.ToString("F2", ci)
+                    it.SubItems(LVW_ELEV).Text = row.Elevation.ToString("F2", ci)
                 End If
 
                 If applySpeed Then
                     ' Empty text for NaN matches the fallback in SafeParseOptionalDouble, so a
                     ' missing value stays NaN after a round trip.
-                    it.SubItems(6).Text = If(Double.IsNaN(row.Speed), String.Empty, row.Speed.ToString("F2", ci))
+                    it.SubItems(LVW_SPED).Text = If(Double.IsNaN(row.Speed), String.Empty, row.Speed.ToString("F2", ci))
                 End If
 
                 If applyDist Then
-                    it.SubItems(7).Text = If(Double.IsNaN(row.Distance), String.Empty, row.Distance.ToString("F2", ci))
+                    it.SubItems(LVW_DIST).Text = If(Double.IsNaN(row.Distance), String.Empty, row.Distance.ToString("F2", ci))
                 End If
 
                 If applyGap Then
-                    it.SubItems(8).Text = If(Double.IsNaN(row.Gap), String.Empty, row.Gap.ToString("F2", ci))
+                    it.SubItems(LVW_DGAP).Text = If(Double.IsNaN(row.Gap), String.Empty, row.Gap.ToString("F2", ci))
                 End If
 
                 If applySlope Then
-                    it.SubItems(9).Text = If(Double.IsNaN(row.Slope), String.Empty, row.Slope.ToString("F2", ci))
+                    it.SubItems(LVW_SLOP).Text = If(Double.IsNaN(row.Slope), String.Empty, row.Slope.ToString("F2", ci))
                 End If
 
                 If applyHeading Then
-                    it.SubItems(10).Text = row.Heading
+                    it.SubItems(LVW_HEAD).Text = row.Heading
                 End If
 
                 If applyLabel Then
-                    it.SubItems(15).Text = row.Label
+                    it.SubItems(LVW_LABL).Text = row.Label
                 End If
 
                 If applyDescription Then
-                    it.SubItems(16).Text = row.Description
+                    it.SubItems(LVW_DESC).Text = row.Description
                 End If
             Next
         Finally

@@ -61,7 +61,7 @@ Public Module UrlImportModule
         ' The name goes into both the Tag data and subitem 15 so search and display agree. If the
         ' Tag is another type, only the cell changes.
         If ldat IsNot Nothing Then ldat.Label = result.Name
-        lvw.Items(newIndex).SubItems(15).Text = result.Name
+        lvw.Items(newIndex).SubItems(LVW_LABL).Text = result.Name
 
         Return True
     End Function
