@@ -4201,13 +4201,13 @@ startMode)
         ' 0 is elevation and 1 is speed, taken from the point. 2 is slope averaged around the
         ' point. 3 to 6 are interpolated from the source rows.
         Select Case chartKind
-            Case 0
+            Case ChartDrawModule.CHART_KIND_ELEVATION
                 Return pt.Elevation
-            Case 1
+            Case ChartDrawModule.CHART_KIND_SPEED
                 Return pt.Speed
-            Case 2
+            Case ChartDrawModule.CHART_KIND_SLOPE
                 Return GetGhostSlopeChartValue(tr.SourceRows, pt)
-            Case 3, 4, 5, 6
+            Case ChartDrawModule.CHART_KIND_HR, ChartDrawModule.CHART_KIND_CADENCE, ChartDrawModule.CHART_KIND_POWER, ChartDrawModule.CHART_KIND_AIRTEMP
                 Return GetGhostSourceChartValue(tr.SourceRows, pt, chartKind)
             Case Else
                 Return Double.NaN
@@ -4253,21 +4253,21 @@ startMode)
         If row Is Nothing Then Return Double.NaN
 
         Select Case chartKind
-            Case 0
+            Case ChartDrawModule.CHART_KIND_ELEVATION
                 Return row.Elevation
-            Case 1
+            Case ChartDrawModule.CHART_KIND_SPEED
                 Return row.Speed
-            Case 2
+            Case ChartDrawModule.CHART_KIND_SLOPE
                 Return row.Slope
-            Case 3
+            Case ChartDrawModule.CHART_KIND_HR
                 ' A heart rate of 0 or below counts as no reading.
                 If row.HR <= 0 Then Return Double.NaN
                 Return row.HR
-            Case 4
+            Case ChartDrawModule.CHART_KIND_CADENCE
                 Return row.Cadence
-            Case 5
+            Case ChartDrawModule.CHART_KIND_POWER
                 Return row.Power
-            Case 6
+            Case ChartDrawModule.CHART_KIND_AIRTEMP
                 Return row.AirTemp
             Case Else
                 Return Double.NaN
@@ -4294,7 +4294,7 @@ startMode)
 
         total = 0.0
         count = 0
-        pointValue = GetGhostSourceChartValue(sourceRows, pt, 2)
+        pointValue = GetGhostSourceChartValue(sourceRows, pt, ChartDrawModule.CHART_KIND_SLOPE)
 
         If sourceRows Is Nothing Then Return pointValue
         If sourceRows.Count <= 0 Then Return pointValue

@@ -194,7 +194,7 @@ Module GpxListViewRegister
                                Optional TimeBlank As Boolean = False, Optional BlankSlope As Boolean = False) As ListViewItem
 
         ' NO_NUMBER (-1) gives an empty No. Any other value, including 0, is written as is.
-        Dim wNo As String = If(no = -1, String.Empty, no.ToString(CultureInfo.InvariantCulture))
+        Dim wNo As String = If(no = NO_NUMBER, String.Empty, no.ToString(CultureInfo.InvariantCulture))
         Dim lvi As New ListViewItem(wNo)
 
         EnsureUid(lvi)

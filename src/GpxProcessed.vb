@@ -416,7 +416,7 @@ Public Module GpxProcessed
     Private Function GetDistanceMeters(lat1 As Double, lng1 As Double, lat2 As Double, lng2 As Double) As Double
         ' Haversine distance on a sphere of mean Earth radius. 0.001° of latitude gives about
         ' 111 m.
-        Const R As Double = 6371000.0
+        Const R As Double = GeoDistance.EARTH_RADIUS_M
         Dim φ1 = Deg2Rad(lat1), φ2 = Deg2Rad(lat2)
         Dim dφ = Deg2Rad(lat2 - lat1), dλ = Deg2Rad(lng2 - lng1)
         Dim a = Math.Sin(dφ / 2) * Math.Sin(dφ / 2) + Math.Cos(φ1) * Math.Cos(φ2) * Math.Sin(dλ / 2) * Math.Sin(dλ / 2)

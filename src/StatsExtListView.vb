@@ -158,7 +158,7 @@ Friend Class StatsExtListView : Inherits ListView
     Public Function GetHorizontalScrollPosition() As Integer
         ' Zero is the horizontal bar, the same value as SB_HORZ. Without user32 (Mono) it reads 0.
         Try
-            Return GetScrollPos(Handle, 0)
+            Return GetScrollPos(Handle, SB_HORZ)
         Catch ex As TypeLoadException
             Return 0
         End Try

@@ -21,7 +21,7 @@ Public Module UrlImportModule
     Async Function PlusCodeImportCore(mapForm As frmMap, lvw As ListView, sourceCode As String) As Task(Of Boolean)
 
         ' /Offline mode only
-        If mapForm.MAP_MODE <> 1 Then Return False
+        If mapForm.MAP_MODE <> MAP_MODE_EDIT Then Return False
 
         ' Reached only in map mode 1. Other modes return False above without showing any error.
         Dim result As UrlParseResult = MapLocationParser.ParsePlusCode(sourceCode)
