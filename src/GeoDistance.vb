@@ -84,8 +84,8 @@ Public Module GeoDistance
     ' Distance haversine, tout en mètres
     Public Function GetDistanceMeters(lat1 As Double, lon1 As Double,
                                       lat2 As Double, lon2 As Double) As Double
-        Dim dLat1 As Double = lat1 * (Math.PI / 180.0)
-        Dim dLat2 As Double = lat2 * (Math.PI / 180.0)
+        Dim lat1Rad As Double = lat1 * (Math.PI / 180.0)
+        Dim lat2Rad As Double = lat2 * (Math.PI / 180.0)
 
         Dim deltaLat As Double = (lat2 - lat1) * (Math.PI / 180.0)
         Dim deltaLon As Double = (lon2 - lon1) * (Math.PI / 180.0)
@@ -95,7 +95,7 @@ Public Module GeoDistance
 
         Dim a As Double =
             sinDeltaLat2 * sinDeltaLat2 +
-            Math.Cos(dLat1) * Math.Cos(dLat2) *
+            Math.Cos(lat1Rad) * Math.Cos(lat2Rad) *
             sinDeltaLon2 * sinDeltaLon2
 
         ' Rounding can push a just outside [0, 1], and Sqrt(1 - a) would then return NaN.

@@ -183,7 +183,7 @@ Public Module GeoJsonImportRailway
         Do While remainingCount > 0
             Dim bestIdx As Integer = -1
             Dim bestReverse As Boolean = False
-            Dim bestAppendReverse As Boolean = False
+            Dim bestPrepend As Boolean = False
             Dim bestDist As Double = Double.MaxValue
 
             For i = 0 To lines.Count - 1
@@ -214,7 +214,7 @@ Public Module GeoJsonImportRailway
                 If d < bestDist Then
                     bestDist = d
                     bestIdx = i
-                    bestAppendReverse = False
+                    bestPrepend = False
                     bestReverse = False
 
                     ' A tail-to-tail match is reversed and appended, so the candidate's tail meets
@@ -224,10 +224,10 @@ Public Module GeoJsonImportRailway
                     If d = dTailTail Then
                         bestReverse = True
                     ElseIf d = dHeadHead Then
-                        bestAppendReverse = True
+                        bestPrepend = True
                         bestReverse = True
                     ElseIf d = dHeadTail Then
-                        bestAppendReverse = True
+                        bestPrepend = True
                     End If
                 End If
             Next
@@ -243,7 +243,7 @@ Public Module GeoJsonImportRailway
                 nextLine = New List(Of GeoJsonImporter.T_GEOJSON_COORDINATE)(lines(bestIdx))
             End If
 
-            If bestAppendReverse Then
+            If bestPrepend Then
                 Dim combined As New List(Of GeoJsonImporter.T_GEOJSON_COORDINATE)()
                 combined.AddRange(nextLine)
                 combined.AddRange(route)

@@ -51,7 +51,7 @@ Public Module MapDensifyModule
 
         Call ProgressHub.PROGRESS_BEGIN(strPrg, False, "MAP", False)
 
-        Dim humanstrprg As Integer = 0
+        Dim insertedCount As Integer = 0
 
         lvw.BeginUpdate()
         lvw.SuspendLayout()
@@ -102,9 +102,9 @@ Public Module MapDensifyModule
                         Call SetMarkText(lvw.Items(insIdx), markText)                               'マーク文字列の設定
                     End If
 
-                    humanstrprg += 1
-                    Call ProgressHub.PROGRESS_UPDATEEX(humanstrprg, totalGen,
-                                                       $"Inserting {humanstrprg}/{totalGen}", 5, False, "MAP", False, 100)
+                    insertedCount += 1
+                    Call ProgressHub.PROGRESS_UPDATEEX(insertedCount, totalGen,
+                                                       $"Inserting {insertedCount}/{totalGen}", 5, False, "MAP", False, 100)
 
                 Next
                 '挿入した件数分、インデックスをまとめてインクリメント

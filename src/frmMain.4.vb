@@ -125,7 +125,7 @@ Partial Public Class frmMain
         ' first.
         gpxFiles.Sort(StringComparer.OrdinalIgnoreCase)
 
-        Dim fl As Boolean = False
+        Dim anyOpened As Boolean = False
         Dim iNum As Integer = gpxFiles.Count
         Dim iSid As Integer = 0
 
@@ -133,12 +133,12 @@ Partial Public Class frmMain
             iSid += 1
             ' Only the first opened file gets view id 3; every later file gets 0. iSid counts from
             ' 1 up to iNum, e.g. three files give 1/3, 2/3, 3/3.
-            Dim iVid As Integer = If(fl, 0, 3) 'VIEW_ID.DROP
+            Dim iVid As Integer = If(anyOpened, 0, 3) 'VIEW_ID.DROP
 
             CM.DebOut($"[FIL][OPE][DRP][{gpxPath}]", CM.LVL_DEBUG)
             OpenFileGpx(gpxPath, iVid, iSid, iNum)
 
-            fl = True
+            anyOpened = True
         Next
 
     End Sub
