@@ -104,9 +104,7 @@ Public Module GeoDistance
 
         ' The Atan2 form stays accurate for both very short and near-antipodal distances.
         Dim c As Double = 2.0 * Math.Atan2(Math.Sqrt(a), Math.Sqrt(1.0 - a))
-        Dim d As Double = EARTH_RADIUS_M * c
-
-        Return d
+        Return EARTH_RADIUS_M * c
     End Function
 
     Public Function GetDistanceKm(lat1 As Double, lon1 As Double,

@@ -249,8 +249,7 @@ Public Module MapDensifyModule
         If (index < 0) Then Return ""
         If (it.SubItems Is Nothing) Then Return ""
         If (index >= it.SubItems.Count) Then Return ""
-        Dim s As String = it.SubItems(index).Text
-        Return s
+        Return it.SubItems(index).Text
     End Function
 
     Private Function TryParseInv(ByVal s As String,
