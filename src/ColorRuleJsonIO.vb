@@ -409,7 +409,7 @@ Public Module ColorRuleJsonIO
         End If
 
         ' カラーの対象となるリストビュー列のインデックス
-        Dim supportedColumnIndexes() As Integer = {5, 6, 7, 8, 9}
+        Dim supportedColumnIndexes() As Integer = {LVW_ELEV, LVW_SPED, LVW_DIST, LVW_DGAP, LVW_SLOP}
 
         For Each columnIndex As Integer In supportedColumnIndexes
             ' This guard keeps a shorter LVW_COL_NAMES from throwing here; the column just becomes

@@ -933,7 +933,7 @@ Public Module GpxFileIO
     Private Function GetTailTotalMeters(lv As ListView) As Double
         If lv Is Nothing OrElse lv.Items Is Nothing OrElse lv.Items.Count = 0 Then Return 0.0
         Dim lastItemDist As Double
-        If Double.TryParse(lv.Items(lv.Items.Count - 1).SubItems(7).Text, NumberStyles.Any, CultureInfo.InvariantCulture, lastItemDist) Then
+        If Double.TryParse(lv.Items(lv.Items.Count - 1).SubItems(LVW_DIST).Text, NumberStyles.Any, CultureInfo.InvariantCulture, lastItemDist) Then
             Return lastItemDist
         End If
         Return 0.0
@@ -1279,7 +1279,7 @@ Public Module GpxFileIO
         If mode = 0 Then
             For Each item As ListViewItem In lv.Items
                 Dim measure As Integer
-                If Integer.TryParse(item.SubItems(1).Text, measure) Then
+                If Integer.TryParse(item.SubItems(LVW_NO).Text, measure) Then
                     If measure >= startNo AndAlso measure <= endNo Then
                         saveItems.Add(item)
                     End If
@@ -1289,7 +1289,7 @@ Public Module GpxFileIO
         ElseIf mode = 1 Then
             For Each item As ListViewItem In lv.SelectedItems
                 Dim measure As Integer
-                If Integer.TryParse(item.SubItems(1).Text, measure) Then
+                If Integer.TryParse(item.SubItems(LVW_NO).Text, measure) Then
                     saveItems.Add(item)
                 End If
             Next
@@ -1356,7 +1356,7 @@ Public Module GpxFileIO
         If lv Is Nothing Then Throw New ArgumentNullException(NameOf(lv))
         If lv.Items.Count = 0 Then Exit Sub
         ' Column 10 holds the heading text, so the list needs at least 11 columns.
-        If lv.Columns.Count <= 10 Then Throw New InvalidOperationException("LVW_HEAD column is missing")
+        If lv.Columns.Count <= LVW_HEAD Then Throw New InvalidOperationException("LVW_HEAD column is missing")
 
         Dim itemCount As Integer = lv.Items.Count
         If startIndex < 0 OrElse startIndex >= itemCount Then Throw New ArgumentOutOfRangeException(NameOf(startIndex))
@@ -1395,7 +1395,7 @@ Public Module GpxFileIO
                                                       Dim currentHeading16 As String = heading16(i)
                                                       currentRow.Heading = currentHeading16
                                                       currentRow.HeadingDeg = headingDeg(i)
-                                                      GpxSlope.SetSubItemTextIfChanged(currentItem, 10, currentHeading16)
+                                                      GpxSlope.SetSubItemTextIfChanged(currentItem, LVW_HEAD, currentHeading16)
                                                       ProgressHub.PROGRESS_UPDATEEX(i - calcStart + 1, calcEnd - calcStart + 1, progressText, 5, False, tgt, False, 100)
                                                   Next
                                               End Sub)

@@ -50,7 +50,7 @@ Public Module GpxViewBase
             'note that time is converted from UTC to the specified time zone
             Dim p As New GpxPoint With {
                 .Uid = uid,
-                .No = CInt(Val(lvi.SubItems(1).Text)),
+                .No = CInt(Val(lvi.SubItems(LVW_NO).Text)),
                 .Latitude = row.Latitude,
                 .Longitude = row.Longitude,
                 .Time = TimeZoneInfo.ConvertTimeFromUtc(row.TimeUtc, tz),

@@ -139,7 +139,7 @@ Public Module MapDensifyModule
                 If (it Is Nothing) Then
                     Continue For
                 End If
-                Dim s As String = GetSubText(it, 0)
+                Dim s As String = GetSubText(it, LVW_CHK)
                 If (s = markText) Then
                     lvw.Items.RemoveAt(i)           'データ1行削除
                 End If
@@ -225,8 +225,8 @@ Public Module MapDensifyModule
         ' fallback（通常通らない運用だが保険）
         Dim lat As Double
         Dim lon As Double
-        If (TryParseInv(GetSubText(it, 3), lat) = False) Then Return False
-        If (TryParseInv(GetSubText(it, 4), lon) = False) Then Return False
+        If (TryParseInv(GetSubText(it, LVW_LATI), lat) = False) Then Return False
+        If (TryParseInv(GetSubText(it, LVW_LONG), lon) = False) Then Return False
 
         pt = New PointLatLng(lat, lon)
         Return True
@@ -240,7 +240,7 @@ Public Module MapDensifyModule
         If (s = "") Then s = ""
         If (it.SubItems Is Nothing) Then Exit Sub
         If (it.SubItems.Count <= 0) Then Exit Sub
-        it.SubItems(0).Text = s
+        it.SubItems(LVW_CHK).Text = s
     End Sub
 
     Private Function GetSubText(ByVal it As ListViewItem, ByVal index As Integer) As String

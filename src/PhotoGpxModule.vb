@@ -626,7 +626,7 @@ Public Module PhotoGpxModule
                     ChkMarkManagerModule.RemoveChkMark(uid, "PHOTO")
 
                     If item.SubItems.Count > 0 Then
-                        item.SubItems(0).Text = ChkMarkManagerModule.BuildChkText(uid)
+                        item.SubItems(Globals.LVW_CHK).Text = ChkMarkManagerModule.BuildChkText(uid)
                     End If
 
                     current += 1
@@ -657,7 +657,7 @@ Public Module PhotoGpxModule
                 ChkMarkManagerModule.SetChkMark(uid, "PHOTO", 100, GetLinkMarkById(linkId, linkMarks))
 
                 If item.SubItems.Count > 0 Then
-                    item.SubItems(0).Text = ChkMarkManagerModule.BuildChkText(uid)
+                    item.SubItems(Globals.LVW_CHK).Text = ChkMarkManagerModule.BuildChkText(uid)
                 End If
 
                 current += 1
@@ -765,7 +765,7 @@ Public Module PhotoGpxModule
                 End If
 
                 If item.SubItems.Count > 0 Then
-                    item.SubItems(0).Text = ChkMarkManagerModule.BuildChkText(uid)
+                    item.SubItems(Globals.LVW_CHK).Text = ChkMarkManagerModule.BuildChkText(uid)
                 End If
 
                 If item.ImageIndex <> -1 Then item.ImageIndex = -1
@@ -880,11 +880,11 @@ Public Module PhotoGpxModule
                         Case GPX_TEXT_LABEL
                             pt.Label = ""
                             item.Tag = pt
-                            If item.SubItems.Count > 15 Then item.SubItems(15).Text = ""
+                            If item.SubItems.Count > Globals.LVW_LABL Then item.SubItems(Globals.LVW_LABL).Text = ""
                         Case GPX_TEXT_DESC
                             pt.Description = ""
                             item.Tag = pt
-                            If item.SubItems.Count > 16 Then item.SubItems(16).Text = ""
+                            If item.SubItems.Count > Globals.LVW_DESC Then item.SubItems(Globals.LVW_DESC).Text = ""
                         Case Else
                             Exit For
                     End Select
@@ -917,13 +917,13 @@ Public Module PhotoGpxModule
                         If pt.Label <> newV Then
                             pt.Label = newV
                             item.Tag = pt
-                            If item.SubItems.Count > 15 Then item.SubItems(15).Text = newV
+                            If item.SubItems.Count > Globals.LVW_LABL Then item.SubItems(Globals.LVW_LABL).Text = newV
                         End If
                     Case GPX_TEXT_DESC
                         If pt.Description <> newV Then
                             pt.Description = newV
                             item.Tag = pt
-                            If item.SubItems.Count > 16 Then item.SubItems(16).Text = newV
+                            If item.SubItems.Count > Globals.LVW_DESC Then item.SubItems(Globals.LVW_DESC).Text = newV
                         End If
                     Case Else
                         Exit For

@@ -65,12 +65,12 @@ Public Class frmRace
 
         Dim t0 As DateTime
         ' Column 2 holds the time. Without a readable first time, dst is left untouched.
-        If src.Columns.Count <= 2 OrElse Not DateTime.TryParse(src.Items(0).SubItems(2).Text, t0) Then
+        If src.Columns.Count <= Globals.LVW_TIME OrElse Not DateTime.TryParse(src.Items(0).SubItems(Globals.LVW_TIME).Text, t0) Then
             Return
         End If
         Dim t1 As DateTime
         ' An unreadable last time makes t1 equal t0, so only one row is written.
-        If Not DateTime.TryParse(src.Items(src.Items.Count - 1).SubItems(2).Text, t1) Then t1 = t0
+        If Not DateTime.TryParse(src.Items(src.Items.Count - 1).SubItems(Globals.LVW_TIME).Text, t1) Then t1 = t0
 
         ' Ensure t0 <= t1 (defensive)
         If t1 < t0 Then
@@ -99,7 +99,7 @@ Public Class frmRace
         ' 10:00:00 and 10:00:05; interval 2 gives rows at :00, :02 and :04.
         Do While tCur <= t1
             ' advance pointer so src[srcIdx].Time <= tCur < src[srcIdx+1].Time
-            While srcIdx + 1 < src.Items.Count AndAlso SafeParseDate(src.Items(srcIdx + 1).SubItems(2).Text) <= tCur
+            While srcIdx + 1 < src.Items.Count AndAlso SafeParseDate(src.Items(srcIdx + 1).SubItems(Globals.LVW_TIME).Text) <= tCur
                 srcIdx += 1
             End While
 
@@ -115,15 +115,15 @@ Public Class frmRace
 
             ' The held position is the fallback, so an unparsable lat or lon repeats the previous
             ' sample's value; on the first sample it becomes 0.
-            TryParseDoubleSoft(GetSubText(it, 3), lat, lat)
-            TryParseDoubleSoft(GetSubText(it, 4), lon, lon)
-            TryParseDoubleSoft(GetSubText(it, 5), elev, 0.0R)
-            TryParseDoubleSoft(GetSubText(it, 6), spd, 0.0R)
-            If 9 < it.SubItems.Count Then TryParseDoubleSoft(GetSubText(it, 9), slope, 0.0R)
-            If 8 < it.SubItems.Count Then TryParseDoubleSoft(GetSubText(it, 8), gap, 0.0R)
+            TryParseDoubleSoft(GetSubText(it, Globals.LVW_LATI), lat, lat)
+            TryParseDoubleSoft(GetSubText(it, Globals.LVW_LONG), lon, lon)
+            TryParseDoubleSoft(GetSubText(it, Globals.LVW_ELEV), elev, 0.0R)
+            TryParseDoubleSoft(GetSubText(it, Globals.LVW_SPED), spd, 0.0R)
+            If Globals.LVW_SLOP < it.SubItems.Count Then TryParseDoubleSoft(GetSubText(it, Globals.LVW_SLOP), slope, 0.0R)
+            If Globals.LVW_DGAP < it.SubItems.Count Then TryParseDoubleSoft(GetSubText(it, Globals.LVW_DGAP), gap, 0.0R)
             ' head: optional
-            If 10 < it.SubItems.Count Then
-                Dim s = GetSubText(it, 10)
+            If Globals.LVW_HEAD < it.SubItems.Count Then
+                Dim s = GetSubText(it, Globals.LVW_HEAD)
                 If Not String.IsNullOrEmpty(s) Then head = s
             End If
 
