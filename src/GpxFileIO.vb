@@ -104,7 +104,7 @@ Public Module GpxFileIO
         If mainForm.mnuEditReCalc.Checked = True Then
             ' Slope pass mode 1 keeps slope from the file and recomputes only gap, distance, speed
             ' and heading.
-            PostProcessDomain(rows, baseDistance, mainForm, 1, "MAIN")
+            PostProcessDomain(rows, baseDistance, mainForm, SLOPE_PASS_SKIP, "MAIN")
         End If
         If mode = 3 Then
             mainForm.ClearData(True, 0, mode, "", "")
@@ -750,7 +750,7 @@ Public Module GpxFileIO
         ByVal rows As List(Of frmMain.T_GPX_LISTITEM),
         ByVal baseDistance As Double,
         ByVal mainForm As frmMain,
-        Optional ByVal slopePassMode As Integer = 0,
+        Optional ByVal slopePassMode As Integer = SLOPE_PASS_ALL,
         Optional ByVal tgt As String = "MAIN"
     )
         If rows Is Nothing OrElse rows.Count = 0 Then Exit Sub
@@ -787,7 +787,7 @@ Public Module GpxFileIO
             rows(i).Heading = heading16(i)
             rows(i).HeadingDeg = headingDeg(i)
         Next
-        If slopePassMode = 0 Then
+        If slopePassMode = SLOPE_PASS_ALL Then
             Dim slopeValues() As Double = GpxSlope.AssignSlope_Calc(rows, mainForm.prmSlope.idx, mainForm.prmSlope.win_siz, mainForm.prmSlope.gap, mainForm.prmSlope.distance, True, "MAIN")
             For i As Integer = 0 To totalCount - 1
                 rows(i).Slope = slopeValues(i)
@@ -1501,7 +1501,7 @@ Public Module GpxFileIO
         If rows Is Nothing OrElse rows.Count = 0 Then
             Exit Sub
         End If
-        PostProcessDomain(rows, baseDistance, mainForm, 1, "MAIN")
+        PostProcessDomain(rows, baseDistance, mainForm, SLOPE_PASS_SKIP, "MAIN")
 
         Dim derivedItem As frmMain.T_GPX_LISTITEM = rows(targetIndexInRows)
         'Rowdata 
@@ -1536,7 +1536,7 @@ Public Module GpxFileIO
             updateRowItem.Gap = 0.0
             updateRowItem.Distance = baseDistance
             updateRowItem.Speed = 0.0
-            If slopeMode.idx = 1 Then
+            If slopeMode.idx = SLOPE_MODE_RAW Then
                 updateRowItem.Slope = 0.0
                 reassignSlope = False
             Else
@@ -1545,14 +1545,14 @@ Public Module GpxFileIO
         Else
             ' In slope mode 1 slope comes from just the previous and target rows. Other modes
             ' recalculate slope over the whole list view after the row is written.
-            If slopeMode.idx = 1 Then
+            If slopeMode.idx = SLOPE_MODE_RAW Then
                 Dim s As Integer = Math.Max(0, targetIndexInRows - 1)
                 Dim e As Integer = targetIndexInRows
                 Dim seg As New List(Of frmMain.T_GPX_LISTITEM)()
                 For k As Integer = s To e
                     seg.Add(rows(k))
                 Next
-                Dim ss() As Double = GpxSlope.AssignSlope_Calc(seg, 1, 0, slopeMode.gap, 0, True, "MAIN")
+                Dim ss() As Double = GpxSlope.AssignSlope_Calc(seg, SLOPE_MODE_RAW, 0, slopeMode.gap, 0, True, "MAIN")
                 updateRowItem.Slope = ss(Math.Min(ss.Length - 1, e - s))
                 reassignSlope = False
             Else
@@ -1562,7 +1562,7 @@ Public Module GpxFileIO
         ' Falls back to myTimeZone when no zone is passed.
         Dim tzLocal As TimeZoneInfo = If(tz IsNot Nothing, tz, myTimeZone)
         GpxListViewRegister.ApplyToSubItems(it, updateRowItem, reassignSlope, False, tzLocal)
-        If slopeMode.idx <> 1 Then
+        If slopeMode.idx <> SLOPE_MODE_RAW Then
             GpxSlope.AssignSlope(lv, slopeMode.idx, slopeMode.win_siz, slopeMode.gap, slopeMode.distance, mainForm, "MAIN", -1)
         End If
     End Sub
@@ -1609,7 +1609,7 @@ Public Module GpxFileIO
     Public Sub RecalcMasterRows(ByVal mainForm As frmMain)
         If mainForm Is Nothing OrElse mainForm.MasterRows Is Nothing OrElse mainForm.MasterRows.Count = 0 Then Exit Sub
         ' Distances restart at 0 over the whole master list; slope is not recomputed.
-        PostProcessDomain(mainForm.MasterRows, 0.0, mainForm, 1, "MAIN")
+        PostProcessDomain(mainForm.MasterRows, 0.0, mainForm, SLOPE_PASS_SKIP, "MAIN")
     End Sub
     Public Sub RefreshViewRowsAndRender(
     ByVal lvw As ListView,
@@ -1663,7 +1663,7 @@ Public Module GpxFileIO
         rows = GpxDtoToDomainRows(dto, "MAP")
         If rows Is Nothing Then Return New List(Of frmMain.T_GPX_LISTITEM)
         ' Distances start at 0. Slope pass mode 1 is what allows mainForm to be Nothing.
-        PostProcessDomain(rows, 0.0, Nothing, 1, "MAP")
+        PostProcessDomain(rows, 0.0, Nothing, SLOPE_PASS_SKIP, "MAP")
         Return rows
     End Function
 

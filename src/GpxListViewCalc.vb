@@ -32,7 +32,7 @@ Public Module GpxListViewCalc
             For i As Integer = headIdx To lastIdx
                 rows.Add(GpxFileIO.CloneGpxItem(CType(lvw.Items(i).Tag, frmMain.T_GPX_LISTITEM)))
             Next
-            GpxFileIO.PostProcessDomain(rows, If(firstIdx = 0, 0.0, rows(0).Distance), mainForm, 1, tgt)
+            GpxFileIO.PostProcessDomain(rows, If(firstIdx = 0, 0.0, rows(0).Distance), mainForm, SLOPE_PASS_SKIP, tgt)
 
             ListViewBoost.WithRedrawSuspended(lvw, Sub()
                                                        For i As Integer = firstIdx To lastIdx

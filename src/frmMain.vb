@@ -394,7 +394,7 @@ Partial Public Class frmMain
     ''' Name of slope method idx (GpxSlope.AssignSlope_Calc); an unknown idx is calculated as Raw.
     ''' </summary>
     Public Function GetSlopCalcName(idx As Integer) As String
-        If idx < 0 OrElse idx >= builtInSlope.Count Then idx = 1
+        If idx < 0 OrElse idx >= builtInSlope.Count Then idx = SLOPE_MODE_RAW
         Return builtInSlope(idx)
     End Function
 
