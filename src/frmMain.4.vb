@@ -171,7 +171,7 @@ Partial Public Class frmMain
         AppInputBlocker.Block("VIL", 0)
 
         Try
-            If mode = 0 Then
+            If mode = INTERPOLATION_OFF Then
                 If isViewInterpolation() Then
                     ViewInterpolationOff(False)
                 End If
@@ -255,7 +255,7 @@ Partial Public Class frmMain
 
         If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
 
-        ViewInterpolation(0)
+        ViewInterpolation(INTERPOLATION_OFF)
 
     End Sub
 
@@ -442,7 +442,7 @@ Partial Public Class frmMain
         My.Forms.frmGpxInfo.ShowDialog(Me)
 
         ' The title is rebuilt from the metadata name after the modal dialog closes.
-        TITLEMSG.UpdateTitle(GpxMeta.Load.Meta_Name, 0, True)
+        TITLEMSG.UpdateTitle(GpxMeta.Load.Meta_Name, TitleManager.TITLE_UPDATE, True)
 
     End Sub
 
@@ -499,7 +499,7 @@ Partial Public Class frmMain
 
     Private Sub tsmEdit_Click(sender As Object, e As EventArgs) Handles tsmEdit.Click
         If Not MenuTable.AllowMenu(MENU_TABLE_MAIN_CTX, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
-        MapAction(1, 1, True)
+        MapAction(MAP_MODE_EDIT, 1, True)
     End Sub
 
     ''' <summary>
@@ -585,7 +585,7 @@ Partial Public Class frmMain
     ''' </summary>
     Private Sub mnuMapAds_Click(sender As Object, e As EventArgs) Handles mnuMapAds.Click
         If Not MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) Then Exit Sub
-        If Not isMapView() Then MapAction(0, 0, True)
+        If Not isMapView() Then MapAction(MAP_MODE_VIEW, 0, True)
         mapForm.AdjustMapView(mapForm.GMC, True)
     End Sub
 
@@ -606,7 +606,7 @@ Partial Public Class frmMain
         End If
         GpxFileIO.CommitMasterRowsFromLvwGpx(lvwGpx, Me, False)
 
-        If mapForm IsNot Nothing AndAlso mapForm.MAP_MODE = 0 AndAlso mapForm.isShow() Then
+        If mapForm IsNot Nothing AndAlso mapForm.MAP_MODE = MAP_MODE_VIEW AndAlso mapForm.isShow() Then
             mapForm.ShowGpxData(lvwGpx, True, Nothing, True)
             mapForm.UpdateGhostEx()
         End If
