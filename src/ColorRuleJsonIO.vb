@@ -137,8 +137,8 @@ Public Module ColorRuleJsonIO
 
         ' The size is checked before ReadAllText, so the file contents are not read when this
         ' check fails.
-        If Not IsFileSizeAllowed(jsonPath, 4096L) Then
-            errText = "Color rule JSON file is empty or too large" & vbCrLf & "Maximum size: " & 4096L & " KB"
+        If Not IsFileSizeAllowed(jsonPath, JSON_MAX_FILE_KB) Then
+            errText = "Color rule JSON file is empty or too large" & vbCrLf & "Maximum size: " & JSON_MAX_FILE_KB & " KB"
             Return False
         End If
 

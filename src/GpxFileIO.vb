@@ -269,10 +269,10 @@ Public Module GpxFileIO
                  AndAlso Double.TryParse(boundsNode.Attributes("minlon")?.Value, NumberStyles.Any, CultureInfo.InvariantCulture, minLon) _
                  AndAlso Double.TryParse(boundsNode.Attributes("maxlat")?.Value, NumberStyles.Any, CultureInfo.InvariantCulture, maxLat) _
                  AndAlso Double.TryParse(boundsNode.Attributes("maxlon")?.Value, NumberStyles.Any, CultureInfo.InvariantCulture, maxLon) _
-                 AndAlso minLat >= -90.0 AndAlso minLat <= +90.0 _
-                 AndAlso maxLat >= -90.0 AndAlso maxLat <= +90.0 _
-                 AndAlso minLon >= -180.0 AndAlso minLon <= +180.0 _
-                 AndAlso maxLon >= -180.0 AndAlso maxLon <= +180.0 _
+                 AndAlso minLat >= GpxValueValidator.GPX_SOURCE_LAT_MIN AndAlso minLat <= GpxValueValidator.GPX_SOURCE_LAT_MAX _
+                 AndAlso maxLat >= GpxValueValidator.GPX_SOURCE_LAT_MIN AndAlso maxLat <= GpxValueValidator.GPX_SOURCE_LAT_MAX _
+                 AndAlso minLon >= GpxValueValidator.GPX_SOURCE_LONG_MIN AndAlso minLon <= GpxValueValidator.GPX_SOURCE_LONG_MAX _
+                 AndAlso maxLon >= GpxValueValidator.GPX_SOURCE_LONG_MIN AndAlso maxLon <= GpxValueValidator.GPX_SOURCE_LONG_MAX _
                  AndAlso minLat < maxLat AndAlso minLon < maxLon _
                  Then
                     If minLat <> 0 OrElse minLon <> 0 OrElse maxLat <> 0 OrElse maxLon <> 0 Then

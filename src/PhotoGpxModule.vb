@@ -654,7 +654,7 @@ Public Module PhotoGpxModule
                     item.Tag = pt
                 End If
 
-                ChkMarkManagerModule.SetChkMark(uid, "PHOTO", 100, GetLinkMarkById(linkId, linkMarks))
+                ChkMarkManagerModule.SetChkMark(uid, "PHOTO", ChkMarkManagerModule.CHKMARK_PRIORITY_PHOTO, GetLinkMarkById(linkId, linkMarks))
 
                 If item.SubItems.Count > 0 Then
                     item.SubItems(Globals.LVW_CHK).Text = ChkMarkManagerModule.BuildChkText(uid)
@@ -844,7 +844,7 @@ Public Module PhotoGpxModule
     ''' </summary>
     Public Sub UpdatePhotoTextByUid(lvw As ListView, targetField As Integer)
 
-        If lvw Is Nothing OrElse targetField = 0 Then Exit Sub
+        If lvw Is Nothing OrElse targetField = GPX_TEXT_NONE Then Exit Sub
 
         Dim currentLinkedUids As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         ' Every uid in PointToPhotoMap counts as linked here, whatever its hit type. This differs
@@ -1127,7 +1127,7 @@ Public Module PhotoGpxModule
                 ' DoEvents keeps the UI pumping while the tool runs, so UI handlers can run inside
                 ' this call. 300000 ms is a five-minute limit.
                 Do While Not p.HasExited OrElse Not tOut.IsCompleted OrElse Not tErr.IsCompleted
-                    If sw.ElapsedMilliseconds >= 300000 Then Exit Do
+                    If sw.ElapsedMilliseconds >= Globals.EXIFTOOL_BATCH_TIMEOUT_MS Then Exit Do
 
                     Application.DoEvents()
                     Thread.Sleep(20)
