@@ -82,14 +82,14 @@ Module GpxSlope
         CM.DebOut($"[SLP][CAL][Mode:{mode}][Win:{windowSize}][Gap:{gapMeters}][Seg:{segmentMeters}][NoPrg:{flgNoProgress}]", CM.LVL_DEBUG)
 
         Select Case mode
-            Case 0
+            Case SLOPE_MODE_NONE
                 Return New Double(rows.Count - 1) {}
-            Case 1
+            Case SLOPE_MODE_RAW
                 If Not CanCalcSlopeByGap(rows) Then
                     Return CreateNaNSlopeArray(rows.Count)
                 End If
                 Return CalcSlopeRawRows(rows, gapMeters, flgNoProgress, tgt)
-            Case 2 '    平滑化
+            Case SLOPE_MODE_SMOOTH '    平滑化
                 If Not CanCalcSlopeByGap(rows) Then
                     Return CreateNaNSlopeArray(rows.Count)
                 End If
@@ -97,24 +97,24 @@ Module GpxSlope
                 ' rows on each side.
                 If windowSize < 2 Then windowSize = 2 '   ※範囲のチェック・補正
                 Return CalcSlopeSmoothRows(rows, windowSize, gapMeters, flgNoProgress, tgt)
-            Case 3 '    距離単位
+            Case SLOPE_MODE_DISTANCE '    距離単位
                 If Not CanCalcSlopeByGap(rows) Then
                     Return CreateNaNSlopeArray(rows.Count)
                 End If
                 ' A non-positive length would close every run after its first gap.
                 If segmentMeters <= 0 Then segmentMeters = 10 '★ゼロ除算対策
                 Return CalcSlopeByDistanceRows(rows, segmentMeters, gapMeters, flgNoProgress, tgt)
-            Case 4
+            Case SLOPE_MODE_SEGMENT
                 If Not CanCalcSlopeByGap(rows) Then
                     Return CreateNaNSlopeArray(rows.Count)
                 End If
                 Return CalcSlopeSegmentRows(rows, gapMeters, flgNoProgress, tgt)
-            Case 5
+            Case SLOPE_MODE_CHART
                 If Not CanCalcSlopeByDistance(rows) Then
                     Return CreateNaNSlopeArray(rows.Count)
                 End If
                 ' Chart grade ignores gapMeters and segmentMeters and always looks back 500 m.
-                Return CalcSlopeChartRows(rows, 500, flgNoProgress, tgt)
+                Return CalcSlopeChartRows(rows, SLOPE_CHART_DISTANCE_M, flgNoProgress, tgt)
 
         End Select
         '想定外のパラメータ
@@ -192,7 +192,7 @@ Module GpxSlope
         If slopes Is Nothing Then Throw New ArgumentNullException(NameOf(slopes))
 
         If lvw.Items.Count = 0 Then Throw New InvalidOperationException("lvw.Items.Count = 0")                        ' ★呼び出し側の契約
-        If lvw.Columns.Count <= 9 Then Throw New InvalidOperationException("LVW_SLOP column is missing")
+        If lvw.Columns.Count <= LVW_SLOP Then Throw New InvalidOperationException("LVW_SLOP column is missing")
 
         Dim cnt = lvw.Items.Count
         If startIndex < 0 OrElse startIndex >= cnt Then Throw New ArgumentOutOfRangeException(NameOf(startIndex))
@@ -222,7 +222,7 @@ Module GpxSlope
                                                    For r = anchorIndex To drawEnd
                                                        Dim it As ListViewItem = lvw.Items(r)
                                                        If it Is Nothing Then Throw New InvalidOperationException($"lvw.Items({r}) is Nothing")
-                                                       If it.SubItems.Count <= 9 Then Throw New InvalidOperationException($"SubItems不足 idx={r} col={9}")
+                                                       If it.SubItems.Count <= LVW_SLOP Then Throw New InvalidOperationException($"SubItems不足 idx={r} col={LVW_SLOP}")
                                                        Dim item As frmMain.T_GPX_LISTITEM = TryCast(it.Tag, frmMain.T_GPX_LISTITEM)
                                                        If item Is Nothing Then Throw New InvalidOperationException($"lvw.Items({r}).Tag is Nothing")
                                                        ' The value is also stored in the row's Tag. A
@@ -238,7 +238,7 @@ Module GpxSlope
                                                        Else
                                                            sSlope = slopes(r).ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
                                                        End If
-                                                       SetSubItemTextIfChanged(it, 9, sSlope)
+                                                       SetSubItemTextIfChanged(it, LVW_SLOP, sSlope)
                                                        cnt2 += 1
                                                        PROGRESS_UPDATEEX(cnt2, totalCnt, prgText, 5, False, tgt, False, 100)
                                                    Next
@@ -473,7 +473,7 @@ Module GpxSlope
                 End If
 
                 ' セグメント内に高低差があれば、セグメントとする
-                If dist >= 100 AndAlso hasElevDiff Then
+                If dist >= SLOPE_GRADE_SEGMENT_MIN_DISTANCE_M AndAlso hasElevDiff Then
                     hasBreak = True
                     Exit While
                 End If
@@ -564,8 +564,8 @@ Module GpxSlope
         If lastDistanceM <= firstDistanceM Then Return slopes
 
         '座標間隔、ここでは100に限定
-        Dim chartSampleIntervalM As Double = 100
-        If chartSampleIntervalM <= 0 Then chartSampleIntervalM = 100
+        Dim chartSampleIntervalM As Double = SLOPE_CHART_SAMPLE_INTERVAL_M
+        If chartSampleIntervalM <= 0 Then chartSampleIntervalM = SLOPE_CHART_SAMPLE_INTERVAL_M
 
         Dim chartSampleCount As Integer = GetSlopeChartSampleCountEstimate(firstDistanceM, lastDistanceM,
                                                                           chartSampleIntervalM)
@@ -599,7 +599,7 @@ Module GpxSlope
         End If
 
         ' 平滑化処理
-        Dim smoothDistanceM As Double = 900
+        Dim smoothDistanceM As Double = SLOPE_CHART_GRADE_SMOOTH_WIDTH_M
         ' A 900 m width is 450 m each side, so with 100 m samples each average takes up to 9
         ' samples.
         sampleElevations = SmoothSlopeChartElevations(sampleDistances, sampleElevations,
