@@ -1094,7 +1094,7 @@ Partial Public Class frmStatsExt
     End Sub
 
     Private Sub InitializeDpi()
-        InitializeToolStripDpi(Me, 192)
+        InitializeToolStripDpi(Me, DESIGN_DPI_192)
         RegisterContextMenuStripDpi(Me, statsExtColumnContextMenu)
         RegisterContextMenuStripDpi(Me, statsExtRowContextMenu)
     End Sub
