@@ -62,10 +62,10 @@ Friend Module ElevationUpdater
                "F2", "F2")
 
         ' --- COLUMN PROJECTION (index 5 = Elevation) ---
-        If lvi.SubItems.Count > 5 Then
+        If lvi.SubItems.Count > LVW_ELEV Then
             ' Invariant culture keeps a dot separator, so 123.456 becomes "123.46". Rows with five
             ' or fewer subitems get only the model value.
-            lvi.SubItems(5).Text =
+            lvi.SubItems(LVW_ELEV).Text =
             value.ToString(fmt, System.Globalization.CultureInfo.InvariantCulture)
         End If
 
