@@ -106,9 +106,9 @@ Partial Public Class frmMain
 
             ' The map is redrawn only in mode 0 and only while it is showing.
             Select Case mapForm.MAP_MODE
-                Case 0
+                Case MAP_MODE_VIEW
                     If mapForm.IsShowing(False) Then
-                        MapAction(0, 0, True)
+                        MapAction(MAP_MODE_VIEW, 0, True)
                     End If
             End Select
 
@@ -122,7 +122,7 @@ Partial Public Class frmMain
             MasterRows.Clear()
             ViewRows.Clear()
             statsForm.BuildStats_ALL(lvwGpx)
-            mapForm.MapClearAll(mapForm.MAP_MODE = 0)
+            mapForm.MapClearAll(mapForm.MAP_MODE = MAP_MODE_VIEW)
         End If
     End Sub
 
@@ -227,7 +227,7 @@ Partial Public Class frmMain
     Private Sub ViewToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles mnuMapView.Click
         DebOut(String.Format("[BLK][MENU][MAP_VIEW][BLOCKED:{0}]", AppInputBlocker.IsBlocked()), CM.LVL_DEBUG)
         If MenuTable.AllowMenu(MENU_TABLE_MAIN, sender, LicenseManager.LICENSE_MODE) = True Then
-            MapAction(0, 0, True)
+            MapAction(MAP_MODE_VIEW, 0, True)
         End If
     End Sub
     Private Sub EditToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles mnuMapEdit.Click
@@ -243,7 +243,7 @@ Partial Public Class frmMain
                 Exit Sub
             End If
         End If
-        MapAction(1, 1, True)
+        MapAction(MAP_MODE_EDIT, 1, True)
     End Sub
 
     Private Sub NOS(cmd As String)
@@ -328,10 +328,10 @@ Partial Public Class frmMain
 
                     Case "ME"  ' /ME
                         If AllowMainMenu(mnuMapEdit) = False Then Continue For
-                        MapAction(1, 1, True)
+                        MapAction(MAP_MODE_EDIT, 1, True)
                     Case "MV"  ' /MV
                         If AllowMainMenu(mnuMapView) = False Then Continue For
-                        MapAction(0, 0, True)
+                        MapAction(MAP_MODE_VIEW, 0, True)
                     Case "MW"  ' /MW
                         If AllowMainMenu(mnuMapWalk) = False Then Continue For
                         goWalk()
@@ -479,7 +479,7 @@ Partial Public Class frmMain
 
         ' re-calc Map Data
         If MapForm IsNot Nothing AndAlso
-            MapForm.MAP_MODE = 0 AndAlso
+            MapForm.MAP_MODE = MAP_MODE_VIEW AndAlso
                 MapForm.isShow() Then ' Only Main mode
             MapForm.ShowGpxData(lvwGpx, True, Nothing, True)
             MapForm.UpdateGhostEx()

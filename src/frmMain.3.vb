@@ -349,7 +349,7 @@ Partial Public Class frmMain
         ' =============================================
         ' MAPのクリア.................................
         ' =============================================
-        Dim flgMarker As Boolean = (mapForm.MAP_MODE = 0)
+        Dim flgMarker As Boolean = (mapForm.MAP_MODE = MAP_MODE_VIEW)
         ' Markers are cleared only in map mode 0.
         mapForm.MapClearAll(flgMarker)
         mapForm.UpdateHeadingUpControl()
@@ -828,7 +828,7 @@ Partial Public Class frmMain
     End Sub
 
     Public Sub EditOne()
-        MapAction(2, 1, True)
+        MapAction(MAP_MODE_EDITONE, 1, True)
 
     End Sub
 
@@ -944,7 +944,7 @@ Partial Public Class frmMain
             '--------------------------------------------------
             ' MAP選択（GMAP時のみ）
             '--------------------------------------------------
-            If mapForm.MAP_MODE = 0 AndAlso
+            If mapForm.MAP_MODE = MAP_MODE_VIEW AndAlso
                isMapView() Then
 
                 Dim targetUid As String =
@@ -1091,7 +1091,7 @@ Partial Public Class frmMain
         Dim frameBearing As Single = 0.0F
         Dim directionEnabled As Boolean = False
 
-        If mapForm.MAP_MODE = 0 AndAlso
+        If mapForm.MAP_MODE = MAP_MODE_VIEW AndAlso
        Not GhostMapModule.HasGhost() AndAlso
        mapForm.chkMapViewHeadingUp.Checked AndAlso
        walkForm IsNot Nothing AndAlso
