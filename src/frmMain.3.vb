@@ -216,7 +216,7 @@ Partial Public Class frmMain
             ' ==========================================
             ' ファイル名をタイトルバーに表示............
             ' ==========================================
-            TITLEMSG.UpdateTitle(GpxMeta.Load.Meta_Name, 0, True)
+            TITLEMSG.UpdateTitle(GpxMeta.Load.Meta_Name, TitleManager.TITLE_UPDATE, True)
             walkForm.UpdateTitle("")
             ' ==========================================
             ' 地図表示の更新............................
@@ -313,7 +313,7 @@ Partial Public Class frmMain
         ' ==========================================
         ' タイトルバー文字列のクリア................
         ' ==========================================
-        TITLEMSG.UpdateTitle("", 0, False)
+        TITLEMSG.UpdateTitle("", TitleManager.TITLE_UPDATE, False)
         If prgText <> "" Then
 
             ProgressHub.PROGRESS_UPDATE(sp, prgText, False, "MAIN", False)
