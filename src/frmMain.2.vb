@@ -273,7 +273,7 @@ Partial Public Class frmMain
             ' string in lpData. Any other dwData goes on to the base handler.
             Dim cds As COPYDATASTRUCT = CType(Marshal.PtrToStructure(m.LParam, GetType(COPYDATASTRUCT)), COPYDATASTRUCT)
 
-            If cds.dwData.ToInt64() = 1 Then ' Type:GPX
+            If cds.dwData.ToInt64() = COPYDATA_GPX Then ' Type:GPX
                 Dim gpxFilePath As String = Marshal.PtrToStringUni(cds.lpData)
                 If String.IsNullOrWhiteSpace(gpxFilePath) = False Then
                     DebOut(String.Format("[IPC][GPX][RCV][{0}]", gpxFilePath), CM.LVL_DEBUG)
@@ -364,7 +364,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub frmMain_Shown(sender As Object, e As EventArgs) Handles Me.Shown
-        Globals.BOOT_MODE = 2 ' Booting
+        Globals.BOOT_MODE = Globals.BOOT_SHOW ' Booting
         DebOut(String.Format("[MAI][FRM][X:{0}][Y:{1}][W:{2}][H:{3}]", Left, Top, Width, Height), CM.LVL_DEBUG)
 
         DebOut(String.Format("[MAI][STP][{0}][{1}][{2}]", stp.Height, stpMsg.Height, stpBar.Height), CM.LVL_DEBUG)
@@ -382,7 +382,7 @@ Partial Public Class frmMain
         '[Lock] Unlock (Core Block4)
         AppInputBlocker.Unblock("MAIN")
         LapStopwatch.SW_END("BOOT")
-        Globals.BOOT_MODE = 3 ' Booted
+        Globals.BOOT_MODE = Globals.BOOT_RUN ' Booted
     End Sub
 
     Private Sub COPYToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles mnuEditCopy.Click
@@ -418,7 +418,7 @@ Partial Public Class frmMain
             Dim v As Integer
             ' Column 1 holds the row number. Rows that do not parse are skipped, and 0 is returned
             ' when none parse or the list is empty.
-            If Integer.TryParse(lvwItem.SubItems(1).Text, v) = True Then
+            If Integer.TryParse(lvwItem.SubItems(LVW_NO).Text, v) = True Then
                 Return v
             End If
         Next
@@ -428,7 +428,7 @@ Partial Public Class frmMain
         ' Scans from the end for the last row number that parses.
         For i As Integer = lv.Items.Count - 1 To 0 Step -1
             Dim v As Integer
-            If Integer.TryParse(lv.Items(i).SubItems(1).Text, v) = True Then
+            If Integer.TryParse(lv.Items(i).SubItems(LVW_NO).Text, v) = True Then
                 Return v
             End If
         Next
@@ -572,13 +572,13 @@ Partial Public Class frmMain
         If lvw IsNot Nothing Then
             ' Column 0 is always 40 wide whatever the INI holds. Sensor columns are never read
             ' from the INI: they are 80 in the main list and 0 (hidden) in any other list.
-            lvw.Columns(0).Width = 40
-            lvw.Columns(0).TextAlign = HorizontalAlignment.Left
+            lvw.Columns(LVW_CHK).Width = LVW_COL_WIDTH_PHOTOLINK
+            lvw.Columns(LVW_CHK).TextAlign = HorizontalAlignment.Left
 
             For i As Integer = 1 To lvw.Columns.Count - 1
                 If IsSensorListView(lvw) AndAlso IsSensorColumn(i) Then
                     If lvw Is Me.lvwGpx Then
-                        lvw.Columns(i).Width = 80
+                        lvw.Columns(i).Width = LVW_COL_WIDTH_SENSOR
                     Else
                         lvw.Columns(i).Width = 0
                     End If
@@ -661,8 +661,8 @@ Partial Public Class frmMain
         Dim sName As String = "SLOPE"
         ' Gap and distance are stored in the INI in km and kept in memory in m. Example: 0.1
         ' becomes 100.
-        prmSlope.idx = ini.ReadValueInt(sName, "index", 1)
-        prmSlope.win_siz = ini.ReadValueInt(sName, "win_siz", 5)
+        prmSlope.idx = ini.ReadValueInt(sName, "index", SLOPE_MODE_RAW)
+        prmSlope.win_siz = ini.ReadValueInt(sName, "win_siz", SLOPE_SMOOTH_WINDOW)
         prmSlope.gap = ini.ReadValueSingle(sName, "gap", 0.1F)
         prmSlope.distance = ini.ReadValueSingle(sName, "distance", 0.1F)
         ' dist    x1000(m)
@@ -787,7 +787,7 @@ Partial Public Class frmMain
         If lvw.SelectedItems.Count = 0 Then Return -1
 
         Dim v As Integer
-        If Integer.TryParse(lvw.SelectedItems(0).SubItems(1).Text, v) = True Then
+        If Integer.TryParse(lvw.SelectedItems(0).SubItems(LVW_NO).Text, v) = True Then
             Return v
         End If
         Return -1
