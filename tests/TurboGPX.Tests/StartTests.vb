@@ -56,7 +56,7 @@ Public Class StartTests
                               End Sub)
                     Assert.Equal("OpenTopoMap", f.mapForm.GMC.MapProvider.Name)
                     f.SetBounds(30, 40, 700, 500)
-                    f.prmSlope.idx = 3 : f.prmSlope.win_siz = 7 : f.prmSlope.gap = 250
+                    f.prmSlope.idx = Globals.SLOPE_MODE_DISTANCE : f.prmSlope.win_siz = 7 : f.prmSlope.gap = 250
                     Globals.myTimeZone = TimeZoneInfo.FindSystemTimeZoneById("UTC")
                     ' Application.Exit-style close: no question, settings saved.
                     Run(f, "frmMain_FormClosing", f, New FormClosingEventArgs(CloseReason.ApplicationExitCall, False))
@@ -66,7 +66,7 @@ Public Class StartTests
                     Dim g = ShowMain()
                     Try
                         Assert.Equal(New Rectangle(30, 40, 700, 500), g.Bounds)
-                        Assert.Equal(3, g.prmSlope.idx)
+                        Assert.Equal(Globals.SLOPE_MODE_DISTANCE, g.prmSlope.idx)
                         Assert.Equal(7, g.prmSlope.win_siz)
                         Assert.Equal(250.0, CDbl(g.prmSlope.gap), 3)
                         Assert.Equal("UTC", Globals.myTimeZone.Id)
