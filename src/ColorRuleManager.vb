@@ -142,9 +142,7 @@ Public Module ColorRuleManager
 
             ' Property names match without regard to case. A missing property keeps its default:
             ' FallbackIndex 0 and Bins Nothing.
-            Dim rule As ColorRule = JsonSerializer.Deserialize(Of ColorRule)(jsonText, options)
-
-            Return rule
+            Return JsonSerializer.Deserialize(Of ColorRule)(jsonText, options)
 
         Catch
             Return Nothing

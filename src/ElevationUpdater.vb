@@ -171,12 +171,7 @@ Friend Module ElevationUpdater
         Try
             ' ATTENZIONE:
             ' se questa chiamata è remota NON può essere sincrona
-            Dim elevMeters As Double =
-                Await ElevationService.GetElevationMetersAsync(
-                    lat, lng, provider, ct
-                )
-
-            Return elevMeters
+            Return Await ElevationService.GetElevationMetersAsync(lat, lng, provider, ct)
 
         Catch
             Return Nothing

@@ -27,8 +27,8 @@ Public Class TitleManager
         Dim Info As String = ""
         Dim Main As String = ""
         Dim sLic As String = ""
-        If CStr(titleMsg.LicenseTitle) <> "" Then sLic = " " & CStr(titleMsg.LicenseTitle)
-        App0 = CStr(titleMsg.AppTitle) & sLic
+        If titleMsg.LicenseTitle <> "" Then sLic = " " & titleMsg.LicenseTitle
+        App0 = titleMsg.AppTitle & sLic
         Select Case mode
             Case TITLE_UPDATE
                 Main0 = msg

@@ -226,7 +226,7 @@ Partial Public Class frmStatsExt
             If startUTC <> Nothing AndAlso endUTC <> Nothing Then
                 timeSpanRange = endUTC - startUTC
             End If
-            PROGRESS_UPDATEEX(CInt(45), 100, statsTitle, 5, False, "", False, 100)
+            PROGRESS_UPDATEEX(45, 100, statsTitle, 5, False, "", False, 100)
         Else
             ' For scattered indices only pairs that are neighbours in the track list contribute,
             ' so gaps add neither distance nor time. For example {4,5,7,8} sums the pairs 4→5 and
