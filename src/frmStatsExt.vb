@@ -150,23 +150,23 @@ Partial Public Class frmStatsExt
         End If
 
         ' Filter invalid indices and sort
-        Dim sortedList As New List(Of Integer)(idxs.Length)
+        Dim validIdxList As New List(Of Integer)(idxs.Length)
         ' Indices outside the track list are dropped first, so every index used below is a valid
         ' item position.
         For i As Integer = 0 To idxs.Length - 1
             Dim idx As Integer = idxs(i)
             If idx >= 0 AndAlso idx < itemCount Then
-                sortedList.Add(idx)
+                validIdxList.Add(idx)
             End If
             ' Progress bands: filtering and deduplication 0–5, reading items 5–25, distance 25–45,
             ' values 45–70, gain and loss 70–95.
             PROGRESS_UPDATEEX(CInt(0 + 5 * ((i + 1) / idxs.Length)), 100, statsTitle, 5, False, statsHint, False, 100)
         Next
-        If sortedList.Count < 2 Then
+        If validIdxList.Count < 2 Then
             PROGRESS_END(statsTitle, False, statsHint, False)
             Return result
         End If
-        Dim i0() As Integer = sortedList.ToArray()
+        Dim i0() As Integer = validIdxList.ToArray()
         Array.Sort(i0)
 
         'Deduplicate
