@@ -629,10 +629,10 @@ Module GpxSlope
         If sampleIntervalM <= 0 Then Return 1
         If lastDistanceM <= firstDistanceM Then Return 1
 
-        Dim streamCount As Double = Math.Floor((lastDistanceM - firstDistanceM) / sampleIntervalM) + 1
-        If streamCount < 1 Then Return 1
-        If streamCount > Integer.MaxValue Then Return Integer.MaxValue
-        Return CInt(streamCount)
+        Dim sampleCount As Double = Math.Floor((lastDistanceM - firstDistanceM) / sampleIntervalM) + 1
+        If sampleCount < 1 Then Return 1
+        If sampleCount > Integer.MaxValue Then Return Integer.MaxValue
+        Return CInt(sampleCount)
 
     End Function
 
