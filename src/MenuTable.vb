@@ -152,7 +152,7 @@ Friend Module MenuTable
             '   - Null TargetText means it is not a text-application timing
             '   - However, for non-text application targets, Visible/Enabled should be applied each time
             Dim hitAnyCtx As Boolean = False
-            Dim hitMenuCount As Integer = 0
+            Dim ctxHitCount As Integer = 0
             Dim ctxNames As String = ""
             
             ' hitAnyCtx also counts a MenuStrip hit, so the throw below means the name was found
@@ -182,7 +182,7 @@ Friend Module MenuTable
                 Dim cmsItem As ToolStripItem = FindItemByName(ctx.Items, row.name)
                 If cmsItem IsNot Nothing Then
                     hitAnyCtx = True
-                    hitMenuCount = hitMenuCount + 1
+                    ctxHitCount = ctxHitCount + 1
                     cmsItem.Visible = useFlag
                     cmsItem.DisplayStyle = ToolStripItemDisplayStyle.Text
                     cmsItem.ImageScaling = ToolStripItemImageScaling.None
@@ -202,7 +202,7 @@ Friend Module MenuTable
                     " [text=" & row.text & "]" &
                     " [lvl=" & row.lvl.ToString() & "]" &
                     " [menuHit=" & hitMenu.ToString() & "]" &
-                    " [ctxHitCount=" & hitMenuCount.ToString() & "]" &
+                    " [ctxHitCount=" & ctxHitCount.ToString() & "]" &
                     " [ctxCount=" & ctxList.Count.ToString() & "]" &
                     " [ctxNames=" & ctxNames & "]" &
                     " [tableCount=" & table.Count.ToString() & "]" &
