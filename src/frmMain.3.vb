@@ -950,8 +950,6 @@ Partial Public Class frmMain
                 Dim targetUid As String =
                     mapForm.GetUidByIndex(index)
 
-                Dim FROM_MARK As String = "cursor"
-
                 Dim oldHold As Boolean = mapForm.GMC.HoldInvalidation
                 ' Invalidation is held only while the map follows the cursor and no ghost is
                 ' shown. It is released only if this call set it, so an outer holder keeps its
@@ -990,7 +988,7 @@ Partial Public Class frmMain
                                             True,
                                             directionBmp,
                                             Nothing,
-                                            FROM_MARK,
+                                            MapMarkerManager.MARKER_ID_CURSOR,
                                             targetUid,
                                             Double.NaN,
                                             Double.NaN)
