@@ -760,10 +760,10 @@ Partial Public Class frmMain
         If lvwGpx.SelectedIndices.Count <> 1 Then Exit Sub
 
         ' Shift / Ctrl / Alt の少なくとも一つが押されていたら大量選択とみなす
-        Dim now As Keys = Control.ModifierKeys
+        Dim modifiers As Keys = Control.ModifierKeys
         ' Any of Shift, Ctrl or Alt held marks a bulk selection, which is not followed while the
         ' list has focus.
-        Dim largeSelection As Boolean = (now And (Keys.Shift Or Keys.Control Or Keys.Alt)) <> 0
+        Dim largeSelection As Boolean = (modifiers And (Keys.Shift Or Keys.Control Or Keys.Alt)) <> 0
 
         ' LVWにフォーカスがある時の大量選択は追随しない
         If lvwGpx.Focused AndAlso largeSelection Then Exit Sub
