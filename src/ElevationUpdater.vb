@@ -104,12 +104,12 @@ Friend Module ElevationUpdater
         ' --- EnsureTagsExternalCRS ---
         EnsureTagsFromLvw(lvw)
 
-        Dim steps$ = "Getting Elevation Data"
+        Dim prgText$ = "Getting Elevation Data"
 
         Dim doneStep% = 0
         Dim totStep% = lvw.Items.Count
 
-        ProgressHub.PROGRESS_BEGIN(steps, False, "MAP", False)
+        ProgressHub.PROGRESS_BEGIN(prgText, False, "MAP", False)
 
         For ndx = 0 To totStep - 1
 
@@ -128,7 +128,7 @@ Friend Module ElevationUpdater
             ProgressHub.PROGRESS_UPDATEEX(
             doneStep,
             totStep,
-            $"{steps} ({doneStep}/{totStep})",
+            $"{prgText} ({doneStep}/{totStep})",
             1, False, "MAP", False, 100)
 
             Application.DoEvents()
@@ -136,7 +136,7 @@ Friend Module ElevationUpdater
         Next
 
         ' Also reached after cancellation, since Exit For only leaves the loop.
-        ProgressHub.PROGRESS_END(steps, False, "MAP", False)
+        ProgressHub.PROGRESS_END(prgText, False, "MAP", False)
 
     End Function
 

@@ -24,8 +24,8 @@ Public Module PhotoPreviewPrefetchModule
         Dim stopAfter As Integer = lastIdx + 1
         If stopAfter <= 0 Then Exit Sub
 
-        Const tid As String = "Preloading Photo Cache"
-        ProgressHub.PROGRESS_BEGIN(tid, False, "MAIN", False)
+        Const prgText As String = "Preloading Photo Cache"
+        ProgressHub.PROGRESS_BEGIN(prgText, False, "MAIN", False)
 
         For i As Integer = 0 To lastIdx
             Dim p As T_PHOTO_META = photos(i)
@@ -36,7 +36,7 @@ Public Module PhotoPreviewPrefetchModule
 
             If String.IsNullOrEmpty(path) OrElse Not IO.File.Exists(path) Then
                 ' Skipped files still advance the bar so it reaches 100.
-                ProgressHub.PROGRESS_UPDATE(pct, tid, False, "MAIN", False)
+                ProgressHub.PROGRESS_UPDATE(pct, prgText, False, "MAIN", False)
                 ' Queued window messages run here, so other UI events can fire mid-loop.
                 Application.DoEvents()
                 Continue For
@@ -49,11 +49,11 @@ Public Module PhotoPreviewPrefetchModule
                 bmp.Dispose()
             End If
 
-            ProgressHub.PROGRESS_UPDATE(pct, tid, False, "MAIN", False)
+            ProgressHub.PROGRESS_UPDATE(pct, prgText, False, "MAIN", False)
             Application.DoEvents()
         Next
 
-        ProgressHub.PROGRESS_END(tid, False, "MAIN", False)
+        ProgressHub.PROGRESS_END(prgText, False, "MAIN", False)
 
     End Sub
 
