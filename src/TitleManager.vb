@@ -20,7 +20,7 @@ Public Class TitleManager
     ''' UPDATE replaces main and clears info. KEEP clears info. ADD stores msg as info. MPOSINFO
     ''' shows msg before main but does not store it. Any other mode keeps both.
     ''' </summary>
-    Public Sub UpdateTitle(msg As String, mode As Integer, Optional Kflg As Boolean = True)
+    Public Sub UpdateTitle(msg As String, mode As Integer, Optional wrapInBrackets As Boolean = True)
         Dim App0 As String = ""
         Dim Main0 As String = ""
         Dim Info0 As String = ""
@@ -53,11 +53,11 @@ Public Class TitleManager
         End Select
         titleMsg.main = Main0
         titleMsg.info = Info0
-        ' With main "x" and info " y", Kflg gives "<x y>". So the title becomes "App L <x y>" when
+        ' With main "x" and info " y", wrapInBrackets gives "<x y>". So the title becomes "App L <x y>" when
         ' AppTitle is "App" and LicenseTitle is "L".
         Main = Main0 & Info0
         If Main <> "" Then
-            If (Kflg) Then
+            If (wrapInBrackets) Then
                 Main = "<" & Main & ">"
             End If
         End If
