@@ -447,7 +447,7 @@ Partial Public Class frmMain
     ''' </summary>
     Public Sub JumpToRowWithInput(lv As ListView)
 
-        ' The input range is 1 to Items.Count, so JumpJump always receives a valid 1-based row
+        ' The input range is 1 to Items.Count, so JumpToRowNumber always receives a valid 1-based row
         ' number.
         If lv Is Nothing OrElse lv.Items.Count = 0 Then
 
@@ -469,7 +469,7 @@ Partial Public Class frmMain
 
         If _input.IsOk Then
 
-            JumpJump(lv, _input.Value, True)
+            JumpToRowNumber(lv, _input.Value, True)
         Else
             Return  ' キャンセルされたら処理終了
 
@@ -544,7 +544,7 @@ Partial Public Class frmMain
         End If
 
         ' 行ジャンプ
-        JumpJump(lv, index + 1, True)
+        JumpToRowNumber(lv, index + 1, True)
 
 
     End Sub
@@ -613,7 +613,7 @@ Partial Public Class frmMain
 
         End If
 
-        JumpJump(lv, index + 1, True)
+        JumpToRowNumber(lv, index + 1, True)
 
     End Sub
 
@@ -697,7 +697,7 @@ Partial Public Class frmMain
     ''' <summary>
     ''' 行番号でジャンプ
     ''' </summary>
-    Public Sub JumpJump(
+    Public Sub JumpToRowNumber(
         lvw As ListView,
         no As Integer,
         Optional flgShow As Boolean = True)

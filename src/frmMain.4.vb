@@ -531,7 +531,7 @@ Partial Public Class frmMain
         Else
             idx = GpxSearch.FindMinIndex(lvwGpx, _clickedColumnIndex, 0, GpxSearch.SCH_DIR_FWD)
         End If
-        If idx >= 0 Then JumpJump(lvwGpx, idx + 1)
+        If idx >= 0 Then JumpToRowNumber(lvwGpx, idx + 1)
     End Sub
 
     Private Sub tsmSelectClear_Click(sender As Object, e As EventArgs) Handles tsmSelectClear.Click
