@@ -254,7 +254,7 @@ Public Class frmWalk
 
     ''' <summary>
     ''' Clamps the start index into the list, records it as the walk start for UpdateWalkStats and
-    ''' shows the first point at once. Without Street View the loop in MapMax drives playback. With
+    ''' shows the first point at once. Without Street View the loop in MapOnlyPlaybackLoop drives playback. With
     ''' Street View the timed wait drives it, and an interval of 0 leaves stepping to ManualTick.
     ''' </summary>
     Private Sub StartPlaybackCore(startIdx As Integer)
@@ -283,7 +283,7 @@ Public Class frmWalk
 
             If Not UseStreetView Then
                 CM.DebOut("[WLK][STV]][MAP]ONLY", CM.LVL_DEBUG)
-                MapMax(Me.PlaybackIntervalMs)                                      'マップスクロール
+                MapOnlyPlaybackLoop(Me.PlaybackIntervalMs)                                      'マップスクロール
                 Exit Sub
             End If
 
@@ -587,20 +587,20 @@ Public Class frmWalk
         Try
             If Me.SourceListView Is Nothing Then Exit Sub
             Dim safeIdx As Integer = Math.Max(0, Math.Min(currentIdx, Me.SourceListView.Items.Count - 1))
-            Dim safESt As Integer = Math.Max(0, Math.Min(walkStartIdx, safeIdx))
+            Dim safeStartIdx As Integer = Math.Max(0, Math.Min(walkStartIdx, safeIdx))
             Dim view = MainForm.statsForm
 
-            CM.DebOut($"[WLK][STS][WLK][START:{safESt}][END:{safeIdx}][SHOW:{view.isShow()}]", CM.LVL_DEBUG)
+            CM.DebOut($"[WLK][STS][WLK][START:{safeStartIdx}][END:{safeIdx}][SHOW:{view.isShow()}]", CM.LVL_DEBUG)
 
             If (view IsNot Nothing AndAlso view.isShow() AndAlso Not view.IsDisposed AndAlso view.IsHandleCreated) OrElse flg = True Then
                 If view.InvokeRequired Then
                     ' Called off the stats form's thread, BeginInvoke queues the rebuild without
                     ' waiting for it.
-                    view.BeginInvoke(Sub() view.BuildStats_Walk(Me.SourceListView, safESt, safeIdx, flg))
+                    view.BeginInvoke(Sub() view.BuildStats_Walk(Me.SourceListView, safeStartIdx, safeIdx, flg))
                 Else
-                    view.BuildStats_Walk(Me.SourceListView, safESt, safeIdx, flg)
+                    view.BuildStats_Walk(Me.SourceListView, safeStartIdx, safeIdx, flg)
                 End If
-                strTitle = $"Start:{(safESt + 1).ToString} Now.{(safeIdx + 1).ToString}"
+                strTitle = $"Start:{(safeStartIdx + 1).ToString} Now.{(safeIdx + 1).ToString}"
             End If
 
         Catch
@@ -998,13 +998,13 @@ Public Class frmWalk
         If totalMs < 1 Then totalMs = 1
 
 
-        Dim steps As Integer = WALK_WAIT_PROGRESS_INTERVAL
-        Dim total As Integer = totalMs \ steps
+        Dim stepMs As Integer = WALK_WAIT_PROGRESS_INTERVAL
+        Dim total As Integer = totalMs \ stepMs
         Dim pgsTXT As String = "Pausing before next Street View action..."
 
         ProgressHub.PROGRESS_BEGIN(pgsTXT, False, "MAIN", False)
         For step_ As Integer = 0 To total - 1
-            Thread.Sleep(steps)  ' ステップ待機
+            Thread.Sleep(stepMs)  ' ステップ待機
             ProgressHub.PROGRESS_UPDATEEX(step_ + 1, total, pgsTXT, 1, False, "MAIN", False, 100)
         Next
         ProgressHub.PROGRESS_END(pgsTXT, False, "MAIN", False)
@@ -1490,7 +1490,7 @@ tv As Integer)
     ''' so only one loop runs. Cancelling during Task.Delay throws TaskCanceledException, which ends
     ''' the loop quietly.
     ''' </summary>
-    Public Async Sub MapMax(ByVal timMS As Integer)
+    Public Async Sub MapOnlyPlaybackLoop(ByVal timMS As Integer)
         ' 前のタイマーを停止
         cts?.Cancel()
         cts = New CancellationTokenSource()
@@ -1537,8 +1537,8 @@ tv As Integer)
         Dim waitMs As Integer = Me.ConsumePhotoDelay()
         If waitMs <= 0 Then Exit Function
 
-        Dim steps As Integer = WALK_WAIT_PROGRESS_INTERVAL
-        Dim total As Integer = (waitMs + steps - 1) \ steps
+        Dim stepMs As Integer = WALK_WAIT_PROGRESS_INTERVAL
+        Dim total As Integer = (waitMs + stepMs - 1) \ stepMs
         Dim pgsTXT As String = "Photo Delay"
         If flgWait = True Then WalkWait(True)
         Call ProgressHub.PROGRESS_BEGIN(pgsTXT, False, "MAP", False)
@@ -1546,7 +1546,7 @@ tv As Integer)
         Dim rest As Integer = waitMs
         For step_ As Integer = 1 To total
             If token.IsCancellationRequested Then Exit For
-            Dim sliceMs As Integer = Math.Min(steps, rest)
+            Dim sliceMs As Integer = Math.Min(stepMs, rest)
             rest -= sliceMs
             Await Task.Delay(sliceMs)
             Call ProgressHub.PROGRESS_UPDATEEX(step_, total, pgsTXT, 5, False, "MAP", False, 100)
