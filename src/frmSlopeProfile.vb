@@ -114,12 +114,12 @@ Public Class frmSlopeProfile
     'Holds the fonts created for the chart by this form.
     Private _chartFonts As New List(Of Font)
 
-    Private Sub frmSegmentProfile_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmSlopeProfile_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         'フォームの初期化。
         InitSegmentProfileChart()
     End Sub
 
-    Private Sub frmSegmentProfile_Resize(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Resize
+    Private Sub frmSlopeProfile_Resize(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Resize
         '図内枠を描画し直す。
         ApplySegmentProfileChartLayout()
     End Sub
@@ -915,22 +915,22 @@ Public Class frmSlopeProfile
         If displayPoints.Count < 2 Then Exit Sub
 
         'Create elevation series.
-        Dim sEnv As New Series(SERIES_ELEVATION)
+        Dim elevationSeries As New Series(SERIES_ELEVATION)
 
         '--------------------------------------------------------------------------------
         'Setting the line chart.
         '--------------------------------------------------------------------------------
 
         'Configure the chart area.
-        sEnv.ChartArea = CHART_AREA_SEGMENT
+        elevationSeries.ChartArea = CHART_AREA_SEGMENT
 
         'Configure as a line chart.
-        sEnv.ChartType = SeriesChartType.Line
-        sEnv.BorderWidth = 3
-        sEnv.Color = Color.SteelBlue
+        elevationSeries.ChartType = SeriesChartType.Line
+        elevationSeries.BorderWidth = 3
+        elevationSeries.Color = Color.SteelBlue
 
         '凡例には表示しない。
-        sEnv.IsVisibleInLegend = False
+        elevationSeries.IsVisibleInLegend = False
 
         '--------------------------------------------------------------------------------
         'エレベーションの折れ線をプロットする。
@@ -943,7 +943,7 @@ Public Class frmSlopeProfile
             Dim x As Double = (displayPoint.DistanceM - _displayFirstDistanceM) / 1000
 
             '指定座標点にデータを追加する。
-            sEnv.Points.AddXY(x, displayPoint.ElevationM)
+            elevationSeries.Points.AddXY(x, displayPoint.ElevationM)
 
         Next displayPoint
 
@@ -952,7 +952,7 @@ Public Class frmSlopeProfile
         '--------------------------------------------------------------------------------
 
         'Add the configured series to the chart.
-        ChtSegmentProfile.Series.Add(sEnv)
+        ChtSegmentProfile.Series.Add(elevationSeries)
 
     End Sub
 
@@ -1266,24 +1266,24 @@ Public Class frmSlopeProfile
         gradeArea.AxisY.Minimum = 0
         gradeArea.AxisY.Maximum = 1
 
-        Dim gradeBand As New Series(SERIES_GRADE_LABEL)
-        gradeBand.ChartArea = CHART_AREA_GRADE
+        Dim gradeLabelSeries As New Series(SERIES_GRADE_LABEL)
+        gradeLabelSeries.ChartArea = CHART_AREA_GRADE
         ' The series is a Point series with no marker and a transparent colour, so only the labels
         ' at each band centre show. Y is fixed at 0 inside the 0-1 axis.
-        gradeBand.ChartType = SeriesChartType.Point
-        gradeBand.MarkerStyle = MarkerStyle.None
-        gradeBand.Color = Color.Transparent
-        gradeBand.IsVisibleInLegend = False
-        gradeBand.LabelForeColor = Color.Black
+        gradeLabelSeries.ChartType = SeriesChartType.Point
+        gradeLabelSeries.MarkerStyle = MarkerStyle.None
+        gradeLabelSeries.Color = Color.Transparent
+        gradeLabelSeries.IsVisibleInLegend = False
+        gradeLabelSeries.LabelForeColor = Color.Black
         ' The font is copied from the grade area's axis label font, which
         ' ApplySlopeProfileChartDpi has already scaled. Later DPI changes find this series by
         ' SERIES_GRADE_LABEL.
-        gradeBand.Font = New Font(gradeArea.AxisX.LabelStyle.Font.FontFamily,
+        gradeLabelSeries.Font = New Font(gradeArea.AxisX.LabelStyle.Font.FontFamily,
                               gradeArea.AxisX.LabelStyle.Font.Size,
                               FontStyle.Regular)
-        _chartFonts.Add(gradeBand.Font)
+        _chartFonts.Add(gradeLabelSeries.Font)
         ' Smart labels are off so labels are not moved away from their band centres.
-        gradeBand.SmartLabelStyle.Enabled = False
+        gradeLabelSeries.SmartLabelStyle.Enabled = False
 
         For Each band As T_GRADE_BAND_SEGMENT In _gradeBandSegments
 
@@ -1305,38 +1305,38 @@ Public Class frmSlopeProfile
 
             bandPoint.LabelForeColor = Color.Black
 
-            gradeBand.Points.Add(bandPoint)
+            gradeLabelSeries.Points.Add(bandPoint)
 
         Next band
 
-        ChtSegmentProfile.Series.Add(gradeBand)
+        ChtSegmentProfile.Series.Add(gradeLabelSeries)
 
     End Sub
 
 
     'Create color-grade table.
     Private Shared Function CreateGradeBandRules() As T_GRADE_BAND_RULE()
-        ' Each category value is an exclusive upper bound, and the Double.MaxValue entry catches
+        ' Each maxGradePercent value is an exclusive upper bound, and the Double.MaxValue entry catches
         ' every finite grade left over. The order of entries decides the colour lookup.
         Return New T_GRADE_BAND_RULE() {
-            CreateGradeBandRule(category:=0.0, col:=Color.FromArgb(242, 242, 255), label:=Color.Black),
-            CreateGradeBandRule(category:=2.5, col:=Color.FromArgb(160, 210, 255), label:=Color.Black),
-            CreateGradeBandRule(category:=5.0, col:=Color.FromArgb(33, 140, 255), label:=Color.Black),
-            CreateGradeBandRule(category:=10.0, col:=Color.FromArgb(250, 230, 150), label:=Color.Black),
-            CreateGradeBandRule(category:=15.0, col:=Color.FromArgb(250, 245, 0), label:=Color.Black),
-            CreateGradeBandRule(category:=20.0, col:=Color.FromArgb(255, 170, 0), label:=Color.White),
-            CreateGradeBandRule(category:=25.0, col:=Color.FromArgb(255, 40, 0), label:=Color.White),
-            CreateGradeBandRule(category:=30.0, col:=Color.FromArgb(170, 0, 170), label:=Color.White),
-            CreateGradeBandRule(category:=Double.MaxValue, col:=Color.FromArgb(12, 0, 12), label:=Color.White)
+            CreateGradeBandRule(maxGradePercent:=0.0, col:=Color.FromArgb(242, 242, 255), label:=Color.Black),
+            CreateGradeBandRule(maxGradePercent:=2.5, col:=Color.FromArgb(160, 210, 255), label:=Color.Black),
+            CreateGradeBandRule(maxGradePercent:=5.0, col:=Color.FromArgb(33, 140, 255), label:=Color.Black),
+            CreateGradeBandRule(maxGradePercent:=10.0, col:=Color.FromArgb(250, 230, 150), label:=Color.Black),
+            CreateGradeBandRule(maxGradePercent:=15.0, col:=Color.FromArgb(250, 245, 0), label:=Color.Black),
+            CreateGradeBandRule(maxGradePercent:=20.0, col:=Color.FromArgb(255, 170, 0), label:=Color.White),
+            CreateGradeBandRule(maxGradePercent:=25.0, col:=Color.FromArgb(255, 40, 0), label:=Color.White),
+            CreateGradeBandRule(maxGradePercent:=30.0, col:=Color.FromArgb(170, 0, 170), label:=Color.White),
+            CreateGradeBandRule(maxGradePercent:=Double.MaxValue, col:=Color.FromArgb(12, 0, 12), label:=Color.White)
         }
     End Function
 
     '勾配帯の規則を生成する。
-    Private Shared Function CreateGradeBandRule(ByVal category As Double, ByVal col As Color, ByVal label As Color) As T_GRADE_BAND_RULE
+    Private Shared Function CreateGradeBandRule(ByVal maxGradePercent As Double, ByVal col As Color, ByVal label As Color) As T_GRADE_BAND_RULE
 
         Dim rule As T_GRADE_BAND_RULE = New T_GRADE_BAND_RULE()
 
-        rule.MaxGradePercent = category
+        rule.MaxGradePercent = maxGradePercent
         rule.BandColor = col
         rule.LabelColor = label
 
