@@ -569,7 +569,7 @@ Module CM
     Public Sub CopySelectedListViewItems(ByVal dst As ListView, ByVal src As ListView, maxCount As Integer)
         Dim total As Integer
         Dim cnt As Integer
-        Dim nickName As String
+        Dim progressTitle As String
 
         ' When nothing is selected, dst keeps its old rows and no progress display is shown.
         If src Is Nothing OrElse src.SelectedItems.Count = 0 Then
@@ -578,8 +578,8 @@ Module CM
 
         total = src.SelectedItems.Count
         cnt = 0
-        nickName = "Copying Data"
-        ProgressHub.PROGRESS_BEGIN(nickName, False, "MAP", False)
+        progressTitle = "Copying Data"
+        ProgressHub.PROGRESS_BEGIN(progressTitle, False, "MAP", False)
 
         dst.BeginUpdate()
         Try
@@ -607,12 +607,12 @@ Module CM
                 dst.Items.Add(newItem)
 
                 cnt += 1
-                ProgressHub.PROGRESS_UPDATEEX(cnt, total, nickName, 5, False, "MAP", False, 100)
+                ProgressHub.PROGRESS_UPDATEEX(cnt, total, progressTitle, 5, False, "MAP", False, 100)
 
             Next
         Finally
             dst.EndUpdate()
-            ProgressHub.PROGRESS_END(nickName, False, "MAP", False)
+            ProgressHub.PROGRESS_END(progressTitle, False, "MAP", False)
 
         End Try
     End Sub

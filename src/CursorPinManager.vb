@@ -12,8 +12,8 @@ Public Class CursorPinManager
                                markerType As GMap.NET.WindowsForms.Markers.GMarkerGoogleType,
                                cursorOverlay As GMapOverlay)
         ' Does not clear the overlay; every call adds one more marker.
-        Dim car As Integer = _getCount.Invoke()
-        If index < 0 OrElse index >= car Then Return
+        Dim count As Integer = _getCount.Invoke()
+        If index < 0 OrElse index >= count Then Return
         If cursorOverlay Is Nothing Then Return
 
         Dim ll = _getLatLon.Invoke(index)

@@ -206,14 +206,14 @@ Public Module GeoJsonImporter
             ' The limit is held in kilobytes and can only be lowered: a MaxFileKB of zero or less,
             ' or one above 4096, falls back to 4096. For example, 100 gives a cap of 102400 bytes,
             ' while 8192 still gives 4096 KB.
-            Dim maxBytes As Long = DEFAULT_MAX_FILE_KB
-            If MaxFileKB > 0 AndAlso MaxFileKB < maxBytes Then maxBytes = MaxFileKB
+            Dim maxKb As Long = DEFAULT_MAX_FILE_KB
+            If MaxFileKB > 0 AndAlso MaxFileKB < maxKb Then maxKb = MaxFileKB
 
             Dim fi As New FileInfo(geoJsonPath)
             ' The size is checked before reading, so an oversized file is never loaded into
             ' memory. Zero-length files are rejected here too.
-            If fi.Length <= 0 OrElse fi.Length > maxBytes * 1024 Then
-                errorMessage = $"GeoJSON file is empty or too large.{vbCrLf}Max: {maxBytes} KB"
+            If fi.Length <= 0 OrElse fi.Length > maxKb * 1024 Then
+                errorMessage = $"GeoJSON file is empty or too large.{vbCrLf}Max: {maxKb} KB"
                 Return False
             End If
 
