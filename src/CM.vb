@@ -361,9 +361,8 @@ Module CM
     Public Function GetAppName() As String
         ' A host without an entry assembly (a test runner) falls back to this program's own file.
         Dim exePath As String = If(System.Reflection.Assembly.GetEntryAssembly(), System.Reflection.Assembly.GetExecutingAssembly()).Location
-        Dim appName As String = Path.GetFileNameWithoutExtension(exePath)
 
-        Return appName
+        Return Path.GetFileNameWithoutExtension(exePath)
     End Function
 
 
@@ -895,7 +894,6 @@ Module CM
         Dim l As DateTime
         Dim l2 As DateTime
         Dim u As DateTime
-        Dim u2 As DateTime
 
         l = ParseLocalTimeCore(tText)
 
@@ -932,8 +930,7 @@ Module CM
 
         ' A local time that falls in a spring-forward gap of tz2 makes ConvertTimeToUtc throw
         ' ArgumentException.
-        u2 = TimeZoneInfo.ConvertTimeToUtc(l, tz2)
-        Return u2
+        Return TimeZoneInfo.ConvertTimeToUtc(l, tz2)
     End Function
 
     Public Function ParseLocalTimeText(tText As String) As DateTime

@@ -78,7 +78,7 @@ Public Module GpxSearch
     ''' </summary>
     Public Function MakeCondition(fieldId As Integer, mode As Integer, target As Double, tol As Double, Optional excludeZero As Boolean = False, Optional zeroEps As Double = 0) As SearchCondition
 
-        Dim condition As New SearchCondition With {
+        Return New SearchCondition With {
             .fieldId = fieldId,
             .mode = mode,
             .target = target,
@@ -86,7 +86,6 @@ Public Module GpxSearch
             .excludeZero = excludeZero,
             .zeroEps = If(zeroEps > 0, zeroEps, DEF_ZERO_EPS)
         }
-        Return condition
 
     End Function
 

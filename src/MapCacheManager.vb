@@ -106,8 +106,7 @@ Public Module MapCacheManager
             Return "Cache: not found (" & dbPath & ")"
         End If
 
-        Dim info As String = "Cache: " & dbPath & " (" & GetFileSizeMB(dbPath).ToString() & " MB)"
-        Return info
+        Return "Cache: " & dbPath & " (" & GetFileSizeMB(dbPath).ToString() & " MB)"
     End Function
 
     ' キャッシュベースディレクトリから Data.gmdb のフルパスを解決する。
