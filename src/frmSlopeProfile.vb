@@ -318,12 +318,12 @@ Public Class frmSlopeProfile
         'Validate DPI.
         If (dpi <= 0) Then
             ' A DeviceDpi of 0 or less is treated as the 192 DPI design size.
-            dpi = 192
+            dpi = DpiScaleModule.DESIGN_DPI_192
         End If
 
         'Calculate scaled font size.
-        Dim axisFontSize As Single = DpiScaleModule.ScaleFontSizeByDpi(SEGMENT_PROFILE_AXIS_FONT_SIZE, dpi, 192)
-        Dim messageFontSize As Single = DpiScaleModule.ScaleFontSizeByDpi(SEGMENT_PROFILE_MESSAGE_FONT_SIZE, dpi, 192)
+        Dim axisFontSize As Single = DpiScaleModule.ScaleFontSizeByDpi(SEGMENT_PROFILE_AXIS_FONT_SIZE, dpi, DpiScaleModule.DESIGN_DPI_192)
+        Dim messageFontSize As Single = DpiScaleModule.ScaleFontSizeByDpi(SEGMENT_PROFILE_MESSAGE_FONT_SIZE, dpi, DpiScaleModule.DESIGN_DPI_192)
 
         'Keep the fonts being replaced.
         Dim oldFonts As List(Of Font) = _chartFonts
@@ -400,11 +400,11 @@ Public Class frmSlopeProfile
         Dim displayDpi As Integer = GetDeviceDpi(ChtSegmentProfile)
         ' A DeviceDpi of 0 or less falls back to the 192 DPI design, which gives a scale of 1.
         If (displayDpi <= 0) Then
-            displayDpi = 192
+            displayDpi = DpiScaleModule.DESIGN_DPI_192
         End If
 
         'Get the scaling rate from 192 DPI design.
-        Dim dpiScale As Double = displayDpi / 192.0
+        Dim dpiScale As Double = displayDpi / DpiScaleModule.DESIGN_DPI_192
 
         '--------------------------------------------------------------------------------
         'Convert pixel constants into chart area ratio.
@@ -677,9 +677,9 @@ Public Class frmSlopeProfile
         'Get the current screen DPI.
         Dim dpi As Integer = GetDeviceDpi(ChtSegmentProfile)
         If (dpi <= 0) Then
-            dpi = 192
+            dpi = DpiScaleModule.DESIGN_DPI_192
         End If
-        Dim messageFontSize As Single = DpiScaleModule.ScaleFontSizeByDpi(SEGMENT_PROFILE_MESSAGE_FONT_SIZE, dpi, 192)
+        Dim messageFontSize As Single = DpiScaleModule.ScaleFontSizeByDpi(SEGMENT_PROFILE_MESSAGE_FONT_SIZE, dpi, DpiScaleModule.DESIGN_DPI_192)
         title.Font = CreateChartFont(messageFontSize)
 
         ChtSegmentProfile.Titles.Add(title)
