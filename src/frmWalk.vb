@@ -38,8 +38,8 @@ Public Class frmWalk
 
     Private cntIntv As Integer          '再生カウンタ
     Public Property SourceListView As ListView = Nothing
-    Public Property LatColumnIndex As Integer = 3
-    Public Property LonColumnIndex As Integer = 4
+    Public Property LatColumnIndex As Integer = LVW_LATI
+    Public Property LonColumnIndex As Integer = LVW_LONG
     Public Property StepEvery As Integer = 1
     Public Property PlaybackIntervalMs As Integer = 3000
     Public Property Pitch As Double = 0
@@ -116,12 +116,12 @@ Public Class frmWalk
         Me.AutoScaleMode = AutoScaleMode.Dpi
 
         'コントロール個別初期化
-        CM.InitNumeric(nudWalkNearSkip, 0, 1000, 0)
-        CM.InitNumeric(nudWalkStep, 1, 100, 1)
-        CM.InitNumeric(nudWalkInterval, 0, 1000, 0)
-        CM.InitNumeric(nudWalkPitch, -90, 90, 5)
-        CM.InitNumeric(nudWalkFOV, 10, 100, 90)
-        CM.InitNumeric(nudWalkPhotoDelay, 0, 1000, 3)
+        CM.InitNumeric(nudWalkNearSkip, DEFAULT_WALK_NEAR_MIN, DEFAULT_WALK_NEAR_MAX, DEFAULT_WALK_NEAR)
+        CM.InitNumeric(nudWalkStep, DEFAULT_WALK_STEP_MIN, DEFAULT_WALK_STEP_MAX, DEFAULT_WALK_STEP)
+        CM.InitNumeric(nudWalkInterval, DEFAULT_WALK_INTV_MIN, DEFAULT_WALK_INTV_MAX, DEFAULT_WALK_INTV)
+        CM.InitNumeric(nudWalkPitch, DEFAULT_WALK_PICH_MIN, DEFAULT_WALK_PICH_MAX, DEFAULT_WALK_PICH)
+        CM.InitNumeric(nudWalkFOV, DEFAULT_WALK_FOV_MIN, DEFAULT_WALK_FOV_MAX, DEFAULT_WALK_FOV)
+        CM.InitNumeric(nudWalkPhotoDelay, DEFAULT_WALK_DLAY_MIN, DEFAULT_WALK_DLAY_MAX, DEFAULT_WALK_DLAY)
 
         Me.UseStreetView = useSV
 
@@ -808,11 +808,11 @@ Public Class frmWalk
             Me.Size = New Size(Me.frmWidth, Me.frmHeight)
             ' Value is raised before Minimum, so the interval is at least 5 seconds in Street
             ' View.
-            If nudWalkInterval.Value < 5 Then
-                nudWalkInterval.Value = 5
+            If nudWalkInterval.Value < DEFAULT_WALK_INTV_MIN_SV Then
+                nudWalkInterval.Value = DEFAULT_WALK_INTV_MIN_SV
             End If
 
-            nudWalkInterval.Minimum = 5
+            nudWalkInterval.Minimum = DEFAULT_WALK_INTV_MIN_SV
             isStreetViewLayout = True
         Else
             If isLoaded Then
@@ -835,7 +835,7 @@ Public Class frmWalk
             UiModeController.CtrlModeChange(MODE_WALK_NORMAL, CtrlParam, Me, Nothing, True)
             ' The compact layout is exactly the two control panels side by side.
             Me.ClientSize = New Size(pnlSVControl.Width + pnlSVparam.Width, pnlSVControl.Height)
-            nudWalkInterval.Minimum = 0
+            nudWalkInterval.Minimum = DEFAULT_WALK_INTV_MIN
             isStreetViewLayout = False
 
         End If
