@@ -57,7 +57,7 @@ Public Module InputTextFileProc
             If frm.statsForm.isShow Then frm.statsForm.BuildStats_ALL(frm.lvwGpx)
 
             ' Title, walk window and map as after a GPX load (OpenFileGpx).
-            frm.TITLEMSG.UpdateTitle(IO.Path.GetFileNameWithoutExtension(path), 0, True)
+            frm.TITLEMSG.UpdateTitle(IO.Path.GetFileNameWithoutExtension(path), TitleManager.TITLE_UPDATE, True)
             frm.walkForm.UpdateTitle("")
             If frm.mapForm IsNot Nothing AndAlso frm.mapForm.Visible Then frm.mapForm.ShowGpxData(frm.lvwGpx, True, Nothing, True)
             frm.mapForm.SetGhostInz(frm.lvwGpx)

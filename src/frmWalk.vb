@@ -134,7 +134,7 @@ Public Class frmWalk
     End Sub
 
     Public Sub UpdateTitle(msg As String)
-        TITLEMSG.UpdateTitle(msg, 0, False)
+        TITLEMSG.UpdateTitle(msg, TitleManager.TITLE_UPDATE, False)
     End Sub
 
 
@@ -607,7 +607,7 @@ Public Class frmWalk
             ' 例外で処理を止めない
         End Try
 
-        TITLEMSG.UpdateTitle(strTitle, 0, False)
+        TITLEMSG.UpdateTitle(strTitle, TitleManager.TITLE_UPDATE, False)
 
     End Sub
 
@@ -1157,9 +1157,9 @@ Public Class frmWalk
 
     Private Sub WalkWait(ByVal flg As Boolean)
         If flg = True Then
-            TITLEMSG.UpdateTitle("Waiting...", 0, True)
+            TITLEMSG.UpdateTitle("Waiting...", TitleManager.TITLE_UPDATE, True)
         Else
-            TITLEMSG.UpdateTitle("", 0, False)
+            TITLEMSG.UpdateTitle("", TitleManager.TITLE_UPDATE, False)
         End If
     End Sub
 
