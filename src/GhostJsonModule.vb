@@ -121,11 +121,9 @@ Public Module GhostJsonModule
             Return False
         End If
 
-        ' The limit passed here is also printed in the message as KB, so both must change
-        ' together.
-        If Not IsFileSizeAllowed(filePath, 4096L) Then
+        If Not IsFileSizeAllowed(filePath, JSON_MAX_FILE_KB) Then
             message = "Ghost JSON file is empty or too large. " & _
-                "Maximum size: " & 4096L.ToString & " KB"
+                "Maximum size: " & JSON_MAX_FILE_KB.ToString & " KB"
             Return False
         End If
 
@@ -600,22 +598,22 @@ Public Module GhostJsonModule
         ' Several aliases share one bit, and repeated names OR into the same bit. For example
         ' ["LATI", "SPED", "TDIF"] gives 1 + 8 + 2048 = 2057.
         Select Case key
-            Case "LATI" : Return 1UI
-            Case "LONG" : Return 2UI
-            Case "ELEV" : Return 4UI
-            Case "SPED" : Return 8UI
-            Case "DIST" : Return 16UI
-            Case "HEAD" : Return 32UI
-            Case "EDIF" : Return 64UI
-            Case "DDIF" : Return 128UI
-            Case "SDIF" : Return 256UI
-            Case "PDIF" : Return 512UI
-            Case "TYPE" : Return 1024UI
-            Case "TDIF" : Return 2048UI
+            Case "LATI" : Return GHOST_HUD_MASK_LATI
+            Case "LONG" : Return GHOST_HUD_MASK_LONG
+            Case "ELEV" : Return GHOST_HUD_MASK_ELEV
+            Case "SPED" : Return GHOST_HUD_MASK_SPED
+            Case "DIST" : Return GHOST_HUD_MASK_DIST
+            Case "HEAD" : Return GHOST_HUD_MASK_HEAD
+            Case "EDIF" : Return GHOST_HUD_MASK_EDIF
+            Case "DDIF" : Return GHOST_HUD_MASK_DDIF
+            Case "SDIF" : Return GHOST_HUD_MASK_SDIF
+            Case "PDIF" : Return GHOST_HUD_MASK_PDIF
+            Case "TYPE" : Return GHOST_HUD_MASK_TYPE
+            Case "TDIF" : Return GHOST_HUD_MASK_TDIF
             Case "DSTB", "DSTG", "DSTB/G", "DST"
-                Return 4096UI
+                Return GHOST_HUD_MASK_DST
             Case "TIMB", "TIMG", "TIMB/G", "TIM"
-                Return 8192UI
+                Return GHOST_HUD_MASK_TIM
             Case Else
                 Return 0UI
         End Select
@@ -640,10 +638,10 @@ Public Module GhostJsonModule
 
         ' These values become the HUD position combo box's SelectedIndex as they stand.
         Select Case s
-            Case "LEFTTOP", "TOPLEFT" : Return 0
-            Case "LEFTBOTTOM", "BOTTOMLEFT" : Return 1
-            Case "RIGHTTOP", "TOPRIGHT" : Return 2
-            Case "RIGHTBOTTOM", "BOTTOMRIGHT" : Return 3
+            Case "LEFTTOP", "TOPLEFT" : Return TextHUD.PANEL_POS1_LEFT_TOP
+            Case "LEFTBOTTOM", "BOTTOMLEFT" : Return TextHUD.PANEL_POS1_LEFT_BOTTOM
+            Case "RIGHTTOP", "TOPRIGHT" : Return TextHUD.PANEL_POS1_RIGHT_TOP
+            Case "RIGHTBOTTOM", "BOTTOMRIGHT" : Return TextHUD.PANEL_POS1_RIGHT_BOTTOM
             Case Else
                 Return defaultValue
         End Select
