@@ -17,7 +17,7 @@ Public Module MouseZoomTool
     ''' <summary>
     ''' Must stay one of 2, 4 or 8 to match the scale menu items; SetScale rejects any other value.
     ''' </summary>
-    Private zoomScale As Integer = 4
+    Private zoomScale As Integer = MOUSE_ZOOM_DEFAULT_SCALE
     Private zoomPosition As MouseZoomPosition = MouseZoomPosition.TopRight
     Private flgInvertCross As Boolean = False
     Private zoomAvailable As Boolean = True
