@@ -201,8 +201,8 @@ Public Module ChkMarkManagerModule
         ' An uid with no marks gives "", which clears a mark shown earlier.
         txt = BuildChkText(uid)
         ' The text is assigned only when it differs, so identical text is never set again.
-        If itm.SubItems(0).Text <> txt Then
-            itm.SubItems(0).Text = txt
+        If itm.SubItems(LVW_CHK).Text <> txt Then
+            itm.SubItems(LVW_CHK).Text = txt
         End If
     End Sub
 

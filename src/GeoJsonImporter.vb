@@ -561,35 +561,35 @@ Valid:
 
     Private Function BuildItemRow(p As T_GEOJSON_IMPORT_POINT, no As Integer) As JObject
         Return New JObject From {
-            {ColName(1), no},
-            {ColName(2), IsoMinUtc()},
-            {ColName(3), Math.Round(p.Lat, 10)},
-            {ColName(4), Math.Round(p.Lng, 10)},
-            {ColName(5), p.Elev},
-            {ColName(6), 0.0},
-            {ColName(7), 0.0},
-            {ColName(8), 0.0},
-            {ColName(9), 0.0},
-            {ColName(10), ""},
-            {ColName(15), p.Label},
-            {ColName(16), p.Description}
+            {ColName(LVW_NO), no},
+            {ColName(LVW_TIME), IsoMinUtc()},
+            {ColName(LVW_LATI), Math.Round(p.Lat, 10)},
+            {ColName(LVW_LONG), Math.Round(p.Lng, 10)},
+            {ColName(LVW_ELEV), p.Elev},
+            {ColName(LVW_SPED), 0.0},
+            {ColName(LVW_DIST), 0.0},
+            {ColName(LVW_DGAP), 0.0},
+            {ColName(LVW_SLOP), 0.0},
+            {ColName(LVW_HEAD), ""},
+            {ColName(LVW_LABL), p.Label},
+            {ColName(LVW_DESC), p.Description}
         }
     End Function
 
     Private Function BuildHeaderFooterRow(p As T_GEOJSON_IMPORT_POINT, labelText As String) As JObject
         Return New JObject From {
-            {ColName(1), 0},
-            {ColName(2), IsoMinUtc()},
-            {ColName(3), Math.Round(p.Lat, 10)},
-            {ColName(4), Math.Round(p.Lng, 10)},
-            {ColName(5), p.Elev},
-            {ColName(6), 0.0},
-            {ColName(7), 0.0},
-            {ColName(8), 0.0},
-            {ColName(9), 0.0},
-            {ColName(10), ""},
-            {ColName(15), labelText},
-            {ColName(16), ""}
+            {ColName(LVW_NO), 0},
+            {ColName(LVW_TIME), IsoMinUtc()},
+            {ColName(LVW_LATI), Math.Round(p.Lat, 10)},
+            {ColName(LVW_LONG), Math.Round(p.Lng, 10)},
+            {ColName(LVW_ELEV), p.Elev},
+            {ColName(LVW_SPED), 0.0},
+            {ColName(LVW_DIST), 0.0},
+            {ColName(LVW_DGAP), 0.0},
+            {ColName(LVW_SLOP), 0.0},
+            {ColName(LVW_HEAD), ""},
+            {ColName(LVW_LABL), labelText},
+            {ColName(LVW_DESC), ""}
         }
     End Function
 

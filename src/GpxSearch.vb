@@ -32,11 +32,11 @@ Public Module GpxSearch
     Public Const SCH_DIR_BWD As Integer = -1
 
     'Search target Field Mapping
-    Public Const FLD_SPEED As Integer = 6
-    Public Const FLD_SLOPE As Integer = 9
-    Public Const FLD_DIST As Integer = 7
-    Public Const FLD_ELEV As Integer = 5
-    Public Const FLD_GAP As Integer = 8
+    Public Const FLD_SPEED As Integer = LVW_SPED
+    Public Const FLD_SLOPE As Integer = LVW_SLOP
+    Public Const FLD_DIST As Integer = LVW_DIST
+    Public Const FLD_ELEV As Integer = LVW_ELEV
+    Public Const FLD_GAP As Integer = LVW_DGAP
 
     ''' <summary>
     ''' Used whenever a condition's zeroEps is zero or less.

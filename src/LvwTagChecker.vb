@@ -73,36 +73,36 @@ Module LvwTagChecker
                 _dispTZ)
 
         '-- Compare (cell values from the ListView vs. values generated from Tag) --
-        If (StrEq(SafeCell(it, 2), expectedZulu.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)) = False) Then Return False
+        If (StrEq(SafeCell(it, LVW_TIME), expectedZulu.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)) = False) Then Return False
         ' Comparison is on exact formatted text with InvariantCulture. For example, 35.5 is
         ' expected as "35.5000000000", so any other rounding or culture in the displayed cell
         ' counts as a mismatch.
-        If (StrEq(SafeCell(it, 3), gli.Latitude.ToString("F10", CultureInfo.InvariantCulture)) = False) Then Return False
-        If (StrEq(SafeCell(it, 4), gli.Longitude.ToString("F10", CultureInfo.InvariantCulture)) = False) Then Return False
-        If (StrEq(SafeCell(it, 5), gli.Elevation.ToString("F2", CultureInfo.InvariantCulture)) = False) Then Return False
-        If (StrEq(SafeCell(it, 6), gli.Speed.ToString("F2", CultureInfo.InvariantCulture)) = False) Then Return False
-        If (StrEq(SafeCell(it, 7), gli.Distance.ToString("F2", CultureInfo.InvariantCulture)) = False) Then Return False
-        If (StrEq(SafeCell(it, 8), gli.Gap.ToString("F2", CultureInfo.InvariantCulture)) = False) Then Return False
+        If (StrEq(SafeCell(it, LVW_LATI), gli.Latitude.ToString("F10", CultureInfo.InvariantCulture)) = False) Then Return False
+        If (StrEq(SafeCell(it, LVW_LONG), gli.Longitude.ToString("F10", CultureInfo.InvariantCulture)) = False) Then Return False
+        If (StrEq(SafeCell(it, LVW_ELEV), gli.Elevation.ToString("F2", CultureInfo.InvariantCulture)) = False) Then Return False
+        If (StrEq(SafeCell(it, LVW_SPED), gli.Speed.ToString("F2", CultureInfo.InvariantCulture)) = False) Then Return False
+        If (StrEq(SafeCell(it, LVW_DIST), gli.Distance.ToString("F2", CultureInfo.InvariantCulture)) = False) Then Return False
+        If (StrEq(SafeCell(it, LVW_DGAP), gli.Gap.ToString("F2", CultureInfo.InvariantCulture)) = False) Then Return False
         ' A blank slope cell is accepted. A non-blank one must match the F2 text exactly.
-        If (StrEqOrSlopeBlank(SafeCell(it, 9), gli.Slope.ToString("F2", CultureInfo.InvariantCulture)) = False) Then Return False
-        If (StrEq(SafeCell(it, 10), NullToEmpty(gli.Heading)) = False) Then Return False
+        If (StrEqOrSlopeBlank(SafeCell(it, LVW_SLOP), gli.Slope.ToString("F2", CultureInfo.InvariantCulture)) = False) Then Return False
+        If (StrEq(SafeCell(it, LVW_HEAD), NullToEmpty(gli.Heading)) = False) Then Return False
         ' An HR of 0 or below is expected as a blank cell.
-        If (StrEq(SafeCell(it, 11), If(gli.HR > 0,
+        If (StrEq(SafeCell(it, LVW_HR), If(gli.HR > 0,
                                        gli.HR.ToString(CultureInfo.InvariantCulture),
                                        String.Empty)) = False) Then Return False
         ' NaN means no value for cadence, power and air temperature, and the cell is then
         ' expected to be blank.
-        If (StrEq(SafeCell(it, 12), If(Double.IsNaN(gli.Cadence),
+        If (StrEq(SafeCell(it, LVW_CAD), If(Double.IsNaN(gli.Cadence),
                                        String.Empty,
                                        gli.Cadence.ToString("F2", CultureInfo.InvariantCulture))) = False) Then Return False
-        If (StrEq(SafeCell(it, 13), If(Double.IsNaN(gli.Power),
+        If (StrEq(SafeCell(it, LVW_PWR), If(Double.IsNaN(gli.Power),
                                        String.Empty,
                                        gli.Power.ToString("F2", CultureInfo.InvariantCulture))) = False) Then Return False
-        If (StrEq(SafeCell(it, 14), If(Double.IsNaN(gli.AirTemp),
+        If (StrEq(SafeCell(it, LVW_ATMP), If(Double.IsNaN(gli.AirTemp),
                                        String.Empty,
                                        gli.AirTemp.ToString("F2", CultureInfo.InvariantCulture))) = False) Then Return False
-        If (StrEq(SafeCell(it, 15), NullToEmpty(gli.Label)) = False) Then Return False
-        If (StrEq(SafeCell(it, 16), NullToEmpty(gli.Description)) = False) Then Return False
+        If (StrEq(SafeCell(it, LVW_LABL), NullToEmpty(gli.Label)) = False) Then Return False
+        If (StrEq(SafeCell(it, LVW_DESC), NullToEmpty(gli.Description)) = False) Then Return False
 
         Return True
     End Function
@@ -146,23 +146,23 @@ Module LvwTagChecker
         If (gli Is Nothing) Then Exit Sub
 
         ' The text of column 1 labels the row in the output.
-        Dim rowNo As String = SafeCell(it, 1)
+        Dim rowNo As String = SafeCell(it, LVW_NO)
         Dim expectedZulu As String = TimeZoneInfo.ConvertTimeFromUtc(
             DateTime.SpecifyKind(gli.TimeUtc, DateTimeKind.Utc), _dispTZ).ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
 
-        If (SafeCell(it, 2) <> expectedZulu) Then
+        If (SafeCell(it, LVW_TIME) <> expectedZulu) Then
             Debug.WriteLine(vbCrLf & String.Format("[LVWCHECK][ROW:{0}][{1}]" & vbCrLf & "disp   = ""{2}""" & vbCrLf & "expect = ""{3}""",
-                            rowNo, "ZULU", SafeCell(it, 2), expectedZulu))
+                            rowNo, "ZULU", SafeCell(it, LVW_TIME), expectedZulu))
         End If
-        Call DumpCol(rowNo, "LATI", SafeCell(it, 3), gli.Latitude.ToString("F10", CultureInfo.InvariantCulture))
-        Call DumpCol(rowNo, "LONG", SafeCell(it, 4), gli.Longitude.ToString("F10", CultureInfo.InvariantCulture))
-        Call DumpCol(rowNo, "ELEV", SafeCell(it, 5), gli.Elevation.ToString("F2", CultureInfo.InvariantCulture))
-        Call DumpCol(rowNo, "SPED", SafeCell(it, 6), gli.Speed.ToString("F2", CultureInfo.InvariantCulture))
-        Call DumpCol(rowNo, "DIST", SafeCell(it, 7), gli.Distance.ToString("F2", CultureInfo.InvariantCulture))
-        Call DumpCol(rowNo, "DGAP", SafeCell(it, 8), gli.Gap.ToString("F2", CultureInfo.InvariantCulture))
+        Call DumpCol(rowNo, "LATI", SafeCell(it, LVW_LATI), gli.Latitude.ToString("F10", CultureInfo.InvariantCulture))
+        Call DumpCol(rowNo, "LONG", SafeCell(it, LVW_LONG), gli.Longitude.ToString("F10", CultureInfo.InvariantCulture))
+        Call DumpCol(rowNo, "ELEV", SafeCell(it, LVW_ELEV), gli.Elevation.ToString("F2", CultureInfo.InvariantCulture))
+        Call DumpCol(rowNo, "SPED", SafeCell(it, LVW_SPED), gli.Speed.ToString("F2", CultureInfo.InvariantCulture))
+        Call DumpCol(rowNo, "DIST", SafeCell(it, LVW_DIST), gli.Distance.ToString("F2", CultureInfo.InvariantCulture))
+        Call DumpCol(rowNo, "DGAP", SafeCell(it, LVW_DGAP), gli.Gap.ToString("F2", CultureInfo.InvariantCulture))
 
         ' This must mirror StrEqOrSlopeBlank, so a blank displayed slope is never reported.
-        Dim sSlp As String = SafeCell(it, 9)
+        Dim sSlp As String = SafeCell(it, LVW_SLOP)
         Dim expectedSlope As String = gli.Slope.ToString("F2", CultureInfo.InvariantCulture)
         If (sSlp <> String.Empty) Then
             If (sSlp <> expectedSlope) Then
@@ -173,17 +173,17 @@ Module LvwTagChecker
             ' 表示側空欄は許容 -> 何もしない
         End If
 
-        Call DumpCol(rowNo, "HEAD", SafeCell(it, 10), NullToEmpty(gli.Heading))
-        Call DumpCol(rowNo, "HR", SafeCell(it, 11),
+        Call DumpCol(rowNo, "HEAD", SafeCell(it, LVW_HEAD), NullToEmpty(gli.Heading))
+        Call DumpCol(rowNo, "HR", SafeCell(it, LVW_HR),
                      If(gli.HR > 0, gli.HR.ToString(CultureInfo.InvariantCulture), String.Empty))
-        Call DumpCol(rowNo, "CAD", SafeCell(it, 12),
+        Call DumpCol(rowNo, "CAD", SafeCell(it, LVW_CAD),
                      If(Double.IsNaN(gli.Cadence), String.Empty, gli.Cadence.ToString("F2", CultureInfo.InvariantCulture)))
-        Call DumpCol(rowNo, "PWR", SafeCell(it, 13),
+        Call DumpCol(rowNo, "PWR", SafeCell(it, LVW_PWR),
                      If(Double.IsNaN(gli.Power), String.Empty, gli.Power.ToString("F2", CultureInfo.InvariantCulture)))
-        Call DumpCol(rowNo, "ATMP", SafeCell(it, 14),
+        Call DumpCol(rowNo, "ATMP", SafeCell(it, LVW_ATMP),
                      If(Double.IsNaN(gli.AirTemp), String.Empty, gli.AirTemp.ToString("F2", CultureInfo.InvariantCulture)))
-        Call DumpCol(rowNo, "LABL", SafeCell(it, 15), NullToEmpty(gli.Label))
-        Call DumpCol(rowNo, "DESC", SafeCell(it, 16), NullToEmpty(gli.Description))
+        Call DumpCol(rowNo, "LABL", SafeCell(it, LVW_LABL), NullToEmpty(gli.Label))
+        Call DumpCol(rowNo, "DESC", SafeCell(it, LVW_DESC), NullToEmpty(gli.Description))
     End Sub
 
     Private Sub DumpCol(ByVal rowNo As String,
