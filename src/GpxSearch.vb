@@ -106,7 +106,7 @@ Public Module GpxSearch
         ' becomes 49. To continue past a hit, pass the hit plus the direction.
         Dim i As Integer = Math.Max(0, Math.Min(ln - 1, startIndex))
         ' Any negative direction searches backward; zero or a positive value searches forward.
-        Dim stepDir As Integer = If(direction < 0, -1, 1)
+        Dim stepDir As Integer = If(direction < 0, SCH_DIR_BWD, SCH_DIR_FWD)
 
         If conditions.Count = 1 AndAlso (conditions(0).mode = SCH_MAX OrElse conditions(0).mode = SCH_MIN) Then Return FindExtremeIndex(lv, i, stepDir, conditions(0))
 
