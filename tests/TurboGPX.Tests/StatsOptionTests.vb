@@ -35,7 +35,7 @@ Public Class StatsOptionTests
     <Fact>
     Public Sub FileOption_Ok_ChangesTimeZoneAndSlopeMethod()
         Dim f = ShowMain()
-        f.prmSlope.idx = 0   ' all zeros, so a later change of method shows in the slopes
+        f.prmSlope.idx = SLOPE_MODE_NONE   ' all zeros, so a later change of method shows in the slopes
         f.OpenFileGpx(WriteTemp(TrackGpx(), ".gpx"), 3, 1, 1)
         Dim oldTz = Globals.myTimeZone
         Dim utcId As String = Nothing
@@ -48,20 +48,20 @@ Public Class StatsOptionTests
                           Dim utc = dlg.cmbTimeZone.Items.OfType(Of TimeZoneInfo)().First(Function(z) z.BaseUtcOffset = TimeSpan.Zero AndAlso z.Id <> oldTz.Id)
                           utcId = utc.Id
                           dlg.cmbTimeZone.SelectedItem = utc
-                          dlg.cmbSlope.SelectedIndex = 1   ' raw
+                          dlg.cmbSlope.SelectedIndex = SLOPE_MODE_RAW   ' raw
                           dlg.nudGap.Value = 0             ' no rest detection
                           dlg.btnOK.PerformClick()
                       End Sub)
             Assert.Equal(utcId, Globals.myTimeZone.Id)
             Assert.Equal("2024-01-01 00:01:00.000", f.lvwGpx.Items(1).SubItems(LVW_TIME).Text)
-            Assert.Equal(1, f.prmSlope.idx)
+            Assert.Equal(SLOPE_MODE_RAW, f.prmSlope.idx)
             Assert.InRange(CType(f.lvwGpx.Items(1).Tag, frmMain.T_GPX_LISTITEM).Slope, 9.0, 11.0)   ' 5 m over ~50 m
 
             ' Distance average over 100 m: 10 m up over the first two gaps.
             WithModal(Sub() f.mnuFileOption.PerformClick(),
                       Sub(box)
                           Dim dlg = DirectCast(box, frmOption)
-                          dlg.cmbSlope.SelectedIndex = 3
+                          dlg.cmbSlope.SelectedIndex = SLOPE_MODE_DISTANCE
                           dlg.nudDistance.Value = 100
                           dlg.btnOK.PerformClick()
                       End Sub)
