@@ -778,7 +778,7 @@ Public Module ChartDrawModule
 		Dim maxY As Double = 0.0R
 		Dim hasData As Boolean = False
 		Dim centerY As Double
-		Dim paddedMaxY As Double
+		Dim headroomY As Double
 		If chart Is Nothing = True Then
 			Return
 		End If
@@ -865,11 +865,11 @@ Public Module ChartDrawModule
 				' Only the top gets headroom, at 5 % of the span; the minimum stays automatic. For
 				' example, 20..40 gives a maximum of 41. A flat series at 0 falls back to 1.0,
 				' giving a maximum of 1.
-				paddedMaxY = (maxY - minY) * CHART_Y_HEADROOM_RATIO
-				If paddedMaxY <= 0.0R Then
-					paddedMaxY = Math.Max(Math.Abs(maxY) * CHART_Y_HEADROOM_RATIO, 1.0R)
+				headroomY = (maxY - minY) * CHART_Y_HEADROOM_RATIO
+				If headroomY <= 0.0R Then
+					headroomY = Math.Max(Math.Abs(maxY) * CHART_Y_HEADROOM_RATIO, 1.0R)
 				End If
-				area.AxisY.Maximum = maxY + paddedMaxY
+				area.AxisY.Maximum = maxY + headroomY
 			Else
 				area.AxisY.Maximum = Double.NaN
 			End If

@@ -131,11 +131,11 @@ Public Module GhostMapModule
                         ) As Boolean
         If frm Is Nothing Then Return False
 
-        Dim dummyLine As GhostManagerModule.T_GHOST_LINE = BuildGhostLine(lat1, lon1, lat2, lon2)
+        Dim line As GhostManagerModule.T_GHOST_LINE = BuildGhostLine(lat1, lon1, lat2, lon2)
         ' Invalid coordinates return False without touching the frame's current line.
-        If Not dummyLine.IsValid Then Return False
+        If Not line.IsValid Then Return False
 
-        Dim applied As Boolean = frm.ApplyGhostStartLine(dummyLine)
+        Dim applied As Boolean = frm.ApplyGhostStartLine(line)
         ' The panel colour is refreshed even when applying the line returns False.
         UpdateGhostLinePanelBackColor(frm)
 
@@ -204,10 +204,10 @@ Public Module GhostMapModule
                         ) As Boolean
         If frm Is Nothing Then Return False
 
-        Dim dummyLine As GhostManagerModule.T_GHOST_LINE = BuildGhostLine(lat1, lon1, lat2, lon2)
-        If Not dummyLine.IsValid Then Return False
+        Dim line As GhostManagerModule.T_GHOST_LINE = BuildGhostLine(lat1, lon1, lat2, lon2)
+        If Not line.IsValid Then Return False
 
-        Dim applied As Boolean = frm.ApplyGhostGoalLine(dummyLine)
+        Dim applied As Boolean = frm.ApplyGhostGoalLine(line)
         UpdateGhostLinePanelBackColor(frm)
 
         Return applied

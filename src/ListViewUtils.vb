@@ -643,16 +643,16 @@ Module ListViewUtils
         ProgressHub.PROGRESS_BEGIN(BAR, False, "MAP", False)
 
         lvw.BeginUpdate()
-        For Each iptRow As ListViewItem In targetRows
+        For Each targetRow As ListViewItem In targetRows
             rowsDone += 1
 
             ' Skip the source row itself to avoid redundant writes
-            If iptRow Is source Then
+            If targetRow Is source Then
             Else
-                If iptRow.SubItems.Count > columnIndex Then
+                If targetRow.SubItems.Count > columnIndex Then
                     ' Only differing cells are written. Rows too short for the column are skipped.
-                    If iptRow.SubItems(columnIndex).Text <> defaultVal Then
-                        iptRow.SubItems(columnIndex).Text = defaultVal
+                    If targetRow.SubItems(columnIndex).Text <> defaultVal Then
+                        targetRow.SubItems(columnIndex).Text = defaultVal
                     End If
                 End If
             End If

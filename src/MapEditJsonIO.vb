@@ -141,13 +141,13 @@ Public Module MapEditJsonIO
             Dim tg As frmMain.T_GPX_LISTITEM = TryCast(it.Tag, frmMain.T_GPX_LISTITEM)
 
             ' Subitem Time is the "latest reflection", and fall back to Tag only when parsing fails.
-            Dim localDt As DateTime = ParseLocalTimeToUtc(GetTxt(it, 2), Nothing,
+            Dim utcTime As DateTime = ParseLocalTimeToUtc(GetTxt(it, 2), Nothing,
                                                           If(tg Is Nothing, DateTime.MinValue, tg.TimeUtc))
 
             ' Columns 0 and 11 to 14 are not saved.
             Dim r As New MapEditJsonIO.MapEditDto With {
                 .No = SafeInt(GetTxt(it, 1)),
-                .Time = localDt,                 ' UTC for storage; JSON output remains RFC3339 with Z
+                .Time = utcTime,                 ' UTC for storage; JSON output remains RFC3339 with Z
                 .Latitude = SafeDbl(GetTxt(it, 3)),
                 .Longitude = SafeDbl(GetTxt(it, 4)),
                 .Elevation = SafeDbl(GetTxt(it, 5)),

@@ -352,7 +352,7 @@ Partial Public Class frmFindGPX
             ProgressHub.PROGRESS_UPDATEEX(fromIdx, totalCount, DLG_KEY, 5, False, "MAIN", False, 60)
         Loop
 
-        Dim aBringToFront As Boolean = False
+        Dim hasHits As Boolean = False
         ' Repainting is held off until EndUpdate while the colors are cleared and reapplied.
         TargetListView.BeginUpdate()
 
@@ -368,7 +368,7 @@ Partial Public Class frmFindGPX
             hitIndices = hits
             hitCursor = -1
             hasHighlight = True
-            aBringToFront = True
+            hasHits = True
         Else
             hitIndices.Clear()
             hitCursor = -1
@@ -380,7 +380,7 @@ Partial Public Class frmFindGPX
         TargetListView.EndUpdate()
         ProgressHub.PROGRESS_END(DLG_KEY, False, "MAIN", False)
         ' True only when at least one row was colored.
-        Return aBringToFront
+        Return hasHits
     End Function
 
 End Class
