@@ -1651,7 +1651,7 @@ ExitProc:
         Dim i As Integer
 
         For i = 0 To 14
-            Dim bit As UInteger = CType(1UI << i, UInteger)
+            Dim bit As UInteger = 1UI << i
             If (mask And bit) <> 0UI Then
                 Return bit
             End If

@@ -85,7 +85,7 @@ Module ListViewUtils
         If lv.Items.Count = 0 Then Return False
 
         ' How many items fit entirely in the client area (per-page)?
-        Dim perPage As Integer = CInt(CType(SendMessage(lv.Handle, LVM_GETCOUNTPERPAGE, IntPtr.Zero, IntPtr.Zero), IntPtr))
+        Dim perPage As Integer = CInt(SendMessage(lv.Handle, LVM_GETCOUNTPERPAGE, IntPtr.Zero, IntPtr.Zero))
         If perPage <= 0 Then Return False
 
         ' If total items exceed a full page, the vertical scrollbar is (or will be) visible

@@ -125,8 +125,8 @@ Friend NotInheritable Class MouseZoomForm
             ' Offset that puts the centre of the cursor pixel at the client centre. Example:
             ' client 320 at scale 4 gives an 81-pixel frame with cursor 40, so drawX = 160 -
             ' 40.5*4 = -2 and the 324-pixel image spans -2 to 322.
-            Dim drawX As Single = CSng((ClientSize.Width / 2.0F) - (((CSng(frameCursorX)) + 0.5F) * zoomScale))
-            Dim drawY As Single = CSng((ClientSize.Height / 2.0F) - (((CSng(frameCursorY)) + 0.5F) * zoomScale))
+            Dim drawX As Single = (ClientSize.Width / 2.0F) - (((CSng(frameCursorX)) + 0.5F) * zoomScale)
+            Dim drawY As Single = (ClientSize.Height / 2.0F) - (((CSng(frameCursorY)) + 0.5F) * zoomScale)
             Dim drawW As Single = CSng(frameImage.Width * zoomScale)
             Dim drawH As Single = CSng(frameImage.Height * zoomScale)
             ' Nearest-neighbour with a half-pixel offset draws each source pixel as a sharp
@@ -291,7 +291,7 @@ Friend NotInheritable Class MouseZoomForm
 
     Private Function ScaleSingleByDpi(ByVal value As Single, ByVal dpi As Integer) As Single
         ' Example: a 2.0 border at 144 DPI gives 1.5, and at 96 DPI it clamps to 1.0.
-        Return Math.Max(1.0F, CSng(((value * dpi) / 192.0F)))
+        Return Math.Max(1.0F, (value * dpi) / 192.0F)
     End Function
 
     Private Sub timUpdate_Tick(ByVal sender As Object, ByVal e As EventArgs)
@@ -438,8 +438,8 @@ Friend NotInheritable Class MouseZoomForm
     End Sub
 
     Private Sub DrawNormalCenterCross(ByVal g As Graphics)
-        Dim centerX As Integer = CInt(ClientSize.Width \ 2)
-        Dim centerY As Integer = CInt(ClientSize.Height \ 2)
+        Dim centerX As Integer = ClientSize.Width \ 2
+        Dim centerY As Integer = ClientSize.Height \ 2
         Dim crossColor As Color = Color.FromArgb(255, 0, 0, 0)
         Using crossPen As Pen = New Pen(crossColor, 1.0F)
             crossPen.DashStyle = DashStyle.Dot
