@@ -1429,135 +1429,135 @@ ExitProc:
         ' width values will need. For example, "123.1234567890" reserves 14 columns.
         If labelOnly Then
             '--- LATI / LONG
-            If (mask And 1UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_LATI) <> 0 Then
                 lines.Add("LATI  " + Space("123.1234567890".Length))
             End If
-            If (mask And 2UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_LONG) <> 0 Then
                 lines.Add("LONG  " + Space("123.1234567890".Length))
             End If
             '--- ELEV
-            If (mask And 4UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_ELEV) <> 0 Then
                 lines.Add("ELEV  " + Space("1234.00 m".Length))
             End If
             '--- SPED
-            If (mask And 8UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_SPED) <> 0 Then
                 lines.Add("SPED  " + Space("12345.00 km/h".Length))
             End If
             '--- DIST
-            If (mask And 16UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_DIST) <> 0 Then
                 lines.Add("DIST  " + Space("12345678 m".Length))
             End If
             '--- HEAD
-            If (mask And 32UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_HEAD) <> 0 Then
                 lines.Add("HEAD  " + Space("ABC".Length))
             End If
             '--- TYPE（実測・補間）
-            If (mask And 1024UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_TYPE) <> 0 Then
                 lines.Add("TYPE  " + Space(4))
             End If
             '--- EDIF
-            If (mask And 64UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_EDIF) <> 0 Then
                 lines.Add("EDIF  " + Space("+1234.00 m".Length))
             End If
             '--- SDIF
-            If (mask And 256UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_SDIF) <> 0 Then
                 lines.Add("SDIF  " + Space("+12345678 m".Length))
             End If
             '--- TDIF
-            If (mask And 2048UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_TDIF) <> 0 Then
                 lines.Add("TDIF  " + Space("+12345678 m".Length))
             End If
             '--- DDIF
-            If (mask And 128UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_DDIF) <> 0 Then
                 lines.Add("DDIF  " + Space("+12345678 m".Length))
             End If
             '--- PDIF
-            If (mask And 512UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_PDIF) <> 0 Then
                 lines.Add("PDIF  " + Space("+12345678 m".Length))
             End If
             '--- 基準: DSTB
-            If (mask And 4096UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_DST) <> 0 Then
                 ' Bit 4096 adds two lines, DSTB and then DSTG; bit 8192 likewise adds TIMB and
                 ' TIMG.
                 lines.Add("DSTB  " + Space("12345678 m".Length))
             End If
             '--- ゴースト/基準: DSTG
-            If (mask And 4096UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_DST) <> 0 Then
                 lines.Add("DSTG  " + Space("12345678 m".Length))
             End If
             '--- ゴースト/基準: TIM1
-            If (mask And 8192UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_TIM) <> 0 Then
                 lines.Add("TIMB  " + Space("+12345678.00 s".Length))
             End If
             '--- ゴースト/基準: TIM2
-            If (mask And 8192UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_TIM) <> 0 Then
                 lines.Add("TIMG  " + Space("+12345678.00 s".Length))
             End If
         Else
-            If (mask And 1UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_LATI) <> 0 Then
                 lines.Add("LATI  " + FormatHudValue(hud.IsValid, hud.LatitudeGhost, "F10"))
             End If
-            If (mask And 2UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_LONG) <> 0 Then
                 lines.Add("LONG  " + FormatHudValue(hud.IsValid, hud.LongitudeGhost, "F10"))
             End If
-            If (mask And 4UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_ELEV) <> 0 Then
                 lines.Add("ELEV  " + FormatHudValue(hud.IsValid, hud.ElevationGhost, "F2") + " m")
             End If
-            If (mask And 8UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_SPED) <> 0 Then
                 lines.Add("SPED  " + FormatHudValue(hud.IsValid, hud.SpeedGhost, "F2") + " km/h")
             End If
-            If (mask And 16UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_DIST) <> 0 Then
                 lines.Add("DIST  " + FormatHudValue(hud.IsValid, hud.DistanceGhost, "F2") + " m")
             End If
-            If (mask And 32UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_HEAD) <> 0 Then
                 lines.Add("HEAD  " + If(hud.IsValid, hud.HeadGhost, "---"))
             End If
             '--- ゴースト／基準 TYPE
             '      表示内容:TYPE　　文字数:4
-            If (mask And 1024UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_TYPE) <> 0 Then
                 lines.Add("TYPE  " + typeText)
             End If
             '--- ゴースト／基準 EDIF　標高差　※基準の方が高い場合"+"付加
             '      表示内容:EDIF "-1234.xx m"
-            If (mask And 64UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_EDIF) <> 0 Then
                 lines.Add("EDIF  " + FormatHudValue(hud.IsValid, hud.ElevationDiff, "F2", HUD_SIGN_YES) + " m")
             End If
             '--- ゴースト／基準 SDIF　速度差　※基準の方が大きい場合"+"付加
             '      表示内容:SDIF "-1234.xx km/h"
-            If (mask And 256UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_SDIF) <> 0 Then
                 lines.Add("SDIF  " + FormatHudValue(hud.IsValid, hud.SpeedDiff, "F2", HUD_SIGN_YES) + " km/h")
             End If
             '--- ゴースト／基準 TDIF　時刻差
             '      表示内容:TDIF "-1234.xxx s"
-            If (mask And 2048UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_TDIF) <> 0 Then
                 lines.Add("TDIF  " + FormatHudValue(hud.IsValid, hud.TimeDiffSeconds, "F3", HUD_SIGN_YES) + " s")
             End If
             '--- ゴースト／基準 DDIF　距離差　※基準の方が進んでいる場合"+"付加
             '      表示内容:DDIF "-1234.xx m"
-            If (mask And 128UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_DDIF) <> 0 Then
                 lines.Add("DDIF  " + FormatHudValue(hud.IsValid, hud.DistanceDiff, "F2", HUD_SIGN_YES) + " m")
             End If
             '--- ゴースト／基準 PDIF　位置差
             '      表示内容:PDIF " 1234.xx m"
-            If (mask And 512UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_PDIF) <> 0 Then
                 lines.Add("PDIF  " + FormatHudValue(hud.IsValid, hud.PositionDiffMeters, "F2", HUD_SIGN_YES, HUD_SIGN_YES) + " m")
             End If
             '--- 基準: DSTB
-            If (mask And 4096UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_DST) <> 0 Then
                 ' Base values are formatted as valid, so they still show when the ghost point is
                 ' invalid.
                 lines.Add("DSTB  " + FormatHudValue(True, hud.RemainDistanceBase, "F2") + " m")
             End If
             '--- ゴースト/基準: DSTG
-            If (mask And 4096UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_DST) <> 0 Then
                 lines.Add("DSTG  " + FormatHudValue(hud.IsValid, hud.RemainDistanceGhost, "F2") + " m")
             End If
             '--- ゴースト/基準: TIM1   推定残り時間（相対）
-            If (mask And 8192UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_TIM) <> 0 Then
                 lines.Add("TIMB  " + FormatHudValue(True, hud.RemainTimeBaseSeconds, "F2") + " s")
             End If
             '--- ゴースト/基準: TIM2   推定残り時間（相対）
-            If (mask And 8192UI) <> 0 Then
+            If (mask And Globals.GHOST_HUD_MASK_TIM) <> 0 Then
                 lines.Add("TIMG  " + FormatHudValue(hud.IsValid, hud.RemainTimeGhostSeconds, "F2") + " s")
             End If
             Call CM.DebOut("[GHD][HUD][LIN][" & String.Join("|", lines.ToArray()) & "]", CM.LVL_DEBUG)
@@ -1687,33 +1687,33 @@ ExitProc:
     ''' The check order matches BuildGhostHudValueText, so the label width matches the value.
     ''' </summary>
     Private Function BuildGhostHudValueLabel(mask As UInteger) As String
-        If (mask And 1UI) <> 0UI Then
+        If (mask And Globals.GHOST_HUD_MASK_LATI) <> 0UI Then
             Return "LATI  " + Space("123.1234567890".Length)
-        ElseIf (mask And 2UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_LONG) <> 0UI Then
             Return "LONG  " + Space("123.1234567890".Length)
-        ElseIf (mask And 4UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_ELEV) <> 0UI Then
             Return "ELEV  " + Space("1234.00 m".Length)
-        ElseIf (mask And 8UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_SPED) <> 0UI Then
             Return "SPED  " + Space("12345.00 km/h".Length)
-        ElseIf (mask And 16UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_DIST) <> 0UI Then
             Return "DIST  " + Space("12345678 m".Length)
-        ElseIf (mask And 32UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_HEAD) <> 0UI Then
             Return "HEAD  " + Space("ABC".Length)
-        ElseIf (mask And 1024UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_TYPE) <> 0UI Then
             Return "TYPE  " + Space(4)
-        ElseIf (mask And 64UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_EDIF) <> 0UI Then
             Return "EDIF  " + Space("+1234.00 m".Length)
-        ElseIf (mask And 256UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_SDIF) <> 0UI Then
             Return "SDIF  " + Space("+12345678 m".Length)
-        ElseIf (mask And 2048UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_TDIF) <> 0UI Then
             Return "TDIF  " + Space("+12345678 m".Length)
-        ElseIf (mask And 128UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_DDIF) <> 0UI Then
             Return "DDIF  " + Space("+12345678 m".Length)
-        ElseIf (mask And 512UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_PDIF) <> 0UI Then
             Return "PDIF  " + Space("+12345678 m".Length)
-        ElseIf (mask And 4096UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_DST) <> 0UI Then
             Return "DSTG  " + Space("12345678 m".Length)
-        ElseIf (mask And 8192UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_TIM) <> 0UI Then
             Return "TIMG  " + Space("+12345678.00 s".Length)
         End If
 
@@ -1729,33 +1729,33 @@ ExitProc:
             typeText = "---"
         End If
 
-        If (mask And 1UI) <> 0UI Then
+        If (mask And Globals.GHOST_HUD_MASK_LATI) <> 0UI Then
             Return "LATI  " + FormatHudValue(hud.IsValid, hud.LatitudeGhost, "F10")
-        ElseIf (mask And 2UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_LONG) <> 0UI Then
             Return "LONG  " + FormatHudValue(hud.IsValid, hud.LongitudeGhost, "F10")
-        ElseIf (mask And 4UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_ELEV) <> 0UI Then
             Return "ELEV  " + FormatHudValue(hud.IsValid, hud.ElevationGhost, "F2") + " m"
-        ElseIf (mask And 8UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_SPED) <> 0UI Then
             Return "SPED  " + FormatHudValue(hud.IsValid, hud.SpeedGhost, "F2") + " km/h"
-        ElseIf (mask And 16UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_DIST) <> 0UI Then
             Return "DIST  " + FormatHudValue(hud.IsValid, hud.DistanceGhost, "F2") + " m"
-        ElseIf (mask And 32UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_HEAD) <> 0UI Then
             Return "HEAD  " + If(hud.IsValid, hud.HeadGhost, "---")
-        ElseIf (mask And 1024UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_TYPE) <> 0UI Then
             Return "TYPE  " + typeText
-        ElseIf (mask And 64UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_EDIF) <> 0UI Then
             Return "EDIF  " + FormatHudValue(hud.IsValid, hud.ElevationDiff, "F2", HUD_SIGN_YES) + " m"
-        ElseIf (mask And 256UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_SDIF) <> 0UI Then
             Return "SDIF  " + FormatHudValue(hud.IsValid, hud.SpeedDiff, "F2", HUD_SIGN_YES) + " km/h"
-        ElseIf (mask And 2048UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_TDIF) <> 0UI Then
             Return "TDIF  " + FormatHudValue(hud.IsValid, hud.TimeDiffSeconds, "F3", HUD_SIGN_YES) + " s"
-        ElseIf (mask And 128UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_DDIF) <> 0UI Then
             Return "DDIF  " + FormatHudValue(hud.IsValid, hud.DistanceDiff, "F2", HUD_SIGN_YES) + " m"
-        ElseIf (mask And 512UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_PDIF) <> 0UI Then
             Return "PDIF  " + FormatHudValue(hud.IsValid, hud.PositionDiffMeters, "F2", HUD_SIGN_YES, HUD_SIGN_YES) + " m"
-        ElseIf (mask And 4096UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_DST) <> 0UI Then
             Return "DSTG  " + FormatHudValue(hud.IsValid, hud.RemainDistanceGhost, "F2") + " m"
-        ElseIf (mask And 8192UI) <> 0UI Then
+        ElseIf (mask And Globals.GHOST_HUD_MASK_TIM) <> 0UI Then
             Return "TIMG  " + FormatHudValue(hud.IsValid, hud.RemainTimeGhostSeconds, "F2") + " s"
         End If
 
