@@ -694,14 +694,14 @@ Public Module GhostMapModule
         Dim lineMode As Integer = GhostManagerModule.GetGhostLineMode(frm)
 
         Select Case lineMode
-            Case 0
+            Case GhostManagerModule.GHOST_LINE_MODE_NONE
                 CM.DebOut($"[GST][MOD][Index:{ghostIndex}][Mode=NONE]", CM.LVL_DEBUG)
                 rng = GhostManagerModule.ResolveGhostRangeNoLine( _
                     baseRows, _
                     ghostRows _
                 )
 
-            Case 1
+            Case GhostManagerModule.GHOST_LINE_MODE_ONE
                 CM.DebOut($"[GST][MOD][Index:{ghostIndex}][Mode=ONE]", CM.LVL_DEBUG)
                 ' In mode 1 with both lines valid, one active line is chosen. Otherwise the
                 ' two-line resolver runs with the lines as they are.
@@ -722,7 +722,7 @@ Public Module GhostMapModule
                     )
                 End If
 
-            Case 2
+            Case GhostManagerModule.GHOST_LINE_MODE_TWO
                 '--- ラインによる解析（基準範囲の設定）
                 CM.DebOut($"[GST][MOD][Index:{ghostIndex}][Mode=TWO]", CM.LVL_DEBUG)
                 rng = GhostManagerModule.ResolveGhostRangeByLine( _
@@ -770,9 +770,9 @@ Public Module GhostMapModule
         ' Mode 0 leaves modeLine invalid. Mode 1 uses l1, which stays the default invalid line
         ' when only one of start and goal was set. Mode 2 uses the start line.
         Select Case lineMode
-            Case 1
+            Case GhostManagerModule.GHOST_LINE_MODE_ONE
                 modeLine = l1
-            Case 2
+            Case GhostManagerModule.GHOST_LINE_MODE_TWO
                 modeLine = frm.GhostStartLine
         End Select
 
@@ -796,7 +796,7 @@ Public Module GhostMapModule
         '--- ゴーストレコード作成
         '     ライン方式の場合はラインを元に基準時刻の始点/終点に該当するゴースト用の終点の時刻を求める
 
-        Dim useBaseline As Boolean = (lineMode <> 0)
+        Dim useBaseline As Boolean = (lineMode <> GhostManagerModule.GHOST_LINE_MODE_NONE)
 
         If Not GhostManagerModule.AddGhostTrackBySetting( _
             Path.GetFileNameWithoutExtension(gFile), _
@@ -1102,10 +1102,10 @@ ExitProc:
 
         Select Case lineMode
             ' Without a line there is no range to derive, so the boxes are left unchanged.
-            Case 0
+            Case GhostManagerModule.GHOST_LINE_MODE_NONE
                 Return False
 
-            Case 1
+            Case GhostManagerModule.GHOST_LINE_MODE_ONE
                 If frm.GhostStartLine.IsValid AndAlso frm.GhostGoalLine.IsValid Then
                     Dim line As GhostManagerModule.T_GHOST_LINE = GhostManagerModule.GetActiveGhostLine(frm)
                     ' Only the base rows are resolved here; no ghost file is needed.
@@ -1122,7 +1122,7 @@ ExitProc:
                     )
                 End If
 
-            Case 2
+            Case GhostManagerModule.GHOST_LINE_MODE_TWO
                 rng = GhostManagerModule.ResolveBaseRangeByLine( _
                     baseRows, _
                     frm.GhostStartLine, _
