@@ -141,23 +141,23 @@ Public Module MapEditJsonIO
             Dim tg As frmMain.T_GPX_LISTITEM = TryCast(it.Tag, frmMain.T_GPX_LISTITEM)
 
             ' Subitem Time is the "latest reflection", and fall back to Tag only when parsing fails.
-            Dim utcTime As DateTime = ParseLocalTimeToUtc(GetTxt(it, 2), Nothing,
+            Dim utcTime As DateTime = ParseLocalTimeToUtc(GetTxt(it, LVW_TIME), Nothing,
                                                           If(tg Is Nothing, DateTime.MinValue, tg.TimeUtc))
 
             ' Columns 0 and 11 to 14 are not saved.
             Dim r As New MapEditJsonIO.MapEditDto With {
-                .No = SafeInt(GetTxt(it, 1)),
+                .No = SafeInt(GetTxt(it, LVW_NO)),
                 .Time = utcTime,                 ' UTC for storage; JSON output remains RFC3339 with Z
-                .Latitude = SafeDbl(GetTxt(it, 3)),
-                .Longitude = SafeDbl(GetTxt(it, 4)),
-                .Elevation = SafeDbl(GetTxt(it, 5)),
-                .Speed = SafeDbl(GetTxt(it, 6)),
-                .Distance = SafeDbl(GetTxt(it, 7)),
-                .Gap = SafeDbl(GetTxt(it, 8)),
-                .Slope = SafeDbl(GetTxt(it, 9)),
-                .Heading = GetTxt(it, 10),
-                .Label = GetTxt(it, 15),
-                .Description = GetTxt(it, 16)
+                .Latitude = SafeDbl(GetTxt(it, LVW_LATI)),
+                .Longitude = SafeDbl(GetTxt(it, LVW_LONG)),
+                .Elevation = SafeDbl(GetTxt(it, LVW_ELEV)),
+                .Speed = SafeDbl(GetTxt(it, LVW_SPED)),
+                .Distance = SafeDbl(GetTxt(it, LVW_DIST)),
+                .Gap = SafeDbl(GetTxt(it, LVW_DGAP)),
+                .Slope = SafeDbl(GetTxt(it, LVW_SLOP)),
+                .Heading = GetTxt(it, LVW_HEAD),
+                .Label = GetTxt(it, LVW_LABL),
+                .Description = GetTxt(it, LVW_DESC)
             }
             list.Add(r)
         Next
@@ -777,16 +777,16 @@ Public Module MapEditJsonIO
     ''' <summary>Convert a JObject row (Parent GPX) to MapEditDto (for app)</summary>
     Private Function ConvertJObjectRowToMapEditDto(obj As Newtonsoft.Json.Linq.JObject) As MapEditJsonIO.MapEditDto
         Dim rd = New MapEditJsonIO.MapEditDto With {
-        .No = SafeInt(ReadRowValue(obj, 1, "No")),
-        .Time = ParseJsonTimeToUtcOrMin(ReadRowValue(obj, 2, "Time"))
+        .No = SafeInt(ReadRowValue(obj, LVW_NO, "No")),
+        .Time = ParseJsonTimeToUtcOrMin(ReadRowValue(obj, LVW_TIME, "Time"))
     }
 
         Dim lat As Double
         Dim lon As Double
         ' Coordinates are strict: unparseable, NaN or out-of-range values throw, which makes
         ' ConvertJObjectToMapEditDto return False. The other numeric fields fall back to 0.
-        If Not Double.TryParse(ReadRowValue(obj, 3, "Latitude"), NumberStyles.Float, CultureInfo.InvariantCulture, lat) OrElse
-       Not Double.TryParse(ReadRowValue(obj, 4, "Longitude"), NumberStyles.Float, CultureInfo.InvariantCulture, lon) OrElse
+        If Not Double.TryParse(ReadRowValue(obj, LVW_LATI, "Latitude"), NumberStyles.Float, CultureInfo.InvariantCulture, lat) OrElse
+       Not Double.TryParse(ReadRowValue(obj, LVW_LONG, "Longitude"), NumberStyles.Float, CultureInfo.InvariantCulture, lon) OrElse
        Double.IsNaN(lat) OrElse Double.IsNaN(lon) OrElse
        lat < -90.0 OrElse lat > 90.0 OrElse lon < -180.0 OrElse lon > 180.0 Then
             Throw New InvalidDataException("Invalid Latitude or Longitude.")
@@ -794,15 +794,15 @@ Public Module MapEditJsonIO
         rd.Latitude = lat
         rd.Longitude = lon
 
-        rd.Elevation = SafeDbl(ReadRowValue(obj, 5, "Elevation"))
-        rd.Speed = SafeDbl(ReadRowValue(obj, 6, "Speed"))
-        rd.Distance = SafeDbl(ReadRowValue(obj, 7, "Distance"))
-        rd.Gap = SafeDbl(ReadRowValue(obj, 8, "Gap"))
-        rd.Slope = SafeDbl(ReadRowValue(obj, 9, "Slope"))
+        rd.Elevation = SafeDbl(ReadRowValue(obj, LVW_ELEV, "Elevation"))
+        rd.Speed = SafeDbl(ReadRowValue(obj, LVW_SPED, "Speed"))
+        rd.Distance = SafeDbl(ReadRowValue(obj, LVW_DIST, "Distance"))
+        rd.Gap = SafeDbl(ReadRowValue(obj, LVW_DGAP, "Gap"))
+        rd.Slope = SafeDbl(ReadRowValue(obj, LVW_SLOP, "Slope"))
 
-        rd.Heading = ReadRowValue(obj, 10, "Heading")
-        rd.Label = ReadRowValue(obj, 15, "Label")
-        rd.Description = ReadRowValue(obj, 16, "Description")
+        rd.Heading = ReadRowValue(obj, LVW_HEAD, "Heading")
+        rd.Label = ReadRowValue(obj, LVW_LABL, "Label")
+        rd.Description = ReadRowValue(obj, LVW_DESC, "Description")
         Return rd
     End Function
 
@@ -873,18 +873,18 @@ Public Module MapEditJsonIO
         Dim arr As New JArray()
         For Each rd In rows
             Dim o As New JObject()
-            o.Add(ColName(1), rd.No) ' No
-            o.Add(ColName(2), ToUtcJsonString(rd.Time)) ' Time
-            o.Add(ColName(3), rd.Latitude) ' Latitude
-            o.Add(ColName(4), rd.Longitude) ' Longitude
-            o.Add(ColName(5), rd.Elevation) ' Elevation
-            o.Add(ColName(6), rd.Speed) ' Speed
-            o.Add(ColName(7), rd.Distance) ' Distance
-            o.Add(ColName(8), rd.Gap) ' Gap
-            o.Add(ColName(9), rd.Slope) ' Slope
-            o.Add(ColName(10), rd.Heading) ' Heading
-            o.Add(ColName(15), rd.Label) ' Label
-            o.Add(ColName(16), rd.Description) ' Description
+            o.Add(ColName(LVW_NO), rd.No) ' No
+            o.Add(ColName(LVW_TIME), ToUtcJsonString(rd.Time)) ' Time
+            o.Add(ColName(LVW_LATI), rd.Latitude) ' Latitude
+            o.Add(ColName(LVW_LONG), rd.Longitude) ' Longitude
+            o.Add(ColName(LVW_ELEV), rd.Elevation) ' Elevation
+            o.Add(ColName(LVW_SPED), rd.Speed) ' Speed
+            o.Add(ColName(LVW_DIST), rd.Distance) ' Distance
+            o.Add(ColName(LVW_DGAP), rd.Gap) ' Gap
+            o.Add(ColName(LVW_SLOP), rd.Slope) ' Slope
+            o.Add(ColName(LVW_HEAD), rd.Heading) ' Heading
+            o.Add(ColName(LVW_LABL), rd.Label) ' Label
+            o.Add(ColName(LVW_DESC), rd.Description) ' Description
             arr.Add(o)
         Next
         Return arr
@@ -905,20 +905,20 @@ Public Module MapEditJsonIO
 
             ' Set values into data structure
             Dim item As New frmMain.T_GPX_LISTITEM()
-            item.TimeUtc = ParseJsonTimeToUtcOrMin(ReadStrByCol(jo, 2))
-            item.Latitude = SafeDbl(ReadStrByCol(jo, 3))
-            item.Longitude = SafeDbl(ReadStrByCol(jo, 4))
-            item.Elevation = SafeDbl(ReadStrByCol(jo, 5))
-            item.Speed = SafeDbl(ReadStrByCol(jo, 6))
-            item.Distance = SafeDbl(ReadStrByCol(jo, 7))
-            item.Gap = SafeDbl(ReadStrByCol(jo, 8))
-            item.Slope = SafeDbl(ReadStrByCol(jo, 9))
-            item.Heading = ReadStrByCol(jo, 10)
-            item.Label = ReadStrByCol(jo, 15)
-            item.Description = ReadStrByCol(jo, 16)
+            item.TimeUtc = ParseJsonTimeToUtcOrMin(ReadStrByCol(jo, LVW_TIME))
+            item.Latitude = SafeDbl(ReadStrByCol(jo, LVW_LATI))
+            item.Longitude = SafeDbl(ReadStrByCol(jo, LVW_LONG))
+            item.Elevation = SafeDbl(ReadStrByCol(jo, LVW_ELEV))
+            item.Speed = SafeDbl(ReadStrByCol(jo, LVW_SPED))
+            item.Distance = SafeDbl(ReadStrByCol(jo, LVW_DIST))
+            item.Gap = SafeDbl(ReadStrByCol(jo, LVW_DGAP))
+            item.Slope = SafeDbl(ReadStrByCol(jo, LVW_SLOP))
+            item.Heading = ReadStrByCol(jo, LVW_HEAD)
+            item.Label = ReadStrByCol(jo, LVW_LABL)
+            item.Description = ReadStrByCol(jo, LVW_DESC)
 
             ' Set the No value
-            Dim noValue As Long = SafeInt(ReadStrByCol(jo, 1))
+            Dim noValue As Long = SafeInt(ReadStrByCol(jo, LVW_NO))
 
             ' Generate Item and add it to ListView
             Dim newItem As ListViewItem = GpxListViewRegister.CreateItem(item, noValue, Nothing, False, False)
