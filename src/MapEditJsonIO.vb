@@ -279,8 +279,8 @@ Public Module MapEditJsonIO
             Return False
         End If
 
-        If Not FileCheckModule.IsFileSizeAllowed(filePath, 4096L) Then
-            errText = $"MapEdit JSON file is empty or too large{vbCrLf}Maximum size: {4096L} KB"
+        If Not FileCheckModule.IsFileSizeAllowed(filePath, FileCheckModule.JSON_MAX_FILE_KB) Then
+            errText = $"MapEdit JSON file is empty or too large{vbCrLf}Maximum size: {FileCheckModule.JSON_MAX_FILE_KB} KB"
             Return False
         End If
 
