@@ -69,8 +69,8 @@ Public Module MapEditJsonIO
 
         Try
             Dim mapEdits As List(Of MapEditJsonIO.MapEditDto) = BuildRowsFromListView(lvw)
-            Dim startPoints As List(Of MapEditJsonIO.MapEditDto) = BuildBoundaryFromHdftDto(mapForm, 0)
-            Dim endPoints As List(Of MapEditJsonIO.MapEditDto) = BuildBoundaryFromHdftDto(mapForm, 1)
+            Dim startPoints As List(Of MapEditJsonIO.MapEditDto) = BuildBoundaryFromHdftDto(mapForm, EDIT_SET_START)
+            Dim endPoints As List(Of MapEditJsonIO.MapEditDto) = BuildBoundaryFromHdftDto(mapForm, EDIT_SET_END)
             Dim selectedIndexes As List(Of Integer) = BuildSelectedIndexesFromListView(lvw)
 
             ' Loading accepts only MAPEDIT_JSON_VERSION and Mode "Edit", so any other version
@@ -240,8 +240,8 @@ Public Module MapEditJsonIO
 
             ' Both markers are always overwritten, so a file without a StartPoint or EndPoint
             ' clears the current one.
-            mapForm.hdft(0) = startItem
-            mapForm.hdft(1) = endItem
+            mapForm.hdft(EDIT_SET_START) = startItem
+            mapForm.hdft(EDIT_SET_END) = endItem
 
             lvw.Items.AddRange(newItems.ToArray())
             ' Saved indexes are relative to the first loaded row, and baseIndex shifts them past
@@ -834,16 +834,16 @@ Public Module MapEditJsonIO
         If mapForm Is Nothing Then Return False
 
         ' Initialisation
-        mapForm.hdft(0) = Nothing
+        mapForm.hdft(EDIT_SET_START) = Nothing
         ' With the line above, both markers start as Nothing, so a missing section leaves its
         ' marker empty.
-        mapForm.hdft(1) = Nothing
+        mapForm.hdft(EDIT_SET_END) = Nothing
 
         ' --- boundary 0 ----
         If dto.StartPoint IsNot Nothing AndAlso dto.StartPoint.Count > 0 Then
             ' The array element is passed ByRef, so LoadBoundarySection writes straight into
             ' hdft(0).
-            LoadBoundarySection(RowsToJArray(dto.StartPoint), mapForm.hdft(0))
+            LoadBoundarySection(RowsToJArray(dto.StartPoint), mapForm.hdft(EDIT_SET_START))
         End If
 
         ' --- hdftlvw ----
@@ -861,7 +861,7 @@ Public Module MapEditJsonIO
 
         ' --- boundary 1 ----
         If dto.EndPoint IsNot Nothing AndAlso dto.EndPoint.Count > 0 Then
-            LoadBoundarySection(RowsToJArray(dto.EndPoint), mapForm.hdft(1))
+            LoadBoundarySection(RowsToJArray(dto.EndPoint), mapForm.hdft(EDIT_SET_END))
         End If
 
         Return True

@@ -33,8 +33,8 @@ Public Module MapEditPinManager
         ' The first hdft entry is the start row and the second is the end row. A shorter or
         ' missing array leaves those rows Nothing, which removes their pins.
         If mapForm.hdft IsNot Nothing Then
-            If mapForm.hdft.Length > 0 Then startRow = mapForm.hdft(0)
-            If mapForm.hdft.Length > 1 Then endRow = mapForm.hdft(1)
+            If mapForm.hdft.Length > 0 Then startRow = mapForm.hdft(EDIT_SET_START)
+            If mapForm.hdft.Length > 1 Then endRow = mapForm.hdft(EDIT_SET_END)
         End If
 
         ' The edit pin follows the first selected list row, and with no selection it is removed.
