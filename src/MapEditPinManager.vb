@@ -105,7 +105,7 @@ Public Module MapEditPinManager
         pos.Lng,
         markerBmp,
         tip,
-        1,
+        MapMarkerManager.ANCHOR_BOTTOM_CENTER,
         Nothing,
         True,
         fallbackType)
