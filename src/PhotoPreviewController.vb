@@ -77,8 +77,8 @@ Public Module PhotoPreviewController
 
             ' CDbl parses with the current culture. Non-numeric text throws and is handled by the
             ' Catch, which hides the preview.
-            Dim lat As Double = CDbl(lvi.SubItems(3).Text)
-            Dim lon As Double = CDbl(lvi.SubItems(4).Text)
+            Dim lat As Double = CDbl(lvi.SubItems(Globals.LVW_LATI).Text)
+            Dim lon As Double = CDbl(lvi.SubItems(Globals.LVW_LONG).Text)
 
             If mainForm.mapForm.photoOverlay.Markers.Count > 0 Then
                 mainForm.mapForm.photoOverlay.Markers.Clear()
