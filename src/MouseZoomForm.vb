@@ -271,7 +271,7 @@ Friend NotInheritable Class MouseZoomForm
 
     Private Sub ApplyDpiLayout()
         ' 192 is the design DPI, so without an owner the sizes stay unscaled at 320, 8 and 2.
-        Dim dpi As Integer = 192
+        Dim dpi As Integer = DESIGN_DPI_192
         If ownerForm IsNot Nothing AndAlso Not ownerForm.IsDisposed Then
             dpi = GetDeviceDpi(ownerForm)
         End If
@@ -286,12 +286,12 @@ Friend NotInheritable Class MouseZoomForm
     Private Function ScaleIntegerByDpi(ByVal value As Integer, ByVal dpi As Integer) As Integer
         ' Rounds half away from zero and never goes below 1. Example: 320 at 96 DPI gives 160, and
         ' 8 at 144 DPI gives 6.
-        Return Math.Max(1, CInt(Math.Round(((value * dpi) / 192.0R), MidpointRounding.AwayFromZero)))
+        Return Math.Max(1, CInt(Math.Round(((value * dpi) / DESIGN_DPI_192), MidpointRounding.AwayFromZero)))
     End Function
 
     Private Function ScaleSingleByDpi(ByVal value As Single, ByVal dpi As Integer) As Single
         ' Example: a 2.0 border at 144 DPI gives 1.5, and at 96 DPI it clamps to 1.0.
-        Return Math.Max(1.0F, (value * dpi) / 192.0F)
+        Return Math.Max(1.0F, (value * dpi) / DESIGN_DPI_192)
     End Function
 
     Private Sub timUpdate_Tick(ByVal sender As Object, ByVal e As EventArgs)
