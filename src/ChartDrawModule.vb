@@ -209,7 +209,7 @@ Public Module ChartDrawModule
 		DrawSingleAxisChart(points, chart, CHART_KIND_SPEED, Nothing, Nothing)
 	End Sub
 
-	Public Sub DrawSlopeChart(points As List(Of GpxPoint), chart As Chart, Optional slopeMin As Double = -30.0R, Optional slopeMax As Double = 30.0R, Optional slopeSmoothDistanceM As Double = 0.0R)
+	Public Sub DrawSlopeChart(points As List(Of GpxPoint), chart As Chart, Optional slopeMin As Double = DEFAULT_SLOPE_CHART_MIN, Optional slopeMax As Double = DEFAULT_SLOPE_CHART_MAX, Optional slopeSmoothDistanceM As Double = 0.0R)
 		DrawSingleAxisChart(points, chart, CHART_KIND_SLOPE, CType(slopeMin, Double?), CType(slopeMax, Double?), slopeSmoothDistanceM)
 	End Sub
 
@@ -537,8 +537,8 @@ Public Module ChartDrawModule
 		defs(2).AxisXTitle = "Distance (km)"
 		defs(2).AxisYTitle = "Slope (%)"
 		defs(2).UseYRange = True
-		defs(2).YMin = -30.0R
-		defs(2).YMax = 30.0R
+		defs(2).YMin = DEFAULT_SLOPE_CHART_MIN
+		defs(2).YMax = DEFAULT_SLOPE_CHART_MAX
 		defs(2).LineColor = Color.DarkRed
 		defs(2).FillColor = Color.FromArgb(80, Color.Salmon)
 
