@@ -32,7 +32,7 @@ Public Class frmOption
             cmbSlope.Items.Add(MainForm.GetSlopCalcName(i))
         Next
         ' An unknown method shows as 1 (raw), LoadSlope's default.
-        cmbSlope.SelectedIndex = ClampInt(MainForm.prmSlope.idx, 0, SLOPE_MODE_COUNT - 1, 1)
+        cmbSlope.SelectedIndex = ClampInt(MainForm.prmSlope.idx, 0, SLOPE_MODE_COUNT - 1, SLOPE_MODE_RAW)
         SetNud(nudWinSize, MainForm.prmSlope.win_siz)
         ' Gap and distance are in m here, as prmSlope holds them (the INI holds km).
         SetNud(nudGap, CDec(MainForm.prmSlope.gap))

@@ -88,7 +88,7 @@ Public Class HandlerTests
     Public Sub MapUpdate_RenumbersRecomputesHeadingAndSlope()
         Dim f = OpenMainWithTrack()
         Try
-            f.prmSlope.idx = 1 : f.prmSlope.gap = 0   ' raw slope, no rest detection
+            f.prmSlope.idx = Globals.SLOPE_MODE_RAW : f.prmSlope.gap = 0   ' raw slope, no rest detection
             f.lvwGpx.Items(1).SubItems(Globals.LVW_NO).Text = "9"
             f.lvwGpx.Items(1).SubItems(Globals.LVW_HEAD).Text = ""
             DirectCast(f.lvwGpx.Items(1).Tag, frmMain.T_GPX_LISTITEM).Slope = 0
