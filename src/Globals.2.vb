@@ -61,7 +61,7 @@ Partial Public Module Globals
     ''' <summary>
     ''' Holds one of BOOT_STARTUP..BOOT_RUN (0..3). It starts at BOOT_STARTUP.
     ''' </summary>
-    Public BOOT_MODE As Integer = 0
+    Public BOOT_MODE As Integer = BOOT_STARTUP
 
     ' ==== ユーザーショートカットキー関連
     Public flgRegMode As Boolean = False
