@@ -725,7 +725,7 @@ Module ListViewUtils
     ''' <summary>
     ''' Header and count-per-page are ListView messages offset from LVM_FIRST (&amp;H1000).
     ''' </summary>
-    Private Const LVM_GETHEADER As Integer = &H1000 + 31    ' ListView header
+    Private Const LVM_GETHEADER As Integer = LVM_FIRST + 31    ' ListView header
     Private Const LVM_FIRST As Integer = &H1000              ' Common base : 4096
     Private Const LVM_GETCOUNTPERPAGE As Integer = LVM_FIRST + 40
 #End Region
