@@ -120,14 +120,8 @@ Partial Public Class frmFindGPX
 
     ' 検索
     Private Sub btnFind_Click(sender As Object, e As EventArgs) Handles btnFind.Click
-        If TargetListView IsNot Nothing AndAlso TargetListView.Items.Count > 0 AndAlso currentUnit IsNot Nothing Then
-            Dim msg As String = ""
-            If Not currentUnit.ValidateInputs(msg) Then
-                If String.IsNullOrEmpty(msg) Then msg = "Invalid parameters."
-                CM.InfoMsg(msg, "")
-                Return
-            End If
-        End If
+        If TargetListView IsNot Nothing AndAlso TargetListView.Items.Count > 0 AndAlso currentUnit IsNot Nothing AndAlso
+           Not ValidateSearchInputs() Then Return
         If highlightEnabled Then
             ' This rescans and recolors all rows on every click. It clears colors but not the
             ' selection, so GoFind still continues after the selected row.
@@ -209,18 +203,23 @@ Partial Public Class frmFindGPX
         pnlFindParam.ResumeLayout()
     End Sub
 
+    ' Shows the unit's message (or "Invalid parameters.") and returns False when the search
+    ' parameters are invalid.
+    Private Function ValidateSearchInputs() As Boolean
+        Dim msg As String = ""
+        If currentUnit.ValidateInputs(msg) Then Return True
+        If String.IsNullOrEmpty(msg) Then msg = "Invalid parameters."
+        CM.InfoMsg(msg, "")
+        Return False
+    End Function
+
     ' 検索実行
     Private Function FindNext() As Integer
         ' 未選択/未入力なら何もしない
         If TargetListView Is Nothing OrElse TargetListView.Items.Count = 0 Then Return -1
         If currentUnit Is Nothing Then Return -1
 
-        Dim msg As String = ""
-        If Not currentUnit.ValidateInputs(msg) Then
-            If String.IsNullOrEmpty(msg) Then msg = "Invalid parameters."
-            CM.InfoMsg(msg, "")
-            Return -1
-        End If
+        If Not ValidateSearchInputs() Then Return -1
 
         ' 検索要求
         Dim fromIdx As Integer
@@ -279,12 +278,7 @@ Partial Public Class frmFindGPX
         If TargetListView Is Nothing OrElse TargetListView.Items.Count = 0 Then Return False
         If currentUnit Is Nothing Then Return False
 
-        Dim msg As String = ""
-        If Not currentUnit.ValidateInputs(msg) Then
-            If String.IsNullOrEmpty(msg) Then msg = "Invalid parameters."
-            CM.InfoMsg(msg, "")
-            Return False
-        End If
+        If Not ValidateSearchInputs() Then Return False
 
         Dim hits As New List(Of Integer)()
         Dim fromIdx As Integer = 0
@@ -329,12 +323,7 @@ Partial Public Class frmFindGPX
         If TargetListView Is Nothing OrElse TargetListView.Items.Count = 0 Then Return False
         If currentUnit Is Nothing Then Return False
 
-        Dim msg As String = ""
-        If Not currentUnit.ValidateInputs(msg) Then
-            If String.IsNullOrEmpty(msg) Then msg = "Invalid parameters."
-            CM.InfoMsg(msg, "")
-            Return False
-        End If
+        If Not ValidateSearchInputs() Then Return False
 
         Const DLG_KEY As String = "Processing search results" ' 任意の一意キー
         ProgressHub.PROGRESS_BEGIN(DLG_KEY, False, "MAIN", False)
