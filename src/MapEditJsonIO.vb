@@ -1019,12 +1019,7 @@ Public Module MapEditJsonIO
 
     ''' <summary>Read values from JObject by column number (Parent GPX common)</summary>
     Private Function ReadStrByCol(o As JObject, idx As Integer) As String
-        Dim key As String = ColName(idx)
-        Dim tok = o(key)
-        If tok IsNot Nothing AndAlso (tok.Type = JTokenType.Float OrElse tok.Type = JTokenType.Integer) Then
-            Return DirectCast(tok, JValue).ToString(CultureInfo.InvariantCulture)
-        End If
-        Return If(tok IsNot Nothing, tok.ToString, "")
+        Return ReadRowValue(o, idx, "")
     End Function
 
 
