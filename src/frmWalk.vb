@@ -415,12 +415,8 @@ Public Class frmWalk
 
     Public Sub goPlay(ByVal flgSV As Boolean)
         Me.chkStreetView.Checked = flgSV
-        If Me.isPlaying = False Then
-            Me.SetPlayModeCtrl(PLAY_MANUAL)
-            Me.InzPlay(Me.chkPlayMan.Checked)
-        Else
-            Me.ManualTick()
-        End If
+        If Me.isPlaying = False Then Me.SetPlayModeCtrl(PLAY_MANUAL)
+        Me.goPlayCore(flgSV)
 
     End Sub
 
