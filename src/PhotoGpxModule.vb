@@ -1304,8 +1304,10 @@ Public Module PhotoGpxModule
             m.HasShootTime = True
         End If
 
-        If f.Length > 6 Then m.Label = f(6)
-        If f.Length > 7 Then m.Description = f(7)
+        ' The table prints "-" for a missing tag. That leaves Label and Description Nothing, as
+        ' the built-in reader does.
+        If f.Length > 6 AndAlso f(6) <> "-" Then m.Label = f(6)
+        If f.Length > 7 AndAlso f(7) <> "-" Then m.Description = f(7)
 
         Return m
 

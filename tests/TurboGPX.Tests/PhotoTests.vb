@@ -1,4 +1,4 @@
-Imports System.Reflection
+﻿Imports System.Reflection
 Imports System.Text
 Imports System.Xml.Linq
 Imports Xunit
@@ -122,7 +122,18 @@ Public Class PhotoTests
             f.lvwGpx.Items(3).Selected = True
             Pump(Function() Not f.mapForm.photoOverlay.Markers.Any(Function(m) m.IsVisible))
             Assert.DoesNotContain(f.mapForm.photoOverlay.Markers, Function(m) m.IsVisible)
+
+            ' Through an exiftool (a test script answering as its -T table does: "-" for each missing tag)
+            Dim tool = TempPath(".sh")
+            IO.File.WriteAllText(tool, "#!/bin/sh" & vbLf & "for a; do l=$a; done" & vbLf &
+                                 "while read f; do printf '35.00001\t139\t0\t-\t-\t-\t-\t-\n'; done < ""$l""" & vbLf)
+            Process.Start("chmod", "+x " & tool).WaitForExit()
+            Globals.exiftoolPath = tool
+            Globals.exiftoolUse = True
+            Answer(Sub() Run(f.mapForm, "mnuMapToolLinkPhotoGo_Click", f.mapForm.mnuMapToolLinkPhotoGo), dir)
+            Assert.Equal(Enumerable.Repeat("35.00001||", 4), PhotoGpxModule.PhotoList.Select(Function(m) $"{m.Latitude}|{m.Label}|{m.Description}"))
         Finally
+            Globals.exiftoolUse = False
             PhotoGpxModule.PhotoLinkClear(f.lvwGpx, f.mapForm)   ' no link left for later tests
             f.mapForm.Dispose()
             f.Dispose()
