@@ -294,6 +294,9 @@ Public Module PhotoGpxModule
                 If gpsDir IsNot Nothing AndAlso
                         gpsDir.TryGetRational(GpsDirectory.TagAltitude, altR) Then
                     m.Elevation = altR.ToDouble()
+                    ' Altitude reference 1 means below sea level.
+                    Dim altRef As Integer
+                    If gpsDir.TryGetInt32(GpsDirectory.TagAltitudeRef, altRef) AndAlso altRef = 1 Then m.Elevation = -m.Elevation
                 End If
             Catch
             End Try
@@ -427,7 +430,10 @@ Public Module PhotoGpxModule
                                     tz As TimeZoneInfo,
                                     mainForm As frmMain) As Integer
 
+        ' PhotoList stays the linked folder's list, which PointToPhotoMap indexes.
+        Dim linkedList As List(Of T_PHOTO_META) = PhotoList
         Dim list As List(Of T_PHOTO_META) = LoadPhotoMetaList(photoFolder, tz, "MAIN")
+        PhotoList = linkedList
         If list Is Nothing OrElse list.Count = 0 Then
             MessageBox.Show(
             "No photos found in the selected folder.",

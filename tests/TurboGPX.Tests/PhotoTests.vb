@@ -54,7 +54,8 @@ Public Class PhotoTests
         If shoot IsNot Nothing OrElse pos IsNot Nothing OrElse utc IsNot Nothing Then
             Dim exifIfd = If(shoot Is Nothing, Ifd(38), Ifd(38, (&H9003, 2S, A(shoot))))
             Dim gps As New List(Of (Tag As Integer, Type As Short, Data As Byte()))
-            If pos IsNot Nothing Then gps.AddRange({(1, 2S, A("N")), (2, 5S, R(pos(0), 0, 0)), (3, 2S, A("E")), (4, 5S, R(pos(1), 0, 0)), (6, 5S, R(pos(2)))})
+            If pos IsNot Nothing Then gps.AddRange({(1, 2S, A("N")), (2, 5S, R(pos(0), 0, 0)), (3, 2S, A("E")), (4, 5S, R(pos(1), 0, 0)),
+                                                    (5, 1S, New Byte() {If(pos(2) < 0, 1, 0)}), (6, 5S, R(Math.Abs(pos(2))))})   ' altitude ref 1: below sea level
             If utc IsNot Nothing Then
                 Dim t = Date.ParseExact(utc, "yyyy:MM:dd HH:mm:ss", Nothing)
                 gps.AddRange({(7, 5S, R(t.Hour, t.Minute, t.Second)), (&H1D, 2S, A(utc.Substring(0, 10)))})
@@ -115,9 +116,15 @@ Public Class PhotoTests
             Answer(Sub() Run(f.mapForm, "mnuMapToolLinkPhotoGo_Click", f.mapForm.mnuMapToolLinkPhotoGo), dir)   ' map Tool ▸ Link Photos...
             Assert.Equal({"📍", "📷", "🛰️", ""}, f.lvwGpx.Items.Cast(Of ListViewItem)().Select(Function(i) i.SubItems(0).Text).ToArray())
 
+            Dim other = NewDir()
+            For Each name In {"a", "b", "c", "d"}
+                WriteJpeg(other, name, pos:={36.0, 140.0, 0})
+            Next
+            Answer(Sub() Run(f, "mnuToolGpxfromPhoto_Click", f.mnuToolGpxfromPhoto), other, TempPath(".gpx"))   ' a GPX from another folder keeps the link
             f.lvwGpx.Items(1).Selected = True
             Pump(Function() f.mapForm.photoOverlay.Markers.Any(Function(m) m.IsVisible))
             Assert.Equal(35.00045, f.mapForm.photoOverlay.Markers.Single(Function(m) m.IsVisible).Position.Lat, 6)
+            Assert.StartsWith("Time : 2024-01-01 09:01:05", f.mapForm.photoOverlay.Markers.Single(Function(m) m.IsVisible).ToolTipText)
             f.lvwGpx.Items(1).Selected = False
             f.lvwGpx.Items(3).Selected = True
             Pump(Function() Not f.mapForm.photoOverlay.Markers.Any(Function(m) m.IsVisible))
@@ -144,13 +151,13 @@ Public Class PhotoTests
     Public Sub GpxFromPhoto_WritesGeotaggedPhotosInGpsTimeOrder_RefusesFolderWithoutGps()
         Dim dir = NewDir(), noGps = NewDir(), out = TempPath(".gpx")
         WriteJpeg(dir, "a", pos:={35.0009, 139.0, 20}, utc:="2024:01:01 00:02:00", title:="Bridge")
-        WriteJpeg(dir, "b", pos:={35.0, 139.0, 10}, utc:="2024:01:01 00:00:00", title:="Tower")
+        WriteJpeg(dir, "b", pos:={35.0, 139.0, -10}, utc:="2024:01:01 00:00:00", title:="Tower")
         WriteJpeg(dir, "c", shoot:="2024:01:01 09:01:00")
         WriteJpeg(noGps, "c", shoot:="2024:01:01 09:01:00")
         Dim f = ShowMain()
         Try
             Answer(Sub() Run(f, "mnuToolGpxfromPhoto_Click", f.mnuToolGpxfromPhoto), dir, out)   ' Tool ▸ GPX from Photo...
-            Assert.Equal({"35 10 2024-01-01T00:00:00.000Z Tower", "35.0009 20 2024-01-01T00:02:00.000Z Bridge"},
+            Assert.Equal({"35 -10 2024-01-01T00:00:00.000Z Tower", "35.0009 20 2024-01-01T00:02:00.000Z Bridge"},
                          XDocument.Load(out)...<trkpt>.Select(Function(p) $"{p.@lat} {p.<ele>.Value} {p.<time>.Value} {p.<name>.Value}").ToArray())
 
             Dim out2 = TempPath(".gpx")
